@@ -40,9 +40,9 @@ Partial Public Class CLEREGSRE
             ' On error the exception is either wrapped and thrown, or sent as a remote event. In
             ' the second case the function returns False.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -54,9 +54,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_vettor2 = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -68,9 +68,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_caustra = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -87,9 +87,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_porto = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -105,9 +105,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_codaspe = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -122,15 +122,15 @@ Partial Public Class CLEREGSRE
                     (NTSCInt(e.ProposedValue) > 2099) Then
                     ' Restores the value already in the row, not zero.
                     e.ProposedValue = e.Row!et_annpar
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128661419693750000, "L'anno partita deve essere o 0 o un numero compreso tra 1900 e 2099")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128661419693750000, "L'anno partita deve essere o 0 o un numero compreso tra 1900 e 2099")))
                 End If
             End If
             BeforeColUpdate_TESTA_et_annpar = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -147,7 +147,7 @@ Partial Public Class CLEREGSRE
                 e.Row!et_banc2 = ""
             Else
                 If Not oCldGsre.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "ABI", "N", strCod, Nothing, "", "", "") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222104531250, "Codice ABI |" & NTSCInt(e.ProposedValue).ToString & "| non corretto")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222104531250, "Codice ABI |" & NTSCInt(e.ProposedValue).ToString & "| non corretto")))
                     ' Puts the column's current value back into the proposal and returns False. A
                     ' rejected code leaves the stored value unchanged.
                     e.ProposedValue = e.Row(e.Column.ColumnName)
@@ -161,9 +161,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_abi = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -178,7 +178,7 @@ Partial Public Class CLEREGSRE
                 ' The current et_abi goes into the lookup, so the same CAB can be valid under one
                 ' ABI and rejected under another.
                 If Not oCldGsre.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "CAB", "N", strCod, Nothing, e.Row!et_abi.ToString, "", "") Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222104687500, "Codice CAB |" & NTSCInt(e.ProposedValue).ToString & "| non corretto")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222104687500, "Codice CAB |" & NTSCInt(e.ProposedValue).ToString & "| non corretto")))
                     e.ProposedValue = e.Row(e.Column.ColumnName)
                     Return False
                 Else
@@ -188,9 +188,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_cab = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -204,8 +204,8 @@ Partial Public Class CLEREGSRE
             ' Asks only when the centre really changes and the body has rows. A rejected code
             ' returns above, before any question is asked.
             If Not (NTSCInt(e.ProposedValue) = NTSCInt(e.Row!et_codcena)) And Not dttEc.Rows.Count = 0 Then
-                Dim eArg As SOLNONEXEventArgs
-                eArg = New SOLNONEXEventArgs("MSG_YESNO", oApp.Tr(Me, 129270320769952968, "Il Centro nella testata è cambiato." & vbCrLf & "Applicare la modifica anche alle righe del corpo?"))
+                Dim eArg As NTSEventArgs
+                eArg = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 129270320769952968, "Il Centro nella testata è cambiato." & vbCrLf & "Applicare la modifica anche alle righe del corpo?"))
                 ThrowRemoteEvent(eArg)
                 If eArg.RetValue = "YES" Then
                     Dim r As DataRow
@@ -220,9 +220,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_codcena = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -234,9 +234,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_codcfam = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -248,9 +248,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_codstag = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -264,15 +264,15 @@ Partial Public Class CLEREGSRE
                 (NTSCInt(e.ProposedValue.ToString) > 2099)) And bModTCO And Not NTSCInt(e.ProposedValue.ToString) = 0 Then
                 ' The replacement comes from the system clock, not from the stored value.
                 e.ProposedValue = Date.Now.Year
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128517059668408000, "Indicare un ANNO taglie e colori compreso tra 1900 e 2099")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128517059668408000, "Indicare un ANNO taglie e colori compreso tra 1900 e 2099")))
                 Return False
             End If
             BeforeColUpdate_TESTA_et_annotco = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -284,9 +284,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_codbanc = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try
@@ -294,13 +294,13 @@ Partial Public Class CLEREGSRE
 
     Public Overridable Function BeforeColUpdate_TESTA_et_contfatt(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
         Try
-            Dim eArg As SOLNONEXEventArgs
+            Dim eArg As NTSEventArgs
             Dim dttAnag As New DataTable
             ValCodice(e, "ANAGRACF", "xx_contfatt", oApp.Tr(Me, 127792254686093750, "Codice cliente/fornitore per conto fatturazione |" & NTSCInt(e.ProposedValue).ToString & "| non corretto"), "N", dttAnag)
             ' dttAnag has a row only when the account lookup found a record. A zero or unknown
             ' account asks nothing and copies nothing.
             If dttAnag.Rows.Count > 0 Then
-                eArg = New SOLNONEXEventArgs("MSG_YESNO", oApp.Tr(Me, 128661412794375000, "Inserire sul documento corrente l'ABI/CAB/Condizioni pagamento, codice esenzione del cliente/fornitore di fatturazione?"))
+                eArg = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 128661412794375000, "Inserire sul documento corrente l'ABI/CAB/Condizioni pagamento, codice esenzione del cliente/fornitore di fatturazione?"))
                 ThrowRemoteEvent(eArg)
                 If eArg.RetValue = "YES" Then
                     e.Row!et_abi = dttAnag.Rows(0).Item("an_abi")
@@ -320,9 +320,9 @@ Partial Public Class CLEREGSRE
             BeforeColUpdate_TESTA_et_contfatt = True
         Catch Excep As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Excep, Me, , oApp.InfoError))
+                Throw New NTSException(GestError(Excep, Me, , oApp.InfoError))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Excep, Me, , oApp.InfoError)))
             End If
             Exit Function
         End Try

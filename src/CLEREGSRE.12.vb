@@ -198,7 +198,7 @@ Partial Public Class CLEREGSRE
 
                     ' If the article lookup returns no rows, that line keeps its current prices.
                     If dtt.Rows.Count > 0 Then
-                        SettaCondCommerciali(True, True, False, dttEc.Rows(c), NTSCInt(dtt.Rows(0).Item("ar_clascon")), nClscan, 0)
+                        SettaCondCommerciali(True, True, False, dttEc.Rows(c), NTSCInt(dtt.Rows(0).Item("ar_clascon")), nClscan, 0, False)
                         SettaValoriRiga(dttEc.Rows(c))
                     End If
 

@@ -29,16 +29,16 @@ Partial Public Class CLEREGSRE
         Else
           ' An unknown family is only reported: the proposed value stays and xxo_codcfam keeps its
           ' old description.
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129404394714451528, "Codice famiglia '|" & e.ProposedValue.ToString & "|' non corretto")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129404394714451528, "Codice famiglia '|" & e.ProposedValue.ToString & "|' non corretto")))
         End If
         Return True
       Catch ex As Exception
         ' GestErrorCallThrow chooses whether the error goes to the caller as an exception or to
         ' the UI as an event.
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -57,14 +57,14 @@ Partial Public Class CLEREGSRE
           e.Row!xxo_codclie = strTmp
         Else
           ' The unknown customer code is kept in the row; only the message tells the user.
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129404394745522194, "Codice cliente '|" & e.ProposedValue.ToString & "|' non corretto")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129404394745522194, "Codice cliente '|" & e.ProposedValue.ToString & "|' non corretto")))
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -78,15 +78,15 @@ Partial Public Class CLEREGSRE
           ' is 0; with both non-zero the flag is forced back to "S".
           If NTSCDec(e.Row!ec_quant) <> 0 AndAlso NTSCDec(e.Row!ec_prezzo) <> 0 Then
             e.ProposedValue = "S"
-            ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129404388592655414, "Una riga da non stampare deve contenere prezzo o quantità pari a 0.")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129404388592655414, "Una riga da non stampare deve contenere prezzo o quantità pari a 0.")))
           End If
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -106,13 +106,13 @@ Partial Public Class CLEREGSRE
         nCodstab = NTSCInt(dttNegozio.Rows(0)!tb_codstab)
         dtrMaga = GetTabmagaRow(NTSCInt(e.ProposedValue))
         If dtrMaga Is Nothing Then
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127989789983750000, "Codice magazzino |" & NTSCInt(e.ProposedValue) & "| non corretto")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127989789983750000, "Codice magazzino |" & NTSCInt(e.ProposedValue) & "| non corretto")))
           ' Puts the previous warehouse back instead of accepting the wrong code; the description
           ' is left as it was.
           e.ProposedValue = e.Row!ec_magaz
         Else
           If NTSCInt(dtrMaga!tb_codstab) <> nCodstab Then
-            ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129787834596423855, "Il magazzino |" & NTSCInt(e.ProposedValue) & "| non appartiene a questo negozio.")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129787834596423855, "Il magazzino |" & NTSCInt(e.ProposedValue) & "| non appartiene a questo negozio.")))
             e.ProposedValue = e.Row!ec_magaz
             ' Returning False here, unlike the unknown-code branch, also skips the LEGGIDISP
             ' message.
@@ -123,13 +123,13 @@ Partial Public Class CLEREGSRE
         ' Fires even after an unknown code has been reverted, so the UI gets the message with the
         ' value the row keeps. The payload is "LEGGIDISP:" followed by article, warehouse, phase
         ' and job order, separated by "§".
-        ThrowRemoteEvent(New SOLNONEXEventArgs("LEGGIDISP:" & NTSCStr(e.Row!ec_codart) & "§" & NTSCStr(e.ProposedValue) & "§" & NTSCStr(e.Row!ec_fase) & "§" & NTSCStr(e.Row!ec_commeca), ""))
+        ThrowRemoteEvent(New NTSEventArgs("LEGGIDISP:" & NTSCStr(e.Row!ec_codart) & "§" & NTSCStr(e.ProposedValue) & "§" & NTSCStr(e.Row!ec_fase) & "§" & NTSCStr(e.Row!ec_commeca), ""))
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -143,7 +143,7 @@ Partial Public Class CLEREGSRE
         End If
         dtrMaga = GetTabmagaRow(NTSCInt(e.ProposedValue))
         If dtrMaga Is Nothing Then
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127989790414531250, "Codice magazzino 2 |" & NTSCStr(e.ProposedValue) & "| non corretto")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127989790414531250, "Codice magazzino 2 |" & NTSCStr(e.ProposedValue) & "| non corretto")))
           e.ProposedValue = e.Row!ec_magaz2
         Else
           e.Row!xxo_magaz2 = NTSCStr(dtrMaga!tb_desmaga)
@@ -151,9 +151,9 @@ Partial Public Class CLEREGSRE
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -166,15 +166,15 @@ Partial Public Class CLEREGSRE
           ' restored.
           If NTSCDec(e.ProposedValue) < -100 Or NTSCDec(e.ProposedValue) > 100 Then
             e.ProposedValue = e.Row!ec_provv
-            ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222094375000, "Nel campo 'Provvigione' il valore ammesso deve essere un numero compreso tra -100 e 100")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222094375000, "Nel campo 'Provvigione' il valore ammesso deve essere un numero compreso tra -100 e 100")))
           End If
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -184,15 +184,15 @@ Partial Public Class CLEREGSRE
         If e.Row!ec_flstat.ToString <> "S" Then
           If NTSCDec(e.ProposedValue) < -100 Or NTSCDec(e.ProposedValue) > 100 Then
             e.ProposedValue = e.Row!ec_provv2
-            ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222095000000, "Nel campo 'Provvigione 2' il valore ammesso deve essere un numero compreso tra -100 e 100")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222095000000, "Nel campo 'Provvigione 2' il valore ammesso deve essere un numero compreso tra -100 e 100")))
           End If
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -208,14 +208,14 @@ Partial Public Class CLEREGSRE
         If oCldGsre.ValCodiceDb(NTSCStr(e.ProposedValue), strDittaCorrente, "COMMESS", "N", strTmp, dttTmp, "", "", "") Then
           e.Row!xxo_commeca = strTmp
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129404385827186664, "Commessa '|" & e.ProposedValue.ToString & "|' non corretta")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129404385827186664, "Commessa '|" & e.ProposedValue.ToString & "|' non corretta")))
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -233,15 +233,15 @@ Partial Public Class CLEREGSRE
           If dttTmp.Rows.Count = 0 Then
             ' An unknown sub-order is blanked to " " rather than restored to its previous value.
             e.ProposedValue = " "
-            ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128740036550085000, "Codice sottocommessa inesistente")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128740036550085000, "Codice sottocommessa inesistente")))
           End If
         End If
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -264,9 +264,9 @@ Partial Public Class CLEREGSRE
         End If
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -278,9 +278,9 @@ Partial Public Class CLEREGSRE
         If dttTmp.Rows.Count > 0 Then e.Row!xxo_esist2 = NTSCInt(dttTmp.Rows(0)!tb_esist)
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function
@@ -293,7 +293,7 @@ Partial Public Class CLEREGSRE
         ' A size can only be chosen after the article, since the article brings the size table.
         If NTSCStr(e.Row!ec_codart).Trim = "" Then
           e.ProposedValue = " "
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129404393095624164, "Inserire prima il codice articolo")))
+          ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129404393095624164, "Inserire prima il codice articolo")))
           Return False
         End If
         ' With no size table on the row (ec_tcindtagl 0), any size code is accepted.
@@ -304,15 +304,15 @@ Partial Public Class CLEREGSRE
         For i = 1 To 24
           If NTSCStr(dttTmp.Rows(0)("tb_dest" & strSuffisso00(i))) = NTSCStr(e.ProposedValue) Then Return True
         Next
-        ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129515910310183138, "Codice taglia non valido")))
+        ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129515910310183138, "Codice taglia non valido")))
         ' An invalid size restores the previous code but still returns True.
         e.ProposedValue = e.Row!ec_tctaglia
         Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
-          Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+          Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         Else
-          ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+          ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End If
       End Try
     End Function

@@ -21,9 +21,9 @@ Partial Public Class CLEREGSRE
             End If
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Sub
@@ -47,7 +47,7 @@ Partial Public Class CLEREGSRE
             oCldGsre.ApriComanda(strDittaCorrente, nNum, dsCom)
 
             If dsCom.Tables("TESTA").Rows.Count = 0 Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130794310092732609, "La comanda non esiste")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130794310092732609, "La comanda non esiste")))
                 Return True
             End If
 
@@ -55,19 +55,19 @@ Partial Public Class CLEREGSRE
             ' customer. With the generic customer, ImportaComanda copies the order's customer and
             ' destination into the header.
             If NTSCInt(dsCom.Tables("TESTA").Rows(0)("tc_conto")) <> NTSCInt(dttEt.Rows(0)("et_conto")) AndAlso NTSCInt(dttEt.Rows(0)("et_conto")) <> lClienteGenerico Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130794311252757527, "La comanda da importare è intestata ad un conto diverso da quello impostato in testata.")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130794311252757527, "La comanda da importare è intestata ad un conto diverso da quello impostato in testata.")))
                 Return True
             End If
 
             'Verifico che non sia già stata importata
             If dttEc.Select("xxo_comanda = " & nNum).Length > 0 Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130794315910780214, "La comanda è già stata importata.")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130794315910780214, "La comanda è già stata importata.")))
                 Return True
             End If
 
             'Verifico che l'origine sia il negozio in cui sto lavorando
             If oCldGsre.RitornaStabilimentoDaPuntoCassa(strDittaCorrente, NTSCStr(dsCom.Tables("TESTA").Rows(0)("tc_codrepc"))) <> NTSCInt(dttNegozio.Rows(0)("tb_codstab")) Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130794489563645788, "La comanda non è stata creata in questo negozio.")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130794489563645788, "La comanda non è stata creata in questo negozio.")))
                 Return True
             End If
 
@@ -78,9 +78,9 @@ Partial Public Class CLEREGSRE
             ' ends without a Return, so it yields False and the caller treats the barcode as not
             ' an order.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Function
@@ -135,9 +135,9 @@ Partial Public Class CLEREGSRE
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         Finally
             bInCalcoloPromo = False
@@ -176,9 +176,9 @@ Partial Public Class CLEREGSRE
             End If
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Sub
@@ -189,9 +189,9 @@ Partial Public Class CLEREGSRE
             ValidaBuono(dtrEc, NTSCStr(dtrEc("ec_matric")), Nothing)
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Sub
@@ -205,9 +205,9 @@ Partial Public Class CLEREGSRE
 
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Sub
@@ -232,9 +232,9 @@ Partial Public Class CLEREGSRE
             End If
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Sub
@@ -243,9 +243,9 @@ Partial Public Class CLEREGSRE
             Return CalcolaTotali(Nothing)
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
     End Function
@@ -370,15 +370,15 @@ Partial Public Class CLEREGSRE
             RisettaPrezziGiftCard()
 
             If bAggiornaInterfacciaDaCalcolaTotali Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("AGGIPROMO", ""))
+                ThrowRemoteEvent(New NTSEventArgs("AGGIPROMO", ""))
             End If
 
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         Finally
             oclPar = Nothing
@@ -394,7 +394,7 @@ Partial Public Class CLEREGSRE
             ' The error message is raised even when CalcolaDoc succeeds; the header is updated
             ' only on success.
             If Errore <> "" Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", Errore))
+                ThrowRemoteEvent(New NTSEventArgs("", Errore))
             End If
             If bolOk Then
                 With dttET.Rows(0)
@@ -427,9 +427,9 @@ Partial Public Class CLEREGSRE
             Return bolOk
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me))
+                Throw New NTSException(GestError(ex, Me))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
             End If
         End Try
 

@@ -26,9 +26,9 @@ Partial Public Class CLEREGSRE
         Dim strCodice As String
         Dim curSomma As Decimal
         Dim curSomma2 As Decimal
-        Dim evPrezzoZero As SOLNONEXEventArgs
-        Dim evColliZero As SOLNONEXEventArgs
-        Dim evQuantZero As SOLNONEXEventArgs
+        Dim evPrezzoZero As NTSEventArgs
+        Dim evColliZero As NTSEventArgs
+        Dim evQuantZero As NTSEventArgs
 
         Try
 
@@ -41,18 +41,18 @@ Partial Public Class CLEREGSRE
 
             If dtrCorpo("ec_codart").ToString.Trim = "" Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222089687500, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222089687500, _
                                     "Il codice articolo è un campo obbligatorio: indicarlo prima di salvare la riga")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_codart"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_codart"))
                 Return False
             End If
 
             If NTSCInt(dtrCorpo("ec_magaz")) = 0 Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222089843750, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222089843750, _
                                     "Il codice magazzino è un campo obbligatorio: indicarlo prima di salvare la riga" _
                                      & " (articolo |" & dtrCorpo("ec_codart").ToString & "|)")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_magaz"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_magaz"))
                 Return False
             End If
 
@@ -60,21 +60,21 @@ Partial Public Class CLEREGSRE
             ' Focus goes to the causale field, not to ec_magaz2.
             If NTSCInt(dtrCorpo("ec_causale2")) <> 0 And NTSCInt(dtrCorpo("ec_magaz2")) = 0 Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128677702569218750, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128677702569218750, _
                                     "La causale di magazzino inserita movimenta 2 magazzini;" _
                                      & " inserire il codice del secondo magazzino sulla riga. (articolo |" _
                                      & dtrCorpo("ec_codart").ToString & "|)")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_causale2"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_causale2"))
                 Return False
             End If
 
             If NTSCStr(dtrCorpo("xxo_gestmatr")) = "S" And _
             NTSCStr(dtrCorpo("ec_nmatric")).Trim = "" Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129707677696159161, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129707677696159161, _
                                     "Gestione matricole obbligatoria per questo articolo. (|" _
                                      & dtrCorpo("ec_codart").ToString & "|)")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_nmatric"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_nmatric"))
                 Return False
             End If
 
@@ -85,10 +85,10 @@ Partial Public Class CLEREGSRE
                 If NTSCStr(dtrCorpo("xxo_geslotti")) = "S" And _
                 NTSCInt(dtrCorpo("ec_lotto")) = 0 Then
 
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128677705826250000, _
+                    Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128677705826250000, _
                                         "Gestione lotti obbligatoria per questo articolo. (|" _
                                          & dtrCorpo("ec_codart").ToString & "|)")))
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_lotto"))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_lotto"))
                     Return False
 
                 End If
@@ -98,10 +98,10 @@ Partial Public Class CLEREGSRE
                 If NTSCStr(dtrCorpo("xxo_gesubic")) = "S" And _
                 NTSCStr(dtrCorpo("ec_ubicaz")).Trim = "" Then
 
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128677707096093750, _
+                    Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128677707096093750, _
                                         "Gestione ubicazioni obbligatoria per questo articolo. (|" _
                                          & dtrCorpo("ec_codart").ToString & "|)")))
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_ubicaz"))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_ubicaz"))
                     Return False
                 ElseIf NTSCStr(dtrCorpo("ec_ubicaz")) = "" Then
                     ' When the location is not required and comes back empty, the column is
@@ -114,10 +114,10 @@ Partial Public Class CLEREGSRE
                 If NTSCStr(dtrCorpo("xxo_gescomm")) = "S" And _
                 NTSCInt(dtrCorpo("ec_commeca")) = 0 Then
 
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128740036816845000, _
+                    Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128740036816845000, _
                                         "Gestione commessa obbligatoria per questo articolo. (|" _
                                          & dtrCorpo("ec_codart").ToString & "|)")))
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_commeca"))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_commeca"))
                     Return False
 
                 End If
@@ -141,7 +141,7 @@ Partial Public Class CLEREGSRE
                             If NTSCInt(dtrCorpo("ec_codcena")) = 0 And _
                             Not NTSCStr(dtrCorpo("ec_codart")) = "D" Then
 
-                                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129174621067343750, _
+                                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129174621067343750, _
                                                     "La causale prevede l'inserimento del centro CA sulla riga. (articolo |" _
                                                      & dtrCorpo("ec_codart").ToString & "|)")))
                                 Return False
@@ -181,10 +181,10 @@ Partial Public Class CLEREGSRE
             Not NTSCDec(dtrCorpo("ec_prezzo")) = 0 And _
             Not NTSCDec(dtrCorpo("ec_quant")) = 0 Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222090000000, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222090000000, _
                                     "Il codice IVA è un campo obbligatorio: indicarlo prima di salvare la riga" _
                                      & " (articolo |" & dtrCorpo("ec_codart").ToString & "|)")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_codiva"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_codiva"))
                 Return False
             End If
 
@@ -199,9 +199,9 @@ Partial Public Class CLEREGSRE
                     If Not (NTSCDec(dtrCorpo("ec_quant")) = 0 Or _
                     NTSCDec(dtrCorpo("ec_prezzo")) = 0) Then
 
-                        Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222090312500, _
+                        Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222090312500, _
                         "Una riga da non stampare deve contenere prezzo o quantità pari a 0.")))
-                        Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_quant"))
+                        Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_quant"))
                         Return False
                     End If
 
@@ -213,7 +213,7 @@ Partial Public Class CLEREGSRE
                     If bConsentiScontiSuOmaggi Then
                         If Not curSomma = 0 Or Not curSomma2 = 0 Then
 
-                            Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 130652745119670355, _
+                            Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130652745119670355, _
                                    "Una riga di omaggi/sconto merce deve contenere provvigioni pari a 0. (articolo |" _
                                      & dtrCorpo("ec_codart").ToString & "|)")))
                             Return False
@@ -229,7 +229,7 @@ Partial Public Class CLEREGSRE
                         OrElse Not curSomma = 0 _
                         OrElse Not curSomma2 = 0 Then
 
-                            Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222090468750, _
+                            Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222090468750, _
                             "Una riga di omaggi/sconto merce deve contenere sconti e provvigioni pari a 0." _
                              & " (articolo |" & dtrCorpo("ec_codart").ToString & "|)")))
                             Return False
@@ -245,10 +245,10 @@ Partial Public Class CLEREGSRE
                 If Not NTSCStr(dtrCorpo("xxo_gescomm")) = "N" And _
                 NTSCInt(dtrCorpo("ec_commeca")) = 0 Then
 
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128717284677968750, _
+                    Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128717284677968750, _
                                         "Gestione commessa obbligatoria per questo articolo. (|" _
                                          & dtrCorpo("ec_codart").ToString & "|)")))
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_commeca"))
+                    Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_commeca"))
                     Return False
                 End If
             End If
@@ -259,7 +259,7 @@ Partial Public Class CLEREGSRE
 
                 If Not NTSCDec(dtrCorpo("ec_prezzo")) = 0 Then
 
-                    Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 127791222091406250, _
+                    Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222091406250, _
                     "Sulle righe con articoli di tipo 'Kit analitico' o 'Componente sintetico', il Prezzo deve essere a zero. (articolo |" _
                      & dtrCorpo("ec_codart").ToString & "|)")))
 
@@ -268,11 +268,11 @@ Partial Public Class CLEREGSRE
                     ' dttEt to hold at least one row.
                     If NTSCStr(dttEt.Rows(0).Item("et_scorpo")) = "N" Then
 
-                        Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_prezzo"))
+                        Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_prezzo"))
 
                     Else
 
-                        Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_preziva"))
+                        Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_preziva"))
 
                     End If
 
@@ -301,7 +301,7 @@ Partial Public Class CLEREGSRE
                     OrElse NTSCStr(dtrCorpo("xxo_gift")) <> "N" Then
 
                     Else
-                        evPrezzoZero = New SOLNONEXEventArgs("MSG_YESNO", _
+                        evPrezzoZero = New NTSEventArgs("MSG_YESNO", _
                                             oApp.Tr(Me, 128551619211190000, _
                                                     "Confermi Prezzo uguale a zero per l'articolo |" _
                                                      & dtrCorpo("ec_codart").ToString & "|?"))
@@ -313,11 +313,11 @@ Partial Public Class CLEREGSRE
 
                             If NTSCStr(dttEt.Rows(0).Item("et_scorpo")) = "N" Then
 
-                                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_prezzo"))
+                                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_prezzo"))
 
                             Else
 
-                                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_preziva"))
+                                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_preziva"))
 
                             End If
 
@@ -344,14 +344,14 @@ Partial Public Class CLEREGSRE
 
                         Else
 
-                            evColliZero = New SOLNONEXEventArgs("MSG_YESNO", _
+                            evColliZero = New NTSEventArgs("MSG_YESNO", _
                                                 oApp.Tr(Me, 128551624225654000, _
                                                         "Confermi colli uguali a zero per l'articolo |" _
                                                          & dtrCorpo("ec_codart").ToString & "|?"))
                             Me.ThrowRemoteEvent(evColliZero)
                             If evColliZero.RetValue = "NO" Then
 
-                                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_colli"))
+                                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_colli"))
                                 Return False
                             End If
                         End If
@@ -366,14 +366,14 @@ Partial Public Class CLEREGSRE
                         Then
 
                         Else
-                            evQuantZero = New SOLNONEXEventArgs("MSG_YESNO", _
+                            evQuantZero = New NTSEventArgs("MSG_YESNO", _
                                                 oApp.Tr(Me, 128551619192470000, _
                                                         "Confermi quantità uguale a zero per l'articolo |" _
                                                          & dtrCorpo("ec_codart").ToString & "|?"))
                             Me.ThrowRemoteEvent(evQuantZero)
                             If evQuantZero.RetValue = "NO" Then
 
-                                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_quant"))
+                                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_quant"))
                                 Return False
 
                             End If
@@ -402,10 +402,10 @@ Partial Public Class CLEREGSRE
             NTSCStr(dtrCorpo("ec_tctaglia")).Trim = "" And _
             Not NTSCDec(dtrCorpo("ec_quant")) = 0 Then
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129515914050170498, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129515914050170498, _
                                     "Per l'articolo |" _
                                      & NTSCStr(dtrCorpo("ec_codart")) & "| non è stata indicata la taglia.")))
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("SETFOCUS", "grrighe.ec_tctaglia"))
+                Me.ThrowRemoteEvent(New NTSEventArgs("SETFOCUS", "grrighe.ec_tctaglia"))
                 Return False
             End If
 
@@ -419,7 +419,7 @@ Partial Public Class CLEREGSRE
 
                 'lo sconto in riga deve essere zero
 
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128517126976816000, _
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128517126976816000, _
                                     "Una riga a prezzo netto deve avere tutti gli sconti pari a 0.")))
                 Return False
             End If
@@ -431,9 +431,9 @@ Partial Public Class CLEREGSRE
             ' When the error is raised as an event instead of thrown, the function ends
             ' without a Return and yields False, so the row is not saved.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+                Me.ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
 
         End Try

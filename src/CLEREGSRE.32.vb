@@ -312,7 +312,7 @@ Partial Public Class CLEREGSRE
     End Function
 
 
-    Overridable Function ScorporaIva(ByVal dPrezzo As Decimal, ByVal lCodIva As Integer, ByRef dIva As Decimal) As Decimal
+    Overridable Function ScorporaIva(ByVal dPrezzo As Decimal, ByVal lCodIva As Integer, Optional ByRef dIva As Decimal = 0) As Decimal
 
         Dim dScorporo As Decimal
 

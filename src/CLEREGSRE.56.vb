@@ -5,8 +5,6 @@ Imports SytaVan.CLN__STD
 Partial Public Class CLEREGSRE
     Inherits CLERECORE
 
-    Public Property lTessera As Integer
-
     Public Overridable Sub CompilaDatiClientePraticaReso(ByVal dtrPratica As DataRow)
         Try
             ' For the generic customer the data come from the document header, and VAT number,

@@ -192,4 +192,7 @@ Partial Public Class CLEREGSRE
 			GestError(ex, Me,, oApp.InfoError, oApp.ErrorLogFile, True)
 		End Try
 	End Sub
+	Public Overridable Sub ElaboraImportazione_CompletaDatiRiga(ByVal strTracciato() As String, ByVal strPart() As String, ByVal lStart As Integer, ByVal strArt As String, ByVal strDescr As String, ByVal strDec As String, ByVal bRicPrz As Boolean, ByVal bRicScn As Boolean, ByVal bRicPrv As Boolean, ByVal strChiamante As String, ByVal nLenTrac As Integer, ByVal strMatKey As String)
+		Throw New NotImplementedException("ElaboraImportazione_CompletaDatiRiga")
+	End Sub
 End Class

@@ -35,14 +35,14 @@ Partial Public Class CLEREGSRE
             ' Only the first matching barcode record is used from here on.
             oCldGsre.ValCodiceDb(strBarcode, strDittaCorrente, "BARCODE", "S", "", dttBarcode, "", "", "")
             If dttBarcode.Rows.Count = 0 Then
-                Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128712513094062500, "Nessun articolo associato al codice a barre: '|" & strBarcode & "|'")))
+                Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128712513094062500, "Nessun articolo associato al codice a barre: '|" & strBarcode & "|'")))
                 ImpeProcessBarcode = False
                 Exit Function
             End If
 
             ValidaCodiceArticolo(dttBarcode.Rows(0).Item("bc_codart").ToString, "", dttArticoli)
             If dttArticoli.Rows.Count = 0 Then
-                Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128712514952343750, "Articolo '|" & dttBarcode.Rows(0).Item("bc_codart").ToString & "|' associato al codice a barre: '|" & strBarcode & "|' inesistente")))
+                Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128712514952343750, "Articolo '|" & dttBarcode.Rows(0).Item("bc_codart").ToString & "|' associato al codice a barre: '|" & strBarcode & "|' inesistente")))
                 ImpeProcessBarcode = False
                 Exit Function
             End If
@@ -60,7 +60,7 @@ Partial Public Class CLEREGSRE
                         strUnMisBarcode <> NTSCStr(dttArticoli.Rows(0).Item("ar_unmis2")) And
                         strUnMisBarcode <> NTSCStr(dttArticoli.Rows(0).Item("ar_confez2")) And
                         strUnMisBarcode <> NTSCStr(dttArticoli.Rows(0).Item("ar_um4")) Then
-                    Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128712517279375000, "L'unità di misura associata al codice a barre '|" & strBarcode & "|' non è una di quelle consentite per l'articolo. Verrà utilizzata l'Unità di misura principale.")))
+                    Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128712517279375000, "L'unità di misura associata al codice a barre '|" & strBarcode & "|' non è una di quelle consentite per l'articolo. Verrà utilizzata l'Unità di misura principale.")))
                     strUnMisBarcode = NTSCStr(dttArticoli.Rows(0).Item("ar_unmis"))
                 End If
 
@@ -74,7 +74,7 @@ Partial Public Class CLEREGSRE
                     ' goes on.
                     Call CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, NTSCStr(dttBarcode.Rows(0).Item("bc_codart")), strUnMisBarcode, 1, 1, 1, 1, nqtaScarico, False, strMess, 3, ".", ".", -1, ".", -1, ".", ".")
                     If Not strMess = "" Then
-                        Call ThrowRemoteEvent(New SOLNONEXEventArgs("", strMess))
+                        Call ThrowRemoteEvent(New NTSEventArgs("", strMess))
                     End If
                 End If
             End If
@@ -90,7 +90,7 @@ Partial Public Class CLEREGSRE
                     ' pass.
                     dtrTrow = Nothing
                     If dtrRows.Length = 0 Then
-                        Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129598605285156250, "Non sono presenti righe d'ordine per l'articolo selezionato")))
+                        Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129598605285156250, "Non sono presenti righe d'ordine per l'articolo selezionato")))
                         ImpeProcessBarcode = True
                         Exit Function
                     Else
@@ -120,7 +120,7 @@ Partial Public Class CLEREGSRE
                             Next
                         End If
                         If dtrTrow Is Nothing Then
-                            Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129610918375371250, "Non esistono altri impegni clienti con l'articolo '|" & NTSCStr(dttArticoli.Rows(0).Item("ar_codart")) & "|' da evadere")))
+                            Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129610918375371250, "Non esistono altri impegni clienti con l'articolo '|" & NTSCStr(dttArticoli.Rows(0).Item("ar_codart")) & "|' da evadere")))
                             Return False
                         Else
                             ' A line is capped at xx_qtares unless the scan still fits under it.
@@ -195,7 +195,7 @@ Partial Public Class CLEREGSRE
                         ' Nothing is left marked for this article. The user sees the quantity
                         ' still to remove, and the call still counts as handled.
                         If nQtaEva = 0 Then
-                            Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128740035959659000, "Non c'è niente da eliminare per l'articolo: |" & NTSCStr(dttBarcode.Rows(0).Item("bc_codart")) & "|" & vbCrLf & "Quantità ancora da eliminare: |" & nqtaScarico.ToString(oApp.FormatQta) & "|")))
+                            Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128740035959659000, "Non c'è niente da eliminare per l'articolo: |" & NTSCStr(dttBarcode.Rows(0).Item("bc_codart")) & "|" & vbCrLf & "Quantità ancora da eliminare: |" & nqtaScarico.ToString(oApp.FormatQta) & "|")))
                             Return True
                         Else
                             ' If the return covers the whole mark, the line is cleared and the
@@ -223,7 +223,7 @@ Partial Public Class CLEREGSRE
                             End If
                         End If
                     Else
-                        Call ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128740035976195000, "Non c'è niente da eliminare per l'articolo: |" & NTSCStr(dttBarcode.Rows(0).Item("bc_codart")) & "|" & vbCrLf & "Quantità ancora da eliminare: |" & nqtaScarico.ToString(oApp.FormatQta) & "|")))
+                        Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128740035976195000, "Non c'è niente da eliminare per l'articolo: |" & NTSCStr(dttBarcode.Rows(0).Item("bc_codart")) & "|" & vbCrLf & "Quantità ancora da eliminare: |" & nqtaScarico.ToString(oApp.FormatQta) & "|")))
                         Return True
                     End If
                     ' A partial take-back, or a carry of zero, ends the return here.
@@ -237,9 +237,9 @@ Partial Public Class CLEREGSRE
             ' Depending on GestErrorCallThrow, the error is either rethrown or reported as an
             ' event with False returned.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                Call ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+                Call ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
                 Return False
             End If
         End Try
@@ -265,9 +265,9 @@ Partial Public Class CLEREGSRE
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                Call ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+                Call ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
                 Return False
             End If
         End Try

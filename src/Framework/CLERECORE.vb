@@ -1,0 +1,148 @@
+''' <summary>
+''' Base of the retail entities: the sale being edited (dsShared with TESTA and CORPO), the
+''' customer and article buffers, and the checks every retail screen shares.
+''' </summary>
+Public Class CLERECORE
+    Inherits CLE__BASN
+
+    Public oCldCore As CLDRECORE
+    ''' <summary>The shared business library the host hands to Init.</summary>
+    Public oCleComm As CLELBMENU
+
+    Public dsShared As DataSet
+    Public dttEt As DataTable = New DataTable
+    Public dttEc As DataTable = New DataTable
+    Public dttClie As DataTable = New DataTable
+    Public dttArti As DataTable = New DataTable
+    Public dttBarcode As DataTable = New DataTable
+    Public dttBcPesoVal As DataTable = New DataTable
+    Public dttUdC As DataTable = New DataTable
+    Public dttTabrepc As DataTable = New DataTable
+
+    Public bNew As Boolean = True
+    Public strTipo As String = "C"
+    Public bHasChanges As Boolean
+    Public strPrevCelValue As String = ""
+    Public strOperatore As String = ""
+    Public strSeparatoreUserPwd As String = ""
+
+    Public bGestionePrezzi As Boolean
+    Public bPrelistIvato As Boolean
+    Public nClscan As Integer
+    Public nClpran As Integer
+    Public nTabling As Integer
+    Public nPrperqta As Integer
+    Public nScperqta As Integer
+
+    Public Overridable Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As INT__SCRIPT, ByRef oCleLbgsre As Object, _
+                                     ByVal strTabella As String, ByVal bRemoting As Boolean, _
+                                     ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
+        oCleComm = CType(oCleLbgsre, CLELBMENU)
+        If Not InitBase(App, oScriptEngine) Then Return False
+        oCldCore = TryCast(ocldBase, CLDRECORE)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Reads a personalisation ("Retail..."): True when it is set, with its value in column val
+    ''' of row 0 (several rows when it holds a list).
+    ''' </summary>
+    Public Overridable Function LeggiPers(ByVal strNome As String, ByRef dtt As DataTable) As Boolean
+        Return oCldCore.LeggiPers(strDittaCorrente, strNome, dtt)
+    End Function
+
+    ''' <summary>
+    ''' Checks the code being set against its table (a four-letter name such as "PAGA" stands for
+    ''' TABPAGA). A zero or blank code is accepted and clears the description. An unknown code is
+    ''' reported and the column keeps its value.
+    ''' </summary>
+    Public Overridable Function ValCodice(ByVal e As DataColumnChangeEventArgs, ByVal strTabella As String, ByVal strCampoDescr As String, _
+                                          ByVal strMsg As String, ByVal strTipo As String, Optional ByRef dtt As DataTable = Nothing) As Boolean
+        Dim strDescr As String = ""
+        Dim dttRis As DataTable = Nothing
+        If strTabella.Length = 4 Then strTabella = "TAB" & strTabella
+        If (strTipo = "N" AndAlso CLN__STD.NTSCInt(e.ProposedValue) = 0) OrElse (strTipo = "S" AndAlso CLN__STD.NTSCStr(e.ProposedValue).Trim = "") Then
+            dttRis = New DataTable
+        ElseIf Not ocldBase.ValCodiceDb(CLN__STD.NTSCStr(e.ProposedValue).Trim, strDittaCorrente, strTabella, strTipo, strDescr, dttRis) Then
+            ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+            e.ProposedValue = e.Row(e.Column.ColumnName)
+            Return False
+        End If
+        If e.Row.Table.Columns.Contains(strCampoDescr) AndAlso strCampoDescr <> e.Column.ColumnName Then e.Row(strCampoDescr) = strDescr
+        dtt = dttRis
+        Return True
+    End Function
+
+    ''' <summary>False, with the reason, when the value being set does not fit the column.</summary>
+    Public Overridable Function CheckCellaShort(ByVal e As DataColumnChangeEventArgs, ByRef strMsg As String) As Boolean
+        If e.ProposedValue Is Nothing OrElse IsDBNull(e.ProposedValue) Then Return True
+        Try
+            If e.Column.DataType Is GetType(String) Then
+                If e.Column.MaxLength > 0 AndAlso e.ProposedValue.ToString.Length > e.Column.MaxLength Then
+                    strMsg = "Valore '" & e.ProposedValue.ToString & "' troppo lungo per il campo " & e.Column.ColumnName
+                    Return False
+                End If
+            Else
+                Convert.ChangeType(e.ProposedValue, e.Column.DataType)
+            End If
+            Return True
+        Catch ex As Exception
+            strMsg = "Valore '" & e.ProposedValue.ToString & "' non valido per il campo " & e.Column.ColumnName
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Renames the columns that start with one prefix so that they start with another.</summary>
+    Public Overridable Sub CambiaPrefissoCampiDatatable(ByVal dtt As DataTable, ByVal strTabellaDa As String, ByVal strTabellaA As String, _
+                                                      ByVal strPrefissoDa As String, ByVal strPrefissoA As String)
+        For Each dtc As DataColumn In dtt.Columns
+            If dtc.ColumnName.StartsWith(strPrefissoDa, StringComparison.OrdinalIgnoreCase) Then
+                dtc.ColumnName = strPrefissoA & dtc.ColumnName.Substring(strPrefissoDa.Length)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>This machine's name, with its workstation row loaded into dttTabrepc.</summary>
+    Public Overridable Function GetPcNameNoImpersonifica(ByVal bNoImpersonifica As Boolean) As String
+        Dim strNome As String = CLN__STD.GetPcName(bNoImpersonifica)
+        ocldBase.ValCodiceDb(strNome, strDittaCorrente, "TABREPC", "S", "", dttTabrepc)
+        Return strNome
+    End Function
+
+    Public Overridable Function MsgBoxErrRetail(ByVal strPers As String, ByVal strValore As String, ByVal strMsg As String, ByVal strOperatore As String) As Boolean
+        Throw New NotImplementedException("MsgBoxErrRetail")
+    End Function
+
+    Public Overridable Function IsBis() As Boolean
+        Throw New NotImplementedException("IsBis")
+    End Function
+
+    Public Overridable Function DatiUltimaApertura(ByRef dtt As DataTable) As Boolean
+        Throw New NotImplementedException("DatiUltimaApertura")
+    End Function
+
+    Public Overridable Function PermessiMastroGPV(ByVal lConto As Integer) As Boolean
+        Throw New NotImplementedException("PermessiMastroGPV")
+    End Function
+
+    Public Overridable Function ApriDocumento(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
+        Throw New NotImplementedException("ApriDocumento")
+    End Function
+
+    Public Overridable Function ApriOrdine(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
+        Throw New NotImplementedException("ApriOrdine")
+    End Function
+
+    Public Overridable Function ValidaTessera(ByVal strTessera As String, ByRef dtt As DataTable) As Boolean
+        Throw New NotImplementedException("ValidaTessera")
+    End Function
+
+    Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
+        Throw New NotImplementedException("TotalePuntiCatalogoCorrente")
+    End Sub
+
+    Public Overridable Sub PremiRitirabili(ByVal lTessera As Integer)
+        Throw New NotImplementedException("PremiRitirabili")
+    End Sub
+
+End Class
