@@ -1,0 +1,54 @@
+''' <summary>
+''' A fresh database with the example's rows, and the entity created and started the way the
+''' example (the host) does it. Messages the entity raises are collected; questions get Risposta.
+''' </summary>
+Public Class Banco
+    Public oApp As CLE__APP
+    Public oMenu As CLELBMENU
+    Public oPos As CLEREGSRE
+    Public ds As New DataSet
+    Public Messaggi As New List(Of NTSEventArgs)
+    Public Risposta As String = "YES"
+
+    Public Sub New(Optional ByVal strSqlExtra As String = "")
+        Dim strDb As String = Path.Combine(Path.GetTempPath(), "pos_" & Guid.NewGuid.ToString("N") & ".db")
+        oApp = New CLE__APP(strDb, "DEMO", "test")
+        oMenu = New CLELBMENU
+        oMenu.Init(oApp, Nothing)
+        Esegui(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "demo.sql")) & ";" & strSqlExtra)
+        oPos = New CLEREGSRE
+        AddHandler oPos.RemoteEvent, AddressOf Evento
+    End Sub
+
+    ''' <summary>Runs statements separated by ";" (@p0 is this machine's name).</summary>
+    Public Sub Esegui(ByVal strSql As String)
+        For Each strStmt As String In strSql.Split(";"c)
+            If strStmt.Trim <> "" Then oMenu.ocldBase.Execute(strStmt, Environment.MachineName)
+        Next
+    End Sub
+
+    Public Function Leggi(ByVal strSql As String) As DataTable
+        Return oMenu.ocldBase.OpenRecordset(strSql)
+    End Function
+
+    ''' <summary>Init and the options, as the host's start does.</summary>
+    Public Function Avvia() As CLEREGSRE
+        oPos.Init(oApp, Nothing, oMenu, "", False, "", "")
+        oPos.LeggiOpzioniRegistro()
+        oPos.LeggePevePeac()
+        oPos.VerificaPuntoCassaFittizio()
+        Return oPos
+    End Function
+
+    ''' <summary>The start and a new ticket.</summary>
+    Public Function Comanda() As CLEREGSRE
+        Avvia()
+        Assert.True(oPos.NuovaComanda("DEMO", ds), String.Join(" / ", Messaggi.Select(Function(m) m.Message)))
+        Return oPos
+    End Function
+
+    Private Sub Evento(ByVal sender As Object, ByRef e As NTSEventArgs)
+        Messaggi.Add(e)
+        If e.TipoEvento.StartsWith("MSG_YESNO") Then e.RetValue = Risposta
+    End Sub
+End Class
