@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Data layer of the retail entities: personalisations, decimals, VAT.
 ''' </summary>
-Public Class CLDRECORE
+Partial Public Class CLDRECORE
     Inherits CLD__BASE
 
     ''' <summary>A personalisation of the company: True when set, with its values in column val.</summary>

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Data layer of the sale (CLEREGSRE).
 ''' </summary>
-Public Class CLDREGSRE
+Partial Public Class CLDREGSRE
     Inherits CLDRECORE
 
     ''' <summary>The sales (TABPEVE) and purchase (TABPEAC) settings, row "1" of each.</summary>
