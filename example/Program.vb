@@ -35,7 +35,7 @@ Module Program
 
     ''' <summary>Shows what the entity says; answers its questions "YES".</summary>
     Sub Evento(ByVal sender As Object, ByRef e As NTSEventArgs)
-        If e.Message <> "" Then Console.WriteLine("[" & If(e.TipoEvento = "", "MSG", e.TipoEvento) & "] " & e.Message)
+        If e.TipoEvento = "" OrElse e.TipoEvento.StartsWith("MSG") Then Console.WriteLine("[" & If(e.TipoEvento = "", "MSG", e.TipoEvento) & "] " & e.Message)
         If e.TipoEvento.StartsWith("MSG_YESNO") Then e.RetValue = "YES"
     End Sub
 

@@ -60,7 +60,7 @@ Partial Public Class CLDREGSRE
 
     ''' <summary>The warehouses (TABMAGA) of the company, with their store in tb_codstab.</summary>
     Public Overridable Sub GetTabmaga(ByVal strDitta As String, ByRef dtt As DataTable)
-        Throw New NotImplementedException("GetTabmaga")
+        dtt = OpenRecordset("SELECT * FROM TABMAGA WHERE codditt = @p0 ORDER BY tb_codmaga", strDitta)
     End Sub
 
     ''' <summary>The quantity of an order line, in dQta.</summary>

@@ -31,12 +31,14 @@ Partial Public Class CLDREGSRE
 
     ''' <summary>The series usable for the document type on the cash point (column serie).</summary>
     Public Overridable Function GetSerie(ByVal strDitta As String, ByVal strTipork As String, ByVal strNomePc As String, ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("GetSerie")
+        dtt = OpenRecordset("SELECT sp_serie AS serie FROM SERIEPC WHERE codditt = @p0 AND sp_tipork = @p1 AND sp_codrepc = @p2", strDitta, strTipork, strNomePc)
+        Return True
     End Function
 
     ''' <summary>The document reason (tkt_tipobf) for the customer and document type.</summary>
     Public Overridable Function GetTipoBFFromContoETipoRk(ByVal strDitta As String, ByVal strTipork As String, ByVal lConto As Integer, ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("GetTipoBFFromContoETipoRk")
+        dtt = OpenRecordset("SELECT tkt_tipobf FROM CLITIPBF WHERE codditt = @p0 AND tkt_tipork = @p1 AND tkt_conto = @p2", strDitta, strTipork, lConto)
+        Return True
     End Function
 
     ''' <summary>The accounting year (esercizio) of a date, in nEscomp.</summary>

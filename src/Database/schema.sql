@@ -52,7 +52,9 @@ CREATE TABLE TABRERE (
   tb_codmagr INT DEFAULT 0,
   tb_codmagd INT DEFAULT 0,
   tb_flpresco VARCHAR(1) DEFAULT '',
-  tb_clascon INT DEFAULT 0
+  tb_clascon INT DEFAULT 0,
+  tb_flprelis VARCHAR(1) DEFAULT '',
+  tb_listino INT DEFAULT 0
 );
 
 -- Stores.
@@ -110,8 +112,39 @@ CREATE TABLE TABPAGA (
   tb_tippaga VARCHAR(1) DEFAULT '',
   tb_tipincecr VARCHAR(1) DEFAULT '',
   tb_numrate INT DEFAULT 1,
+  tb_decpaga INT DEFAULT 0,
   tb_speinca DECIMAL(18,6) DEFAULT 0,
   tb_scopaga DECIMAL(18,6) DEFAULT 0
+);
+
+-- Bill/invoice types of the documents.
+CREATE TABLE TABTPBF (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codtpbf INT DEFAULT 0,
+  tb_destpbf VARCHAR(60) DEFAULT '',
+  tb_flacconto VARCHAR(1) DEFAULT 'N',
+  tb_flresocl VARCHAR(1) DEFAULT 'N',
+  tb_resoclfor VARCHAR(1) DEFAULT 'N',
+  tb_tlistin INT DEFAULT 0,
+  tb_vcodcen INT DEFAULT 0,
+  tb_coddivi INT DEFAULT 0,
+  tb_new506 VARCHAR(1) DEFAULT 'N',
+  tb_tcontro INT DEFAULT 0,
+  tb_tmagazz INT DEFAULT 0,
+  tb_tmagazz2 INT DEFAULT 0,
+  tb_tcautra INT DEFAULT 0,
+  tb_tcaumag INT DEFAULT 0,
+  tb_tprofor VARCHAR(1) DEFAULT 'N',
+  tb_tscorpo VARCHAR(1) DEFAULT 'N',
+  tb_przbol VARCHAR(1) DEFAULT 'N'
+);
+
+-- VAT codes.
+CREATE TABLE TABCIVA (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codciva INT DEFAULT 0,
+  tb_desciva VARCHAR(60) DEFAULT '',
+  tb_aliq DECIMAL(18,6) DEFAULT 0
 );
 
 -- Warehouses.
@@ -181,6 +214,7 @@ CREATE TABLE ANAGRA (
   codditt VARCHAR(12) DEFAULT '',
   an_conto INT DEFAULT 0,
   an_tipo VARCHAR(1) DEFAULT 'C',
+  an_codmast VARCHAR(12) DEFAULT '',
   an_descr1 VARCHAR(60) DEFAULT '',
   an_descr2 VARCHAR(60) DEFAULT '',
   an_cognome VARCHAR(60) DEFAULT '',
@@ -220,7 +254,40 @@ CREATE TABLE ANAGRA (
   an_acuradi VARCHAR(1) DEFAULT '',
   an_vett INT DEFAULT 0,
   an_vett2 INT DEFAULT 0,
-  an_contfatt INT DEFAULT 0
+  an_contfatt INT DEFAULT 0,
+  an_listino INT DEFAULT 0
+);
+
+-- Delivery destinations of the customers.
+CREATE TABLE DESTDIV (
+  codditt VARCHAR(12) DEFAULT '',
+  dd_conto INT DEFAULT 0,
+  dd_coddest INT DEFAULT 0,
+  dd_nomdest VARCHAR(60) DEFAULT '',
+  dd_agente INT DEFAULT 0,
+  dd_agente2 INT DEFAULT 0,
+  dd_vett INT DEFAULT 0,
+  dd_vett2 INT DEFAULT 0,
+  dd_porto VARCHAR(3) DEFAULT '',
+  dd_acuradi VARCHAR(1) DEFAULT '',
+  dd_listino INT DEFAULT 0
+);
+
+-- The bill/invoice type of a customer for a document type.
+CREATE TABLE CLITIPBF (
+  codditt VARCHAR(12) DEFAULT '',
+  tkt_conto INT DEFAULT 0,
+  tkt_tipork VARCHAR(1) DEFAULT '',
+  tkt_tipobf INT DEFAULT 0,
+  tkt_codpaga INT DEFAULT 0
+);
+
+-- The series a workstation uses for a document type.
+CREATE TABLE SERIEPC (
+  codditt VARCHAR(12) DEFAULT '',
+  sp_codrepc VARCHAR(60) DEFAULT '',
+  sp_tipork VARCHAR(1) DEFAULT '',
+  sp_serie VARCHAR(3) DEFAULT ' '
 );
 
 -- Return cases of a sale.

@@ -86,7 +86,11 @@ Partial Public Class CLELBMENU
 
     ''' <summary>The price list of the customer, or of its destination lDestdiv when that has one.</summary>
     Public Overridable Function RitornaListinoDaAnagraDestdiv(ByVal strDitta As String, ByVal lConto As Integer, ByVal lDestdiv As Integer) As Integer
-        Throw New NotImplementedException("RitornaListinoDaAnagraDestdiv")
+        Dim dtt As DataTable = Nothing
+        If lDestdiv <> 0 AndAlso ocldBase.ValCodiceDb(lDestdiv.ToString, strDitta, "DESTDIV", "N", "", dtt, lConto.ToString) _
+           AndAlso NTSCInt(dtt.Rows(0)("dd_listino")) <> 0 Then Return NTSCInt(dtt.Rows(0)("dd_listino"))
+        If Not ocldBase.ValCodiceDb(lConto.ToString, strDitta, "ANAGRA", "N", "", dtt) Then Return 0
+        Return NTSCInt(dtt.Rows(0)("an_listino"))
     End Function
 
 #End Region

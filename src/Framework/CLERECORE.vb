@@ -121,8 +121,16 @@ Public Class CLERECORE
         Throw New NotImplementedException("DatiUltimaApertura")
     End Function
 
+    ''' <summary>
+    ''' True when the retail may use the account: the personalisation RetailMastriAbilitati lists
+    ''' the ledger masters allowed (all when it is not set).
+    ''' </summary>
     Public Overridable Function PermessiMastroGPV(ByVal lConto As Integer) As Boolean
-        Throw New NotImplementedException("PermessiMastroGPV")
+        Dim dttMastri As DataTable = Nothing
+        If Not LeggiPers("RetailMastriAbilitati", dttMastri) Then Return True
+        Dim dttConto As DataTable = Nothing
+        If Not ocldBase.ValCodiceDb(lConto.ToString, strDittaCorrente, "ANAGRA", "N", "", dttConto) Then Return False
+        Return dttMastri.Select("val = " & CLN__STD.CStrSQL(dttConto.Rows(0)("an_codmast"))).Length > 0
     End Function
 
     Public Overridable Function ApriDocumento(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean

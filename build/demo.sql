@@ -1,0 +1,19 @@
+-- The few rows the example's run needs: one company DEMO with a store, a department, this
+-- machine as workstation (@p0 is the machine's name), VAT codes, payments, a warehouse, the
+-- sales settings, the numbering and the retail personalisations.
+INSERT INTO TABSTAB (codditt, tb_codstab, tb_desstab, tb_cliepriv) VALUES ('DEMO', 1, 'Negozio centro', 1000);
+INSERT INTO TABRERE (codditt, tb_codrere, tb_desrere, tb_codstab) VALUES ('DEMO', 1, 'Reparto casse', 1);
+INSERT INTO TABREPC (codditt, tb_codrepc, tb_desrepc, tb_codrere) VALUES ('DEMO', @p0, 'Cassa 1', 1);
+INSERT INTO TABMAGA (codditt, tb_codmaga, tb_desmaga, tb_codstab) VALUES ('DEMO', 1, 'Magazzino negozio', 1);
+INSERT INTO TABPEVE (codditt, tb_codpeve, tb_vtipobf, tb_vmagazz, tb_vscorpo) VALUES ('DEMO', 1, 1, 1, 'S');
+INSERT INTO TABPEAC (codditt, tb_codpeac) VALUES ('DEMO', 1);
+INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 1, 'Contanti', 'C', 'C');
+INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 2, 'Carta di credito', 'C', 'V');
+INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1) VALUES ('DEMO', 1000, 'C', 'Cliente generico');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailClieGenerico', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipoRk', 'C');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipobf', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga2', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefCommeca', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefSubCommeca', ' ');
+INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0)
