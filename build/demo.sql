@@ -7,6 +7,8 @@ INSERT INTO TABREPC (codditt, tb_codrepc, tb_desrepc, tb_codrere) VALUES ('DEMO'
 INSERT INTO TABMAGA (codditt, tb_codmaga, tb_desmaga, tb_codstab) VALUES ('DEMO', 1, 'Magazzino negozio', 1);
 INSERT INTO TABPEVE (codditt, tb_codpeve, tb_vtipobf, tb_vmagazz, tb_vscorpo) VALUES ('DEMO', 1, 1, 1, 'S');
 INSERT INTO TABPEAC (codditt, tb_codpeac) VALUES ('DEMO', 1);
+INSERT INTO TABCIVA (codditt, tb_codciva, tb_desciva, tb_aliq) VALUES ('DEMO', 22, 'IVA 22%', 22);
+INSERT INTO TABCIVA (codditt, tb_codciva, tb_desciva, tb_aliq) VALUES ('DEMO', 10, 'IVA 10%', 10);
 INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 1, 'Contanti', 'C', 'C');
 INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 2, 'Carta di credito', 'C', 'V');
 INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1) VALUES ('DEMO', 1000, 'C', 'Cliente generico');
@@ -16,4 +18,8 @@ INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipobf', 
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga2', '0');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefCommeca', '0');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefSubCommeca', ' ');
-INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0)
+INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0);
+-- ==== Lines and pricing ====
+-- ==== Header, totals and the ticket ====
+-- ==== Documents ====
+-- ==== Cash register and POS terminal ====

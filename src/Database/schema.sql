@@ -1153,3 +1153,15 @@ CREATE TABLE MOVORD (
   mo_datfin DATETIME,
   mo_ultagg DATETIME
 );
+
+-- ==== Lines and pricing ====
+
+-- ==== Header, totals and the ticket ====
+
+-- ==== Documents ====
+
+-- ==== Cash register and POS terminal ====
+
+-- ==== Gift cards, vouchers, prepaid cards, points, returns ====
+
+-- ==== Imports ====
