@@ -386,17 +386,15 @@ Partial Public Class CLEREGSRE
 							, "Attenzione! I seguenti campi del |" & strFrase & "| serie '|" & _
 							 drowTd("td_serie").ToString & "|' numero |" & drowTd("td_numord").ToString & "| differiscono dal documento corrente:" & vbCrLf & vbCrLf)
 						strDatiEchi = ""
-						' Both sides go through NTSCInt before comparing, so any difference lost
-						' in that conversion is not reported.
-						If NTSCInt(drowTd("td_scont1")) <> NTSCInt(dttEt.Rows(0).Item("et_scont1")) Then
+						If NTSCDec(drowTd("td_scont1")) <> NTSCDec(dttEt.Rows(0).Item("et_scont1")) Then
 							strDatiEchi = strDatiEchi & oApp.Tr(Me, _
 														  128581679715156250 _
-														  , "- Sconto 1 di testata |" & NTSCInt(drowTd("td_scont1")).ToString(oApp.FormatSconti) & "%|" & vbCrLf)
+														  , "- Sconto 1 di testata |" & NTSCDec(drowTd("td_scont1")).ToString(oApp.FormatSconti) & "%|" & vbCrLf)
 						End If
-						If NTSCInt(drowTd("td_scont2")) <> NTSCInt(dttEt.Rows(0).Item("et_scont2")) Then
+						If NTSCDec(drowTd("td_scont2")) <> NTSCDec(dttEt.Rows(0).Item("et_scont2")) Then
 							strDatiEchi = strDatiEchi & oApp.Tr(Me, _
 														  128581679729687500 _
-														  , "- Sconto 2 di testata |" & NTSCInt(drowTd("td_scont2")).ToString(oApp.FormatSconti) & "%|" & vbCrLf)
+														  , "- Sconto 2 di testata |" & NTSCDec(drowTd("td_scont2")).ToString(oApp.FormatSconti) & "%|" & vbCrLf)
 						End If
 						' If the document has no payment code yet, the order's code is adopted
 						' without asking. An order with payment code 0 never raises a warning.
@@ -415,10 +413,10 @@ Partial Public Class CLEREGSRE
 												128734889472537839 _
 												, "- Codice tipo Bolla/Fattura |" & NTSCInt(drowTd("td_tipobf")) & "|" & vbCrLf)
 						End If
-						If NTSCInt(drowTd("td_scopag")) <> NTSCInt(dttEt.Rows(0).Item("et_scopag")) Then
+						If NTSCDec(drowTd("td_scopag")) <> NTSCDec(dttEt.Rows(0).Item("et_scopag")) Then
 							strDatiEchi = strDatiEchi & oApp.Tr(Me, _
 												128734889538993839 _
-												, "- Sconto pagamento |" & NTSCInt(drowTd("td_scopag")) & "|" & vbCrLf)
+												, "- Sconto pagamento |" & NTSCDec(drowTd("td_scopag")).ToString(oApp.FormatSconti) & "|" & vbCrLf)
 						End If
 						If NTSCInt(drowTd("td_codagen")) <> NTSCInt(dttEt.Rows(0).Item("et_codagen")) Then
 							strDatiEchi = strDatiEchi & oApp.Tr(Me, _

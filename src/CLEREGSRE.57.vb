@@ -276,12 +276,12 @@ Partial Public Class CLEREGSRE
 			End If
 			bInCalcoloPromo = True
 			'Importa le righe
-			ImportaRighe_PreparaDati(strImport, strTracciato, bFiltro, bRicPrz, strRiga, strSeparator, strSepDec, lQtaTaglia, lQtaMatric, lTaglia, lMatric, strChiamante)
+			ImportaRighe_PreparaDati(strImport, strTracciato, bFiltro, bTipoRiga, strRiga, strSeparator, strSepDec, lTaglia, lQtaTaglia, lMatric, lQtaMatric, strChiamante)
 			' The first line was handled before the loop. Each call's return value is ignored, so
 			' one bad line does not stop the import.
 			Do While Not sr.EndOfStream
 				strRiga = sr.ReadLine
-				ImportaRighe_PreparaDati(strImport, strTracciato, bFiltro, bRicPrz, strRiga, strSeparator, strSepDec, lQtaTaglia, lQtaMatric, lTaglia, lMatric, strChiamante)
+				ImportaRighe_PreparaDati(strImport, strTracciato, bFiltro, bTipoRiga, strRiga, strSeparator, strSepDec, lTaglia, lQtaTaglia, lMatric, lQtaMatric, strChiamante)
 			Loop
 
 			sr.Close()

@@ -42,13 +42,13 @@ Partial Public Class CLEREGSRE
 						' Fields after the type are read as size/quantity pairs, e.g. "3;S;2;M;5"
 						' gives one row for S and a cloned row for M.
 						For i As Integer = k To strPart.Length - 1 Step 2
-							If NTSCStr(dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_tctagl")) <> "" Then
+							If NTSCStr(dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_tctaglia")) <> "" Then
 								'Aggiungo una riga
 								dttEc.Rows.Add()
 								dttEc.Rows(dttEc.Rows.Count - 1).ItemArray = dttEc.Rows(dttEc.Rows.Count - 2).ItemArray
 								dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_riga") = NTSCInt(dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_riga")) + 1
 							End If
-							dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_tctagl") = strPart(i).Trim
+							dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_tctaglia") = strPart(i).Trim
 							' Unlike the serial quantity, a bad value here has no fallback and
 							' goes to the outer handler.
 							dttEc.Rows(dttEc.Rows.Count - 1).Item("ec_quant") = NTSCDec(strPart(i + 1).Trim.Replace(strDec, ","))
@@ -192,7 +192,81 @@ Partial Public Class CLEREGSRE
 			GestError(ex, Me,, oApp.InfoError, oApp.ErrorLogFile, True)
 		End Try
 	End Sub
-	Public Overridable Sub ElaboraImportazione_CompletaDatiRiga(ByVal strTracciato() As String, ByVal strPart() As String, ByVal lStart As Integer, ByVal strArt As String, ByVal strDescr As String, ByVal strDec As String, ByVal bRicPrz As Boolean, ByVal bRicScn As Boolean, ByVal bRicPrv As Boolean, ByVal strChiamante As String, ByVal nLenTrac As Integer, ByVal strMatKey As String)
-		Throw New NotImplementedException("ElaboraImportazione_CompletaDatiRiga")
+	''' <summary>
+	''' Adds the imported line as the last row of dttEc: the article (or "D" with strDescr), phase
+	''' and size, then the layout's fields "qta" quantity, "prz" price, "sco" first discount, "mat"
+	''' serial and "tag" size (a fourth "-" part of the entry divides the value, as in
+	''' "qta-Quantita-6-100"). Once the line is complete, bRicPrz, bRicScn and bRicPrv recalculate
+	''' price, discounts and commissions from the commercial conditions; a price or discount read
+	''' from the file is kept unless its recalculation is asked for.
+	''' </summary>
+	Public Overridable Sub ElaboraImportazione_CompletaDatiRiga(ByVal strTracciato() As String, ByVal strPart() As String, ByVal lStart As Integer, ByVal strArt As String, ByVal strDescr As String, ByVal strDec As String, ByVal bRicPrz As Boolean, ByVal bRicScn As Boolean, ByVal bRicPrv As Boolean, ByVal strChiamante As String, ByVal nFase As Integer, ByVal strTaglia As String)
+		Dim dttArt As New DataTable
+		Dim dtrEc As DataRow = Nothing
+		Dim strValore As String
+		Dim strMatric As String = ""
+		Dim dValore As Decimal
+		Dim dQuant As Decimal = 0, dPrezzo As Decimal = 0, dSconto As Decimal = 0
+		Dim bQuant As Boolean = False, bPrezzo As Boolean = False, bSconto As Boolean = False
+		Try
+			For i As Integer = 0 To strTracciato.Length - 1
+				strValore = strPart(i + lStart).Trim
+				dValore = NTSCDec(strValore.Replace(strDec, ","))
+				If strTracciato(i).Split("-"c).Length > 3 AndAlso NTSCDec(strTracciato(i).Split("-"c)(3)) <> 0 Then
+					dValore = dValore / NTSCDec(strTracciato(i).Split("-"c)(3))
+				End If
+				Select Case strTracciato(i).Substring(0, 3)
+					Case "qta"
+						bQuant = True
+						dQuant = dValore
+					Case "prz"
+						bPrezzo = True
+						dPrezzo = dValore
+					Case "sco"
+						bSconto = True
+						dSconto = dValore
+					Case "mat"
+						strMatric = strValore
+					Case "tag"
+						If strValore <> "" Then strTaglia = strValore
+				End Select
+			Next
+
+			dttEc.Rows.Add()
+			dtrEc = dttEc.Rows(dttEc.Rows.Count - 1)
+			dtrEc.Item("codditt") = "."
+			dtrEc.Item("codditt") = strDittaCorrente
+			' As in AggiungiArticolo, the quantity goes in before the article, so the conditions
+			' read for the article already see it.
+			If bQuant Then
+				bInValidazArtico = True
+				dtrEc.Item("ec_quant") = dQuant
+				bInValidazArtico = False
+			End If
+			dtrEc.Item("ec_codart") = strArt
+			If strArt = "D" Then dtrEc.Item("ec_descr") = strDescr
+			If nFase <> 0 Then dtrEc.Item("ec_fase") = nFase
+			If strTaglia.Trim <> "" Then dtrEc.Item("ec_tctaglia") = strTaglia.Trim
+			If strMatric <> "" Then dtrEc.Item("ec_matric") = strMatric
+
+			If strArt <> "D" AndAlso (bRicPrz Or bRicScn Or bRicPrv) Then
+				ValidaCodiceArticolo(strArt, "", dttArt)
+				If dttArt.Rows.Count > 0 Then SettaCondCommerciali(bRicPrz, bRicScn, bRicPrv, dtrEc, NTSCInt(dttArt.Rows(0).Item("ar_clascon")), nClscan, 0, False)
+			End If
+			If bPrezzo And Not bRicPrz Then
+				If NTSCStr(dttEt.Rows(0).Item("et_scorpo")) = "S" Then
+					dtrEc.Item("ec_preziva") = dPrezzo
+				Else
+					dtrEc.Item("ec_prezzo") = dPrezzo
+				End If
+			End If
+			If bSconto And Not bRicScn Then dtrEc.Item("ec_scont1") = dSconto
+			SettaValoriRiga(dtrEc)
+		Catch ex As Exception
+			' A line that fails is taken out again, so a later size or serial record cannot clone it.
+			If Not dtrEc Is Nothing AndAlso dtrEc.RowState <> DataRowState.Detached AndAlso dtrEc.RowState <> DataRowState.Deleted Then dtrEc.Delete()
+			If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me,, oApp.InfoError))
+			ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me,, oApp.InfoError)))
+		End Try
 	End Sub
 End Class

@@ -83,7 +83,7 @@ Partial Public Class CLEREGSRE
 			Else
 				strEva = "mo_quaeva"
 				strDaEva = "xx_quadaeva"
-				strRes = "xx_qtares"
+				strRes = "mo_quant"
 			End If
 			
 			
@@ -116,7 +116,7 @@ Partial Public Class CLEREGSRE
 					
 					If Not NewRow Then
 						'decido di aggiungere a quello preso ...
-						If Not (dLeft + dQuant >= CLN__STD.NTSCDec(drSel.Item(strRes)) AndAlso _
+						If Not (dLeft + dQuant >= CLN__STD.NTSCDec(drSel.Item(strRes)) - CLN__STD.NTSCDec(drSel.Item(strEva)) AndAlso _
 								CLN__STD.NTSCDate(drSel.Item("xx_datord")) <> New DateTime(2099, 12, 31)) Then
 							'questo non è più gestibile
 							drSel.Item(strDaEva) = dLeft + dQuant
@@ -125,14 +125,14 @@ Partial Public Class CLEREGSRE
 							drSel.AcceptChanges()
 							dQuant = 0
 						Else
-							drSel.Item(strDaEva) = CLN__STD.NTSCDec(drSel.Item(strRes))
+							drSel.Item(strDaEva) = CLN__STD.NTSCDec(drSel.Item(strRes)) - CLN__STD.NTSCDec(drSel.Item(strEva))
 							drSel.Item("xx_flevasdaeva") = "S"
 							drSel.AcceptChanges()
 							' The remainder goes through ArrDbl at 3 decimals before the loop
 							' tests it again. Each pass either zeroes dQuant or lowers it by what
 							' the chosen line absorbed.
 							dQuant = _
-								CLN__STD.ArrDbl(dQuant - (CLN__STD.NTSCDec(drSel.Item(strRes)) - dLeft), 3)
+								CLN__STD.ArrDbl(dQuant - (CLN__STD.NTSCDec(drSel.Item(strRes)) - CLN__STD.NTSCDec(drSel.Item(strEva)) - dLeft), 3)
 						End If
 					Else
 						'era vuoto o buono nessuno .... nuovo record!!

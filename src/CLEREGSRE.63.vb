@@ -252,7 +252,7 @@ Partial Public Class CLEREGSRE
 
       ' A zero quantity and a quantity covering the residual both set "S". Only a partial quantity
       ' sets "C".
-      If NTSCInt(e.ProposedValue) = 0 Then
+      If NTSCDec(e.ProposedValue) = 0 Then
         e.Row("xx_flevasdaeva") = "S"
       ElseIf NTSCDec(e.ProposedValue) < NTSCDec(e.Row("xx_qtares")) Then
         e.Row("xx_flevasdaeva") = "C"
