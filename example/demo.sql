@@ -20,6 +20,16 @@ INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefCommeca',
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefSubCommeca', ' ');
 INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0);
 -- ==== Lines and pricing ====
+-- Two articles with a barcode (the coffee also sold by the pack of 6), the public price list
+-- (VAT included) with their prices, and the customer's price list.
+INSERT INTO ARTICO (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES ('DEMO', 'PENNA', 'Penna a sfera blu', 'PZ', 22);
+INSERT INTO ARTICO (codditt, ar_codart, ar_descr, ar_unmis, ar_confez2, ar_qtacon2, ar_codiva) VALUES ('DEMO', 'CAFFE', 'Caffe macinato 250 g', 'PZ', 'CF', 6, 10);
+INSERT INTO BARCODE (codditt, bc_code, bc_codart, bc_unmis) VALUES ('DEMO', '8001234567895', 'PENNA', 'PZ');
+INSERT INTO BARCODE (codditt, bc_code, bc_codart, bc_unmis) VALUES ('DEMO', '8009876543217', 'CAFFE', 'PZ');
+INSERT INTO TABLIST (codditt, tb_codlist, tb_deslist, tb_ivato) VALUES ('DEMO', 1, 'Listino al pubblico', 'S');
+INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 'PENNA', 1, 1.22);
+INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 'CAFFE', 1, 3.30);
+UPDATE ANAGRA SET an_listino = 1 WHERE codditt = 'DEMO' AND an_conto = 1000;
 -- ==== Header, totals and the ticket ====
 -- ==== Documents ====
 -- ==== Cash register and POS terminal ====

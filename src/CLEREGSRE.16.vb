@@ -141,7 +141,7 @@ Partial Public Class CLEREGSRE
       ' word, compared lower-case. Answering "NO" resets the quantity to 0.
       If NTSCStr(e.Row("ec_codart")) = "D" And NTSCStr(e.Row("ec_descr")).ToLower = oApp.Tr(Me, 129410298265558035, "subtotale") Then
         If NTSCDec(e.ProposedValue) <> 0 Then
-          devNess = New NTSEventArgs("", oApp.Tr(Me, 129410298538368789, "Si sta cambiando la quantità su una riga di Subtotale, si è davvero sicuri di voler continuare?"))
+          devNess = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 129410298538368789, "Si sta cambiando la quantità su una riga di Subtotale, si è davvero sicuri di voler continuare?"))
           ThrowRemoteEvent(devNess)
           If devNess.RetValue = "NO" Then
             e.ProposedValue = 0
@@ -279,7 +279,7 @@ Partial Public Class CLEREGSRE
       If strGesUbic = "S" Then
         ' While bModRME is set, the mandatory-location check is skipped.
         If Not bModRME Then
-          If e.ProposedValue.ToString.Trim = "" And e.ProposedValue.ToString = "".PadRight(12, "-"c) Then
+          If e.ProposedValue.ToString.Trim = "" Or e.ProposedValue.ToString = "".PadRight(12, "-"c) Then
             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222096562500, "L'articolo è gestito per ubicazioni e pertanto deve essere indicato un'ubicazione valida.")))
             e.ProposedValue = e.Row("ec_ubicaz")
             Return False

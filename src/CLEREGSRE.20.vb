@@ -336,12 +336,12 @@ Partial Public Class CLEREGSRE
 
 			'*** FINE ***
             RiportaMisuraDaArtico(e.Row, False)
-			' This checks the management flags on the last row of dttEc.
-			If strEAN128Matric <> "" AndAlso NTSCStr(dttEc.Rows(dttEc.Rows.Count - 1)("xxo_gestmatr")) = "S" Then
+			' This checks the management flags of the line being filled.
+			If strEAN128Matric <> "" AndAlso NTSCStr(e.Row("xxo_gestmatr")) = "S" Then
 				e.Row("ec_nmatric") = strEAN128Matric
 			End If
 
-			If strEAN128Lotto <> "" AndAlso NTSCStr(dttEc.Rows(dttEc.Rows.Count - 1)("xxo_geslotti")) = "S" Then
+			If strEAN128Lotto <> "" AndAlso NTSCStr(e.Row("xxo_geslotti")) = "S" Then
 				'*** Leggiamo la tabella lottox per valorizzare il campo di ec_lotto
 				'*** Richiesto nella guida per l'utilizzo del barcode
 				CType(oCldGsre, CLD__BASE).ValCodiceDb(strEAN128Lotto, strDittaCorrente, "ANALOTTIX", "S", "", dtt_tabellone_aggiornato, NTSCStr(e.Row("ec_codart")), "", "")

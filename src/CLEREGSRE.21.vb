@@ -141,7 +141,8 @@ Partial Public Class CLEREGSRE
 
                 'aggiorno i prezzi
                 If bGestionePrezzi Then
-                    SettaCondCommerciali(True, True, False, e.Row, 0, 0, 0, False)
+                    ValidaCodiceArticolo(e.Row.Item("ec_codart").ToString(), "", dttArti)
+                    SettaCondCommerciali(True, True, False, e.Row, CLN__STD.NTSCInt(dttArti.Rows(0).Item("ar_clascon")), nClscan, 0, False)
                 End If
 
                 SettaValoriRiga(e.Row)

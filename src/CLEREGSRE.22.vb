@@ -92,8 +92,8 @@ Partial Public Class CLEREGSRE
                     e.Row("ec_subcommeca") = " "
                 End If
 			End If
-            ' The message fields are separated by "§", in this order: article, job, phase, job.
-            ThrowRemoteEvent(New NTSEventArgs("LEGGIDISP:" & NTSCStr(e.Row("ec_codart")) & "§" & NTSCStr(e.Row("ec_commeca")) & "§" & NTSCStr(e.Row("ec_fase")) & "§" & NTSCStr(e.Row("ec_commeca")), ""))
+            ' The message fields are separated by "§", in this order: article, warehouse, phase, job.
+            ThrowRemoteEvent(New NTSEventArgs("LEGGIDISP:" & NTSCStr(e.Row("ec_codart")) & "§" & NTSCStr(e.Row("ec_magaz")) & "§" & NTSCStr(e.Row("ec_fase")) & "§" & NTSCStr(e.Row("ec_commeca")), ""))
 
 			Return True
 		Catch ex As Exception

@@ -94,10 +94,10 @@ Partial Public Class CLEREGSRE
 	
 	Public Overridable Function AfterColUpdate_CORPO_ec_percvst(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
 		Try
-            ' ec_valstat is ec_valore times ec_percvst, divided by 100 with integer division, so
-            ' any fraction is dropped: valore 199 at 15 gives 2985 \ 100 = 29, not 29.85. Only a
-            ' change of ec_percvst recalculates it here; a change of ec_valore does not.
-            e.Row("ec_valstat") = NTSCInt(NTSCDec(e.Row("ec_valore")) * NTSCDec(e.Row("ec_percvst"))) \ 100
+            ' ec_valstat is ec_valore times ec_percvst / 100, rounded as SettaValoriRiga does: valore
+            ' 199 at 15 gives 29.85. Only a change of ec_percvst recalculates it here; a change of
+            ' ec_valore does not.
+            e.Row("ec_valstat") = ArrDbl(NTSCDec(e.Row("ec_valore")) * NTSCDec(e.Row("ec_percvst")) / 100, oCldGsre.TrovaNdec(0))
 			AfterColUpdate_CORPO_ec_percvst = True
 		Catch ex As Exception
 			If GestErrorCallThrow() Then

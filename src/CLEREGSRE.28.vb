@@ -276,7 +276,7 @@ Partial Public Class CLEREGSRE
                     ' percentage. For example, price 100 and limit 20 give a floor of 80;
                     ' ec_valore 150 for quantity 2 is 75 per unit, which breaches the limit.
                     If ((NTSCDec(dtrRow(strColPrzEff)) * (100 - NTSCDec(dttAppo.Rows(0).Item("val"))) / 100) > _
-                    NTSCDec(dtrRow(strColVal)) / NTSCDec(dtrRow("ec_quant"))) Then
+                    NTSCDec(dtrRow(strColVal)) / NTSCDec(dtrRow("ec_quant")) * NTSCDec(dtrRow("ec_perqta"))) Then
 
                         ' With bReqAuth set, the breach goes to MsgBoxErrRetail and the row is
                         ' refused only when that returns False. Without it the row is refused
@@ -285,7 +285,7 @@ Partial Public Class CLEREGSRE
 
                             ' This is the actual discount percentage for the prompt. In the
                             ' example above it is 100 - 150 * 100 / (2 * 100) = 25.
-                            dblSconto = 100 - NTSCDec(dtrRow(strColVal)) * 100 / (NTSCDec(dtrRow("ec_quant")) * NTSCDec(dtrRow(strColPrzEff)))
+                            dblSconto = 100 - NTSCDec(dtrRow(strColVal)) * NTSCDec(dtrRow("ec_perqta")) * 100 / (NTSCDec(dtrRow("ec_quant")) * NTSCDec(dtrRow(strColPrzEff)))
 
                             If Not MsgBoxErrRetail("RetailScontoMaxPerc", dblSconto.ToString, oApp.Tr(Me, _
                             129466379865683222, "Sull'articolo |" & NTSCStr(dtrRow("ec_codart")) & "| si sta superando lo sconto massimo consentito. (|" & NTSCDec(dttAppo.Rows(0).Item("val")) & "|%)"), ">=") Then
@@ -323,10 +323,10 @@ Partial Public Class CLEREGSRE
 
                         If bReqAuth Then
 
-                            ' This is the per-unit discount without ec_perqta. In the example
+                            ' This is the per-unit discount. In the example
                             ' above it is 100 - 160 / 2 = 20, and it is passed on as the value
                             ' being checked.
-                            dblMaxVal = NTSCDec(dtrRow(strColPrzEff)) - NTSCDec(dtrRow(strColVal)) / NTSCDec(dtrRow("ec_quant"))
+                            dblMaxVal = NTSCDec(dtrRow(strColPrzEff)) - NTSCDec(dtrRow(strColVal)) / NTSCDec(dtrRow("ec_quant")) * NTSCDec(dtrRow("ec_perqta"))
 
                             If Not MsgBoxErrRetail("RetailScontoMaxVal", dblMaxVal.ToString, oApp.Tr(Me, _
                             129466388537433859, "Sull'articolo |" & NTSCStr(dtrRow("ec_codart")) & "| si sta superando lo sconto massimo consentito. (|" & NTSCDec(dttAppo.Rows(0).Item("val")) & "|)"), ">=") Then

@@ -58,7 +58,7 @@ Partial Public Class CLEREGSRE
             End If
 
             If LeggiPers("RetailListPrzMin", dtList) Then
-                If LeggiPers("RetailApplicaListinoPrzMin", dttItemMQ) Then
+                LeggiPers("RetailApplicaListinoPrzMin", dttItemMQ)
                     If dttItemMQ.Rows.Count > 0 Then
                         'val = 0 -> '1: Articolo non presente nel regole di vendita' relative al listino indicato.
                         '   = 1 -> '2: Se sul codice articolo sono indicate regole di vendita allora eseguire le validazioni previste'.
@@ -69,11 +69,9 @@ Partial Public Class CLEREGSRE
                         bTemp = NTSCInt(dttItemMQ.Rows(0)("val")) = 2
                     Else
                         ' With no RetailApplicaListinoPrzMin row, the check runs whenever the
-                        ' minimum list number is not 0. If that setting cannot be read,
-                        ' bStopOnError stays False and no check runs.
+                        ' minimum list number is not 0.
                         bStopOnError = NTSCInt(dtList.Rows(0)("val")) <> 0
                     End If
-                End If
                 If bStopOnError Then
                     oCond = IstanziaNTSCondCommerciali()
                     oCond.bCalcolaPrezzo = True
@@ -139,7 +137,7 @@ Partial Public Class CLEREGSRE
                     End If
                     ' Line amount divided by quantity, rounded to 2 decimals. Example: 45.00 over
                     ' 4 units gives 11.25, which trips the check against a minimum of 12.00.
-                    If dPrezzo > ArrDblEcc(NTSCDec(dtrRow.Item(strFld)) / NTSCDec(dtrRow.Item("ec_quant")), 2) Then
+                    If dPrezzo > ArrDblEcc(NTSCDec(dtrRow.Item(strFld)) / NTSCDec(dtrRow.Item("ec_quant")) * NTSCDec(dtrRow.Item("ec_perqta")), 2) Then
                         If bTemp Then
                             ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 129887406777537326, "Sull'articolo |" & NTSCStr(dtrRow("ec_codart")) & "| si è scesi sotto il valore minimo consentito. (|" & NTSCDec(dPrezzo).ToString(oApp.FormatImporti) & "|)")))
                         ElseIf bReqAuth Then
@@ -166,8 +164,7 @@ Partial Public Class CLEREGSRE
                             End If
                         Else
                             ' Without authorisations enabled, the row is always rejected after the
-                            ' warning. The price may be raised, but the discounts are left
-                            ' unchanged.
+                            ' warning. The price may be raised, with the discounts cleared as above.
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129464682418947370, "Sull'articolo |" & NTSCStr(dtrRow("ec_codart")) & "| si è scesi sotto il valore minimo consentito. (|" & NTSCDec(dPrezzo).ToString(oApp.FormatImporti) & "|)")))
                             If bRicaricaAlMimimo Then
                                 If NTSCStr(dttEt.Rows(0)("et_scorpo")) = "N" Then
@@ -175,6 +172,13 @@ Partial Public Class CLEREGSRE
                                 Else
                                     dtrRow("ec_preziva") = dPrezzo
                                 End If
+                                dtrRow("ec_scont1") = 0
+                                dtrRow("ec_scont2") = 0
+                                dtrRow("ec_scont3") = 0
+                                dtrRow("ec_scont4") = 0
+                                dtrRow("ec_scont5") = 0
+                                dtrRow("ec_scont6") = 0
+                                dtrRow("ec_scontv") = 0
                             End If
                             Return False
                         End If

@@ -27,7 +27,7 @@ Partial Public Class CLEREGSRE
                     CalcolaPromozioni()
                     Return True
                 End If
-                If nRow > dttEc.Rows.Count Then
+                If nRow >= dttEc.Rows.Count Then
                     Return False
                 End If
                 dtrTmp = dttEc.Rows(nRow)

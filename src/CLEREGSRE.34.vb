@@ -110,7 +110,7 @@ Partial Public Class CLEREGSRE
             Else
                 ' The result is not rounded. It divides by ec_quant even when the value was based
                 ' on ec_colli.
-                dtrEC!xxo_prznet = NTSCDec(dtrEC!ec_valore) / NTSCDec(dtrEC!ec_quant) / NTSCDec(dtrEC!ec_perqta)
+                dtrEC!xxo_prznet = NTSCDec(dtrEC!ec_valore) / NTSCDec(dtrEC!ec_quant) * NTSCDec(dtrEC!ec_perqta)
             End If
 
             dtrEC!ec_valstat = ArrDbl(NTSCDec(dtrEC!ec_valore) * NTSCDec(dtrEC!ec_percvst) / 100, oCldGsre.TrovaNdec(0))

@@ -110,7 +110,7 @@ Partial Public Class CLEREGSRE
 
                 'Ver. 3.1.2.3B inizio
                 .Input.nCodage1 = NTSCInt(dttEt.Rows(0).Item("et_codagen"))
-                .Input.nCodage2 = NTSCInt(dttEt.Rows(0).Item("et_codagen"))
+                .Input.nCodage2 = NTSCInt(dttEt.Rows(0).Item("et_codagen2"))
                 .Input.dSconto1 = NTSCDec(dtrEc("ec_scont1"))
                 .Input.dSconto2 = NTSCDec(dtrEc("ec_scont2"))
                 .Input.dSconto3 = NTSCDec(dtrEc("ec_scont3"))

@@ -99,9 +99,8 @@ Partial Public Class CLEREGSRE
           If nQtaResiduo > nQtaLotto Then nQtaResiduo = nQtaLotto
         End If
 
-        ' MAX is computed on the one-row template, so each new line gets the previous new line's
-        ' ec_riga + 1, counting up from the original line's number.
-        dttEc.Rows(0)("ec_riga") = NTSCInt(dttEc.Compute("MAX(ec_riga) + 1", ""))
+        ' MAX is computed on the lines' table, so each new line gets the next free ec_riga.
+        dttEc.Rows(0)("ec_riga") = NTSCInt(dtrEc.Table.Compute("MAX(ec_riga) + 1", ""))
         dtrEc.Table.ImportRow(dttEc.Rows(0))
         Dim dtrEcNew As DataRow = dtrEc.Table.Rows(dtrEc.Table.Rows.Count - 1)
         If nI < dttDatiLotti.Rows.Count Then dtrEcNew("ec_lotto") = NTSCInt(dttDatiLotti.Rows(nI)("alo_lotto"))

@@ -47,6 +47,22 @@ Public Class Banco
         Return oPos
     End Function
 
+    ''' <summary>
+    ''' Enters a line as the host screen does: a new row of dttEc, the article code, then the
+    ''' quantity when one is given (0: the one proposed), and on confirm CorpoTestPreSalva and
+    ''' RecordSalva. Returns the row (detached when the code was refused or merged into a line).
+    ''' </summary>
+    Public Function Riga(ByVal strCodart As String, Optional ByVal dQuant As Decimal = 0) As DataRow
+        Dim dtr As DataRow = oPos.dttEc.NewRow
+        oPos.dttEc.Rows.Add(dtr)
+        dtr("ec_codart") = strCodart
+        If dtr.RowState = DataRowState.Detached Then Return dtr
+        If dQuant <> 0 Then dtr("ec_quant") = dQuant
+        Dim nRow As Integer = oPos.dttEc.Rows.IndexOf(dtr)
+        If oPos.CorpoTestPreSalva(oPos.dttEc, nRow) Then oPos.RecordSalva(nRow, False, Nothing)
+        Return dtr
+    End Function
+
     Private Sub Evento(ByVal sender As Object, ByRef e As NTSEventArgs)
         Messaggi.Add(e)
         If e.TipoEvento.StartsWith("MSG_YESNO") Then e.RetValue = Risposta

@@ -318,7 +318,7 @@ CREATE TABLE TESTCOM (
   codditt VARCHAR(12) DEFAULT '',
   tc_tipork VARCHAR(255) DEFAULT '',
   tc_serie VARCHAR(255) DEFAULT '',
-  tc_scorpo VARCHAR(255) DEFAULT '',
+  tc_scorpo VARCHAR(255) DEFAULT 'N',
   tc_codrepc VARCHAR(255) DEFAULT '',
   tc_opnome VARCHAR(255) DEFAULT '',
   tc_opcreaz VARCHAR(255) DEFAULT '',
@@ -457,6 +457,7 @@ CREATE TABLE TESTCOM (
   tc_impsca_7 DECIMAL(18,6) DEFAULT 0,
   tc_impsca_8 DECIMAL(18,6) DEFAULT 0,
   tc_datcom DATETIME,
+  tc_datdoc DATETIME,
   tc_dtcomiva DATETIME,
   tc_dtiniz DATETIME,
   tc_datcons DATETIME,
@@ -500,9 +501,9 @@ CREATE TABLE MOVCOM (
   mc_flstat VARCHAR(255) DEFAULT '',
   mc_matric VARCHAR(255) DEFAULT '',
   mc_nmatric VARCHAR(255) DEFAULT '',
-  mc_stasino VARCHAR(255) DEFAULT '',
+  mc_stasino VARCHAR(255) DEFAULT 'S',
   mc_tctaglia VARCHAR(255) DEFAULT '',
-  mc_tiporiga VARCHAR(255) DEFAULT '',
+  mc_tiporiga VARCHAR(255) DEFAULT 'N',
   mc_ubicaz VARCHAR(255) DEFAULT '',
   mc_ump VARCHAR(255) DEFAULT '',
   mc_umprz VARCHAR(255) DEFAULT '',
@@ -557,7 +558,7 @@ CREATE TABLE MOVCOM (
   mc_misura2 DECIMAL(18,6) DEFAULT 0,
   mc_misura3 DECIMAL(18,6) DEFAULT 0,
   mc_percvst DECIMAL(18,6) DEFAULT 0,
-  mc_perqta DECIMAL(18,6) DEFAULT 0,
+  mc_perqta DECIMAL(18,6) DEFAULT 1,
   mc_prelist DECIMAL(18,6) DEFAULT 0,
   mc_preziva DECIMAL(18,6) DEFAULT 0,
   mc_prezzo DECIMAL(18,6) DEFAULT 0,
@@ -780,9 +781,9 @@ CREATE TABLE MOVMAG (
   mm_flstat VARCHAR(255) DEFAULT '',
   mm_matric VARCHAR(255) DEFAULT '',
   mm_nmatric VARCHAR(255) DEFAULT '',
-  mm_stasino VARCHAR(255) DEFAULT '',
+  mm_stasino VARCHAR(255) DEFAULT 'S',
   mm_tctaglia VARCHAR(255) DEFAULT '',
-  mm_tiporiga VARCHAR(255) DEFAULT '',
+  mm_tiporiga VARCHAR(255) DEFAULT 'N',
   mm_ubicaz VARCHAR(255) DEFAULT '',
   mm_ump VARCHAR(255) DEFAULT '',
   mm_umprz VARCHAR(255) DEFAULT '',
@@ -837,7 +838,7 @@ CREATE TABLE MOVMAG (
   mm_misura2 DECIMAL(18,6) DEFAULT 0,
   mm_misura3 DECIMAL(18,6) DEFAULT 0,
   mm_percvst DECIMAL(18,6) DEFAULT 0,
-  mm_perqta DECIMAL(18,6) DEFAULT 0,
+  mm_perqta DECIMAL(18,6) DEFAULT 1,
   mm_prelist DECIMAL(18,6) DEFAULT 0,
   mm_preziva DECIMAL(18,6) DEFAULT 0,
   mm_prezzo DECIMAL(18,6) DEFAULT 0,
@@ -1060,9 +1061,9 @@ CREATE TABLE MOVORD (
   mo_flstat VARCHAR(255) DEFAULT '',
   mo_matric VARCHAR(255) DEFAULT '',
   mo_nmatric VARCHAR(255) DEFAULT '',
-  mo_stasino VARCHAR(255) DEFAULT '',
+  mo_stasino VARCHAR(255) DEFAULT 'S',
   mo_tctaglia VARCHAR(255) DEFAULT '',
-  mo_tiporiga VARCHAR(255) DEFAULT '',
+  mo_tiporiga VARCHAR(255) DEFAULT 'N',
   mo_ubicaz VARCHAR(255) DEFAULT '',
   mo_ump VARCHAR(255) DEFAULT '',
   mo_umprz VARCHAR(255) DEFAULT '',
@@ -1117,7 +1118,7 @@ CREATE TABLE MOVORD (
   mo_misura2 DECIMAL(18,6) DEFAULT 0,
   mo_misura3 DECIMAL(18,6) DEFAULT 0,
   mo_percvst DECIMAL(18,6) DEFAULT 0,
-  mo_perqta DECIMAL(18,6) DEFAULT 0,
+  mo_perqta DECIMAL(18,6) DEFAULT 1,
   mo_prelist DECIMAL(18,6) DEFAULT 0,
   mo_preziva DECIMAL(18,6) DEFAULT 0,
   mo_prezzo DECIMAL(18,6) DEFAULT 0,
@@ -1155,6 +1156,246 @@ CREATE TABLE MOVORD (
 );
 
 -- ==== Lines and pricing ====
+
+-- Articles: units (primary ar_unmis, ar_unmis2 with ar_conver of them per primary unit, pack
+-- ar_confez2 of ar_qtacon2 primary units, ar_um4 by the measures ar_misura1..3), the unit
+-- proposed on a line (ar_umdapr) and the one prices are kept in (ar_umpdapr), VAT, classes and
+-- management flags.
+CREATE TABLE ARTICO (
+  codditt VARCHAR(12) DEFAULT '',
+  ar_codart VARCHAR(50) DEFAULT '',
+  ar_descr VARCHAR(60) DEFAULT '',
+  ar_desint VARCHAR(60) DEFAULT '',
+  ar_note VARCHAR(255) DEFAULT '',
+  ar_tipo VARCHAR(1) DEFAULT ' ',
+  ar_unmis VARCHAR(3) DEFAULT '',
+  ar_unmis2 VARCHAR(3) DEFAULT '',
+  ar_conver DECIMAL(18,6) DEFAULT 0,
+  ar_confez2 VARCHAR(3) DEFAULT '',
+  ar_qtacon2 DECIMAL(18,6) DEFAULT 0,
+  ar_um4 VARCHAR(3) DEFAULT '',
+  ar_misura1 DECIMAL(18,6) DEFAULT 0,
+  ar_misura2 DECIMAL(18,6) DEFAULT 0,
+  ar_misura3 DECIMAL(18,6) DEFAULT 0,
+  ar_umdapr VARCHAR(1) DEFAULT 'P',
+  ar_umpdapr VARCHAR(1) DEFAULT 'P',
+  ar_perqta DECIMAL(18,6) DEFAULT 1,
+  ar_codiva INT DEFAULT 0,
+  ar_tipokit VARCHAR(1) DEFAULT ' ',
+  ar_flgift VARCHAR(1) DEFAULT 'N',
+  ar_sostit VARCHAR(50) DEFAULT '',
+  ar_blocco VARCHAR(1) DEFAULT 'N',
+  ar_tipoopz VARCHAR(1) DEFAULT ' ',
+  ar_codtagl INT DEFAULT 0,
+  ar_gesfasi VARCHAR(1) DEFAULT 'N',
+  ar_ultfase INT DEFAULT 0,
+  ar_gesubic VARCHAR(1) DEFAULT 'N',
+  ar_ubicaz VARCHAR(20) DEFAULT '',
+  ar_geslotti VARCHAR(1) DEFAULT 'N',
+  ar_tipscarlotx VARCHAR(1) DEFAULT 'F',
+  ar_gestmatr VARCHAR(1) DEFAULT 'N',
+  ar_gescomm VARCHAR(1) DEFAULT 'N',
+  ar_famprod VARCHAR(6) DEFAULT ' ',
+  ar_numecr INT DEFAULT 0,
+  ar_reparto INT DEFAULT 0,
+  ar_stainv VARCHAR(1) DEFAULT 'N',
+  ar_pesoca VARCHAR(1) DEFAULT '0',
+  ar_codnomc VARCHAR(12) DEFAULT ' ',
+  ar_prorig VARCHAR(3) DEFAULT '',
+  ar_percvst DECIMAL(18,6) DEFAULT 0,
+  ar_pesonet DECIMAL(18,6) DEFAULT 0,
+  ar_clascon INT DEFAULT 0,
+  ar_claprov INT DEFAULT 0,
+  ar_gruppo INT DEFAULT 0,
+  ar_sotgru INT DEFAULT 0,
+  ar_controp INT DEFAULT 0
+);
+
+-- Barcodes of the articles. Weight and value labels have Q or V in place of the digits read
+-- (e.g. 2001234QQQQQC): the digits before them identify the article.
+CREATE TABLE BARCODE (
+  codditt VARCHAR(12) DEFAULT '',
+  bc_code VARCHAR(50) DEFAULT '',
+  bc_codart VARCHAR(50) DEFAULT '',
+  bc_unmis VARCHAR(3) DEFAULT '',
+  bc_quant DECIMAL(18,6) DEFAULT 1,
+  bc_tagl VARCHAR(10) DEFAULT ' ',
+  bc_fase INT DEFAULT 0
+);
+
+-- Codes customers and suppliers give the articles (caf_conto 0: any account).
+CREATE TABLE CODARFO (
+  codditt VARCHAR(12) DEFAULT '',
+  caf_conto INT DEFAULT 0,
+  caf_codarfo VARCHAR(50) DEFAULT '',
+  caf_codart VARCHAR(50) DEFAULT ''
+);
+
+-- Handling units (UdC), by their barcode.
+CREATE TABLE UDC (
+  codditt VARCHAR(12) DEFAULT '',
+  mp_barcode VARCHAR(50) DEFAULT '',
+  mp_codart VARCHAR(50) DEFAULT '',
+  mp_unmis VARCHAR(3) DEFAULT '',
+  mp_colli DECIMAL(18,6) DEFAULT 0,
+  mp_quant DECIMAL(18,6) DEFAULT 0,
+  mp_fase INT DEFAULT 0,
+  mp_lotto INT DEFAULT 0,
+  mp_matric VARCHAR(50) DEFAULT '',
+  mp_commeca INT DEFAULT 0,
+  mp_tctaglia VARCHAR(10) DEFAULT ' ',
+  mp_tcindtagl INT DEFAULT 0
+);
+
+-- Descriptions of the articles in other languages.
+CREATE TABLE ARTLING (
+  codditt VARCHAR(12) DEFAULT '',
+  al_codart VARCHAR(50) DEFAULT '',
+  al_codling INT DEFAULT 0,
+  al_descr VARCHAR(60) DEFAULT '',
+  al_desint VARCHAR(60) DEFAULT '',
+  al_note VARCHAR(255) DEFAULT ''
+);
+
+-- Components of the kit articles.
+CREATE TABLE ARTKIT (
+  codditt VARCHAR(12) DEFAULT '',
+  ak_codart VARCHAR(50) DEFAULT '',
+  ak_riga INT DEFAULT 0,
+  ak_codfigli VARCHAR(50) DEFAULT '',
+  ak_desfigli VARCHAR(60) DEFAULT '',
+  ak_unmis VARCHAR(3) DEFAULT '',
+  ak_ump VARCHAR(3) DEFAULT '',
+  ak_quant DECIMAL(18,6) DEFAULT 1
+);
+
+-- Phases of the articles, and articles by warehouse (location).
+CREATE TABLE ARTFASI (codditt VARCHAR(12) DEFAULT '', af_codart VARCHAR(50) DEFAULT '', af_fase INT DEFAULT 0, af_descr VARCHAR(60) DEFAULT '');
+CREATE TABLE ARTMAGA (codditt VARCHAR(12) DEFAULT '', am_codart VARCHAR(50) DEFAULT '', am_magaz INT DEFAULT 0, am_fase INT DEFAULT 0, am_ubicaz VARCHAR(20) DEFAULT '');
+
+-- Lots of the articles (numeric alo_lotto, text alo_lottox), and their stock by warehouse.
+CREATE TABLE ANALOTTI (
+  codditt VARCHAR(12) DEFAULT '',
+  alo_codart VARCHAR(50) DEFAULT '',
+  alo_lotto INT DEFAULT 0,
+  alo_lottox VARCHAR(50) DEFAULT '',
+  alo_descr VARCHAR(60) DEFAULT '',
+  alo_stato VARCHAR(3) DEFAULT '',
+  alo_dtprod DATETIME,
+  alo_dtscad DATETIME
+);
+CREATE VIEW ANALOTTIX AS SELECT * FROM ANALOTTI;
+CREATE TABLE LOTTIPRO (codditt VARCHAR(12) DEFAULT '', lp_codart VARCHAR(50) DEFAULT '', lp_magaz INT DEFAULT 0, lp_fase INT DEFAULT 0, lp_lotto INT DEFAULT 0, lp_esist DECIMAL(18,6) DEFAULT 0);
+
+-- Price lists (tb_ivato 'S': prices include VAT) and their prices. A price applies to the
+-- list lc_listino, or to the customer lc_conto alone (a special price), for a unit (lc_unmis
+-- blank: the primary one), a quantity band and a validity, lc_codtpro is a promotion's price.
+CREATE TABLE TABLIST (codditt VARCHAR(12) DEFAULT '', tb_codlist INT DEFAULT 0, tb_deslist VARCHAR(60) DEFAULT '', tb_ivato VARCHAR(1) DEFAULT 'N');
+CREATE TABLE LISTINI (
+  lc_progr INTEGER PRIMARY KEY,
+  codditt VARCHAR(12) DEFAULT '',
+  lc_codart VARCHAR(50) DEFAULT '',
+  lc_listino INT DEFAULT 0,
+  lc_conto INT DEFAULT 0,
+  lc_unmis VARCHAR(3) DEFAULT '',
+  lc_fase INT DEFAULT 0,
+  lc_codtpro INT DEFAULT 0,
+  lc_daquant DECIMAL(18,6) DEFAULT 0,
+  lc_aquant DECIMAL(18,6) DEFAULT 999999999,
+  lc_datagg DATETIME DEFAULT '1900-01-01 00:00:00',
+  lc_datscad DATETIME DEFAULT '2099-12-31 00:00:00',
+  lc_prezzo DECIMAL(18,6) DEFAULT 0,
+  lc_netto VARCHAR(1) DEFAULT 'N'
+);
+
+-- Discounts: for a customer and/or an article, or their discount classes (blank or 0: any).
+CREATE TABLE SCONTI (
+  so_progr INTEGER PRIMARY KEY,
+  codditt VARCHAR(12) DEFAULT '',
+  so_conto INT DEFAULT 0,
+  so_codart VARCHAR(50) DEFAULT ' ',
+  so_clscan INT DEFAULT 0,
+  so_clscar INT DEFAULT 0,
+  so_codtpro INT DEFAULT 0,
+  so_daquant DECIMAL(18,6) DEFAULT 0,
+  so_aquant DECIMAL(18,6) DEFAULT 999999999,
+  so_datagg DATETIME DEFAULT '1900-01-01 00:00:00',
+  so_datscad DATETIME DEFAULT '2099-12-31 00:00:00',
+  so_sconto1 DECIMAL(18,6) DEFAULT 0,
+  so_sconto2 DECIMAL(18,6) DEFAULT 0,
+  so_sconto3 DECIMAL(18,6) DEFAULT 0,
+  so_sconto4 DECIMAL(18,6) DEFAULT 0,
+  so_sconto5 DECIMAL(18,6) DEFAULT 0,
+  so_sconto6 DECIMAL(18,6) DEFAULT 0
+);
+
+-- Commissions of the agents: a percentage or a value per unit, for an article, a customer or
+-- their commission classes (blank or 0: any).
+CREATE TABLE PROVVIG (
+  codditt VARCHAR(12) DEFAULT '',
+  pv_codage INT DEFAULT 0,
+  pv_codart VARCHAR(50) DEFAULT ' ',
+  pv_conto INT DEFAULT 0,
+  pv_clprar INT DEFAULT 0,
+  pv_clpran INT DEFAULT 0,
+  pv_datagg DATETIME DEFAULT '1900-01-01 00:00:00',
+  pv_datscad DATETIME DEFAULT '2099-12-31 00:00:00',
+  pv_provv DECIMAL(18,6) DEFAULT 0,
+  pv_vprovv DECIMAL(18,6) DEFAULT 0
+);
+
+-- Warehouse causali (tb_esist -1: the line unloads the warehouse, tb_causec: the causale of the
+-- second warehouse, tb_testci other than ' ': a cost centre is required), counterparts, cost
+-- centres, families, divisions, nomenclatures (ta_um2: supplementary unit), promotion types,
+-- job orders and sub-orders.
+CREATE TABLE TABCAUM (codditt VARCHAR(12) DEFAULT '', tb_codcaum INT DEFAULT 0, tb_descaum VARCHAR(60) DEFAULT '', tb_esist INT DEFAULT 0, tb_causec INT DEFAULT 0, tb_testci VARCHAR(1) DEFAULT ' ');
+CREATE TABLE TABCOVE (codditt VARCHAR(12) DEFAULT '', tb_codcove INT DEFAULT 0, tb_descove VARCHAR(60) DEFAULT '', tb_concova INT DEFAULT 0);
+CREATE TABLE TABCENA (codditt VARCHAR(12) DEFAULT '', tb_codcena INT DEFAULT 0, tb_descena VARCHAR(60) DEFAULT '');
+CREATE TABLE TABCFAM (codditt VARCHAR(12) DEFAULT '', tb_codcfam VARCHAR(6) DEFAULT '', tb_descfam VARCHAR(60) DEFAULT '');
+CREATE TABLE TABDIVI (codditt VARCHAR(12) DEFAULT '', tb_coddivi INT DEFAULT 0, tb_desdivi VARCHAR(60) DEFAULT '');
+CREATE TABLE TARIC (codditt VARCHAR(12) DEFAULT '', ta_codnomc VARCHAR(12) DEFAULT '', ta_descr VARCHAR(60) DEFAULT '', ta_um2 VARCHAR(3) DEFAULT '');
+CREATE TABLE TABTPRO (codditt VARCHAR(12) DEFAULT '', tb_codtpro INT DEFAULT 0, tb_destpro VARCHAR(60) DEFAULT '');
+CREATE TABLE COMMESS (codditt VARCHAR(12) DEFAULT '', co_comme INT DEFAULT 0, co_descr1 VARCHAR(60) DEFAULT '');
+CREATE TABLE SUBCOMM (codditt VARCHAR(12) DEFAULT '', sco_commeca INT DEFAULT 0, sco_subcommeca VARCHAR(12) DEFAULT '', sco_descr VARCHAR(60) DEFAULT '');
+
+-- Size tables: the sizes tb_dest01..24 of a size table.
+CREATE TABLE TABTAGL (
+  codditt VARCHAR(12) DEFAULT '', tb_codtagl INT DEFAULT 0, tb_destagl VARCHAR(60) DEFAULT '',
+  tb_dest01 VARCHAR(10) DEFAULT '', tb_dest02 VARCHAR(10) DEFAULT '', tb_dest03 VARCHAR(10) DEFAULT '', tb_dest04 VARCHAR(10) DEFAULT '',
+  tb_dest05 VARCHAR(10) DEFAULT '', tb_dest06 VARCHAR(10) DEFAULT '', tb_dest07 VARCHAR(10) DEFAULT '', tb_dest08 VARCHAR(10) DEFAULT '',
+  tb_dest09 VARCHAR(10) DEFAULT '', tb_dest10 VARCHAR(10) DEFAULT '', tb_dest11 VARCHAR(10) DEFAULT '', tb_dest12 VARCHAR(10) DEFAULT '',
+  tb_dest13 VARCHAR(10) DEFAULT '', tb_dest14 VARCHAR(10) DEFAULT '', tb_dest15 VARCHAR(10) DEFAULT '', tb_dest16 VARCHAR(10) DEFAULT '',
+  tb_dest17 VARCHAR(10) DEFAULT '', tb_dest18 VARCHAR(10) DEFAULT '', tb_dest19 VARCHAR(10) DEFAULT '', tb_dest20 VARCHAR(10) DEFAULT '',
+  tb_dest21 VARCHAR(10) DEFAULT '', tb_dest22 VARCHAR(10) DEFAULT '', tb_dest23 VARCHAR(10) DEFAULT '', tb_dest24 VARCHAR(10) DEFAULT ''
+);
+
+-- Promotions (tb_tipopr 'P': percentage tb_perc on the lines, 'O': the gifts of PROMOMAG for
+-- every tb_qtamin units bought), valid in a period, for a store and a customer (0: any).
+CREATE TABLE TABREPR (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codrepr INT DEFAULT 0,
+  tb_desrepr VARCHAR(60) DEFAULT '',
+  tb_tipopr VARCHAR(1) DEFAULT 'P',
+  tb_perc DECIMAL(18,6) DEFAULT 0,
+  tb_qtamin DECIMAL(18,6) DEFAULT 1,
+  tb_fltutti VARCHAR(1) DEFAULT 'N',
+  tb_codart VARCHAR(50) DEFAULT ' ',
+  tb_codlsar INT DEFAULT 0,
+  tb_gruppo INT DEFAULT 0,
+  tb_sotgru INT DEFAULT 0,
+  tb_codcfam VARCHAR(6),
+  tb_flnosconti VARCHAR(1) DEFAULT 'N',
+  tb_flscontsup VARCHAR(1) DEFAULT 'N',
+  tb_codstab INT DEFAULT 0,
+  tb_conto INT DEFAULT 0,
+  tb_dtinizio DATETIME DEFAULT '1900-01-01 00:00:00',
+  tb_dtfine DATETIME DEFAULT '2099-12-31 00:00:00'
+);
+CREATE TABLE PROMOMAG (codditt VARCHAR(12) DEFAULT '', pm_codrepr INT DEFAULT 0, pm_codart VARCHAR(50) DEFAULT '', pm_quant DECIMAL(18,6) DEFAULT 1);
+
+-- Who may authorise a line beyond a retail limit (MsgBoxErrRetail): the operator, the password
+-- and the limit ra_valore for the personalisation ra_pers.
+CREATE TABLE RETAILAUT (codditt VARCHAR(12) DEFAULT '', ra_opnome VARCHAR(60) DEFAULT '', ra_passwd VARCHAR(60) DEFAULT '', ra_pers VARCHAR(60) DEFAULT '', ra_valore VARCHAR(60) DEFAULT '');
 
 -- ==== Header, totals and the ticket ====
 

@@ -109,12 +109,58 @@ Public Class CLERECORE
         Return strNome
     End Function
 
+    ''' <summary>
+    ''' Reports a line beyond the retail limit strPers and lets an authorised operator allow it.
+    ''' When operators may authorise strPers (RETAILAUT), the host is asked (INPUTPWD) for
+    ''' operator and password joined by strSeparatoreUserPwd, or the password alone when no
+    ''' separator is set; True when one whose own limit allows strValore answers (strOperatore
+    ''' "=": the limit is the value, ">=": the limit is at least the value). A blank answer, or
+    ''' three wrong ones, refuse.
+    ''' </summary>
     Public Overridable Function MsgBoxErrRetail(ByVal strPers As String, ByVal strValore As String, ByVal strMsg As String, ByVal strOperatore As String) As Boolean
-        Throw New NotImplementedException("MsgBoxErrRetail")
+        Dim dttAut As DataTable = Nothing
+        Try
+            If Not oCldCore.GetAutorizzazioniRetail(strDittaCorrente, strPers, dttAut) Then
+                ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+                Return False
+            End If
+            For nTentativo As Integer = 1 To 3
+                Dim evPwd As New NTSEventArgs("INPUTPWD", strMsg & vbCrLf & oApp.Tr(Me, 0, "Per proseguire serve l'autorizzazione: indicare utente e password"))
+                ThrowRemoteEvent(evPwd)
+                Dim strRisposta As String = CLN__STD.NTSCStr(evPwd.RetValue)
+                If strRisposta.Trim = "" Then Return False
+                Dim strUtente As String = ""
+                If strSeparatoreUserPwd <> "" AndAlso strRisposta.Contains(strSeparatoreUserPwd) Then
+                    strUtente = strRisposta.Substring(0, strRisposta.IndexOf(strSeparatoreUserPwd))
+                    strRisposta = strRisposta.Substring(strUtente.Length + strSeparatoreUserPwd.Length)
+                End If
+                For Each dtrAut As DataRow In dttAut.Rows
+                    If CLN__STD.NTSCStr(dtrAut("ra_passwd")) = strRisposta AndAlso (strUtente = "" OrElse String.Equals(CLN__STD.NTSCStr(dtrAut("ra_opnome")), strUtente, StringComparison.OrdinalIgnoreCase)) Then
+                        Dim dLimite As Decimal = CLN__STD.NTSCDec(dtrAut("ra_valore"))
+                        Dim dValore As Decimal = CLN__STD.NTSCDec(strValore)
+                        If (strOperatore = "=" AndAlso dLimite = dValore) OrElse (strOperatore = ">=" AndAlso dLimite >= dValore) Then Return True
+                    End If
+                Next
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Autorizzazione negata")))
+            Next
+            Return False
+        Catch ex As Exception
+            If CLN__STD.GestErrorCallThrow() Then Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
+    Private nBis As Integer = -1
+
+    ''' <summary>
+    ''' True when the host is the newer ("bis") point-of-sale screen (setting BSREGSRE/OPZIONI/
+    ''' InterfacciaBis, read once): it shows the grid colours and hands the raw scan over in
+    ''' oApp.IS_BarcodeRead.
+    ''' </summary>
     Public Overridable Function IsBis() As Boolean
-        Throw New NotImplementedException("IsBis")
+        If nBis = -1 Then nBis = If(Val(ocldBase.GetSettingBus("BSREGSRE", "OPZIONI", ".", "InterfacciaBis", "0", ".", "0")) <> 0, 1, 0)
+        Return nBis = 1
     End Function
 
     Public Overridable Function DatiUltimaApertura(ByRef dtt As DataTable) As Boolean
