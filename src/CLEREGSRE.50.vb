@@ -136,10 +136,11 @@ Partial Public Class CLEREGSRE
                 strCodSerieAcconto = oDtRigaAcconti.Item("tm_serie").ToString
                 lNumDocAcconto = NTSCInt(oDtRigaAcconti.Item("tm_numdoc"))
                 dtDataDocAcc = NTSCDate(oDtRigaAcconti.Item("tm_datdoc"))
-                LeggiOpzioneRifAcc(strCodSerieAcconto, lNumDocAcconto, dtDataDocAcc, nTabling, strDescr, strCrif)
-                ' The description is rebuilt from scratch below. strCrif is also reassigned at
-                ' both branches, so values left by LeggiOpzioneRifAcc are not kept.
                 strDescr = ""
+                strCrif = ""
+                LeggiOpzioneRifAcc(strCodSerieAcconto, lNumDocAcconto, dtDataDocAcc, nTabling, strDescr, strCrif)
+                ' Without a reference text for the customer's language the description is built here.
+                If strDescr = "" Then
                 Select Case (NTSCStr(oDtRigaAcconti.Item("tm_tipork")))
                     Case "A"
                         strDescr = oApp.Tr(Me, 129749763684500686, "Fattura")
@@ -161,6 +162,7 @@ Partial Public Class CLEREGSRE
                     strCrif = NTSCStr(dtDataDocAcc)
                 Else
                     strCrif = ""
+                End If
                 End If
                 ' When prices include VAT and tm_totacceva is 0, the whole tm_totdoc is taken as
                 ' gross and its net is derived by Scorporo. Otherwise the net residual comes from

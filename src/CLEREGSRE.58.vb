@@ -215,15 +215,16 @@ Partial Public Class CLEREGSRE
 				If strTracciato(i).Split("-"c).Length > 3 AndAlso NTSCDec(strTracciato(i).Split("-"c)(3)) <> 0 Then
 					dValore = dValore / NTSCDec(strTracciato(i).Split("-"c)(3))
 				End If
+				' A blank field leaves the value the article gives.
 				Select Case strTracciato(i).Substring(0, 3)
 					Case "qta"
-						bQuant = True
+						bQuant = strValore <> ""
 						dQuant = dValore
 					Case "prz"
-						bPrezzo = True
+						bPrezzo = strValore <> ""
 						dPrezzo = dValore
 					Case "sco"
-						bSconto = True
+						bSconto = strValore <> ""
 						dSconto = dValore
 					Case "mat"
 						strMatric = strValore
@@ -236,18 +237,15 @@ Partial Public Class CLEREGSRE
 			dtrEc = dttEc.Rows(dttEc.Rows.Count - 1)
 			dtrEc.Item("codditt") = "."
 			dtrEc.Item("codditt") = strDittaCorrente
-			' As in AggiungiArticolo, the quantity goes in before the article, so the conditions
-			' read for the article already see it.
-			If bQuant Then
-				bInValidazArtico = True
-				dtrEc.Item("ec_quant") = dQuant
-				bInValidazArtico = False
-			End If
 			dtrEc.Item("ec_codart") = strArt
 			If strArt = "D" Then dtrEc.Item("ec_descr") = strDescr
 			If nFase <> 0 Then dtrEc.Item("ec_fase") = nFase
 			If strTaglia.Trim <> "" Then dtrEc.Item("ec_tctaglia") = strTaglia.Trim
-			If strMatric <> "" Then dtrEc.Item("ec_matric") = strMatric
+			' Written even when empty (the article leaves " "), so that a serial record that follows
+			' fills this line before it clones it.
+			dtrEc.Item("ec_matric") = strMatric
+			' The quantity goes in after the article, which proposes its own.
+			If bQuant Then dtrEc.Item("ec_quant") = dQuant
 
 			If strArt <> "D" AndAlso (bRicPrz Or bRicScn Or bRicPrv) Then
 				ValidaCodiceArticolo(strArt, "", dttArt)

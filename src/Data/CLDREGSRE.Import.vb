@@ -173,9 +173,9 @@ Partial Public Class CLDREGSRE
         Return True
     End Function
 
-    ''' <summary>The articles of a selected article list (lsa_* columns), in their order.</summary>
+    ''' <summary>The articles of a selected article list (lsa_* columns), in their order; items with no article are left out.</summary>
     Public Overridable Function ArticoliInListaSelezionata(ByVal strDitta As String, ByVal lLista As Integer, ByRef dtt As DataTable) As Boolean
-        dtt = OpenRecordset("SELECT * FROM LISTSAR WHERE codditt = @p0 AND lsa_codlsar = @p1 ORDER BY lsa_riga", strDitta, lLista)
+        dtt = OpenRecordset("SELECT * FROM LISTSAR WHERE codditt = @p0 AND lsa_codlsar = @p1 AND TRIM(lsa_codart) <> '' ORDER BY lsa_riga", strDitta, lLista)
         Return True
     End Function
 
