@@ -31,6 +31,32 @@ Module Program
                               ": cliente " & .Item("et_conto").ToString & ", pagamento " & .Item("et_codpaga2").ToString & _
                               ", magazzino " & .Item("et_magaz").ToString)
         End With
+
+        ' The header: the customer and the payment, then the totals.
+        With oPos.dttEt.Rows(0)
+            .Item("et_conto") = 2001
+            .Item("et_codpaga") = 2
+            oPos.CalcolaTotali()
+            Console.WriteLine("Cliente " & .Item("et_conto").ToString & " " & oPos.dttClie.Rows(0)("an_descr1").ToString & _
+                              ", pagamento " & .Item("et_codpaga").ToString & " " & .Item("xx_codpaga").ToString & ", agente " & .Item("xx_codagen").ToString)
+            Console.WriteLine("Merce " & .Item("et_totmerce").ToString & ", imponibile " & .Item("xx_totimpon").ToString & ", IVA " & _
+                              .Item("xx_totiva").ToString & ", totale " & .Item("et_totdoc").ToString & ", da pagare " & .Item("xx_dapagare").ToString)
+            For i As Integer = 1 To 8
+                If CInt(.Item("et_codiva_" & i)) <> 0 Then Console.WriteLine("  IVA " & .Item("et_codiva_" & i).ToString & ": imponibile " & _
+                                                                          .Item("et_imponib_" & i).ToString & ", imposta " & .Item("et_imposta_" & i).ToString)
+            Next
+        End With
+
+        ' The ticket saved, then reopened by its number.
+        Dim lNumcom As Integer = CInt(oPos.dttEt.Rows(0)("et_numcom"))
+        If Not oPos.SalvaComanda("S") OrElse Not oPos.NuovaComanda("DEMO", ds) Then Return
+        oPos.ApriDocu(" ", 0, " ", lNumcom, ds)
+        Console.WriteLine("Comanda n. " & oPos.dttEt.Rows(0)("et_numcom").ToString & " riaperta: cliente " & oPos.dttEt.Rows(0)("et_conto").ToString & _
+                          ", totale " & oPos.dttEt.Rows(0)("et_totdoc").ToString & ", " & oPos.dttEc.Rows.Count & " righe")
+        For Each dtrEc As DataRow In oPos.dttEc.Rows
+            Console.WriteLine("  " & dtrEc("ec_codart").ToString & " " & dtrEc("ec_descr").ToString & ": " & dtrEc("ec_quant").ToString & " x " & _
+                              dtrEc("ec_prezzo").ToString & " = " & dtrEc("ec_valore").ToString)
+        Next
     End Sub
 
     ''' <summary>Shows what the entity says; answers its questions "YES".</summary>

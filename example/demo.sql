@@ -9,8 +9,8 @@ INSERT INTO TABPEVE (codditt, tb_codpeve, tb_vtipobf, tb_vmagazz, tb_vscorpo) VA
 INSERT INTO TABPEAC (codditt, tb_codpeac) VALUES ('DEMO', 1);
 INSERT INTO TABCIVA (codditt, tb_codciva, tb_desciva, tb_aliq) VALUES ('DEMO', 22, 'IVA 22%', 22);
 INSERT INTO TABCIVA (codditt, tb_codciva, tb_desciva, tb_aliq) VALUES ('DEMO', 10, 'IVA 10%', 10);
-INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 1, 'Contanti', 'C', 'C');
-INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 2, 'Carta di credito', 'C', 'V');
+INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 1, 'Contanti', 1, 'C');
+INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 2, 'Carta di credito', 1, 'V');
 INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1) VALUES ('DEMO', 1000, 'C', 'Cliente generico');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailClieGenerico', '0');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipoRk', 'C');
@@ -21,5 +21,18 @@ INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefSubCommec
 INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0);
 -- ==== Lines and pricing ====
 -- ==== Header, totals and the ticket ====
+-- A bill type for the counter (prices with VAT), the defaults for company customers, a
+-- customer with agent, carrier, delivery terms and a payment in two instalments.
+INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf, tb_tscorpo) VALUES ('DEMO', 1, 'Vendita al banco', 'S');
+UPDATE PERSONAL SET val = '1' WHERE pe_nome = 'RetailDefTipobf';
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipoRkAzi', 'C');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga2Azi', '0');
+INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPagaAziende', '0');
+INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr, tb_numrate, tb_ggprima, tb_ggrate) VALUES ('DEMO', 3, 'Ricevuta bancaria 30-60 gg', 3, 'R', 2, 30, 30);
+INSERT INTO TABCAGE (codditt, tb_codcage, tb_descage) VALUES ('DEMO', 5, 'Mario Bianchi');
+INSERT INTO TABVETT (codditt, tb_codvett, tb_desvett) VALUES ('DEMO', 1, 'Corriere espresso');
+INSERT INTO TABPORT (codditt, tb_codport, tb_desport) VALUES ('DEMO', 'F', 'Franco');
+INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1, an_citta, an_codpag, an_agente, an_vett, an_porto) VALUES ('DEMO', 2001, 'C', 'Rossi SpA', 'Milano', 3, 5, 1, 'F');
 -- ==== Documents ====
 -- ==== Cash register and POS terminal ====

@@ -246,6 +246,7 @@ Partial Public Class CLEREGSRE
                 e.Row("xx_pagato2valu") = NTSCStr(DttAppoggio.Rows(0)("tb_nomvalu")).Trim
             Else
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129588442061093750, "Codice valuta '|" & e.ProposedValue.ToString & "|' inesistente")))
+                e.ProposedValue = e.Row(e.Column.ColumnName)
             End If
             BeforeColUpdate_TESTA_et_pagato2valu = True
         Catch Err As Exception

@@ -301,7 +301,7 @@ Partial Public Class CLEREGSRE
     End Function
   Public Overridable Function AfterColUpdate_TESTA_et_codpaga(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
     Try
-      If dttPaga1 IsNot Nothing AndAlso dttPaga1.Rows.Count > 0 Then
+      If NTSCInt(e.ProposedValue) <> 0 AndAlso dttPaga1 IsNot Nothing AndAlso dttPaga1.Rows.Count > 0 Then
 
         ' Non recuperare lo sconto pagamento se non richiesto, viene ridato nel momento
         ' in cui si svuota il documento

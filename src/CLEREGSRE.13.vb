@@ -45,13 +45,13 @@ Partial Public Class CLEREGSRE
     Public Overridable Function AfterColUpdate_TESTA_et_scopag(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
         Dim row As DataRow
         Try
+            CalcolaMoltiplicatoreScontiTestata()
             For Each row In dttEc.Rows
                 SettaValoriRiga(row)
             Next
             CalcolaTotali()
             ' bReqAuth is True during each check. The first failing row sets et_scopag back to 0
-            ' and returns False, leaving bReqAuth True. The header discount multiplier is
-            ' refreshed only when every row passes. With no rows, nothing is checked and the
+            ' and returns False, leaving bReqAuth True. With no rows, nothing is checked and the
             ' result is True.
             For Each row In dttEc.Rows
                 bReqAuth = True
@@ -62,7 +62,6 @@ Partial Public Class CLEREGSRE
                     bReqAuth = False
                 End If
             Next
-            CalcolaMoltiplicatoreScontiTestata()
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
@@ -154,7 +153,7 @@ Partial Public Class CLEREGSRE
         Try
             ' A nonzero payment clears collection fees, except on type B documents when
             ' bNonConsiderareSpeincSuDDTEmessi is set. In every other case the fees are reloaded
-            ' from the payment code's TABPAGA row, and only if that row exists.
+            ' from the payment code's TABPAGA row, when that row exists and et_flspinc is "S".
             If NTSCDec(e.ProposedValue) <> 0 AndAlso _
                 (Not bNonConsiderareSpeincSuDDTEmessi OrElse NTSCStr(e.Row.Item("et_tipork")) <> "B") Then
                 e.Row.Item("et_speinc") = 0
@@ -163,7 +162,7 @@ Partial Public Class CLEREGSRE
                 codicePag = NTSCInt(e.Row.Item("et_codpaga"))
                 Call oCldGsre.ValCodiceDb(codicePag.ToString, strDittaCorrente, _
                                           "TABPAGA", "N", "", dttTabpaga)
-                If dttTabpaga.Rows.Count > 0 Then
+                If dttTabpaga.Rows.Count > 0 AndAlso NTSCStr(e.Row.Item("et_flspinc")) = "S" Then
                     e.Row.Item("et_speinc") = NTSCDec(dttTabpaga.Rows(0)("tb_speinca"))
                 End If
             End If

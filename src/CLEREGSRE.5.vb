@@ -262,9 +262,10 @@ Partial Public Class CLEREGSRE
             ' The function returns False here, because no return value was set on this path.
             Exit Function
         Finally
-            ' This is reset even when loading fails, so the change events on net and gross prices
-            ' are no longer treated as part of the load.
+            ' These are reset even when loading fails, so the change events on net and gross
+            ' prices, and later edits, are no longer treated as part of the load.
             bCaricamentoDocumento = False
+            bInApertura = False
         End Try
     End Function
 

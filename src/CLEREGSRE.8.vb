@@ -160,8 +160,8 @@ Partial Public Class CLEREGSRE
             Exit Function
          End If
          If Not oCldCore.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABTPBF", "N", strTipoFattAcc, dtrRows) Then
-            e.ProposedValue = e.Row.Item(e.Column.ColumnName)
             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129405077331751250, "Tipo bolla/fattura |" & NTSCInt(e.ProposedValue).ToString & "| non corretto")))
+            e.ProposedValue = e.Row.Item(e.Column.ColumnName)
             BeforeColUpdate_TESTA_et_tipobf = False
             Exit Function
          Else
@@ -283,7 +283,7 @@ Partial Public Class CLEREGSRE
             End If
             bPaga1Riba = False
             If Not MessaggiTesserePrepagate(dtrRows, True) Then
-               e.ProposedValue = e.Row.Item("et_codpaga2")
+               e.ProposedValue = e.Row.Item("et_codpaga")
                BeforeColUpdate_TESTA_et_codpaga = False
                Exit Function
             End If

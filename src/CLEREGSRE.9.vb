@@ -31,10 +31,11 @@ Partial Public Class CLEREGSRE
                     Return False
                 End If
                 ' A blank tb_tipincecr reverts the value without a message and validates the old
-                ' code again. The checks below then run on the reloaded table.
+                ' code again, so that its description comes back.
                 If dttAppPaga2.Rows.Count > 0 AndAlso NTSCStr(dttAppPaga2.Rows(0)("tb_tipincecr")) = " " Then
                     e.ProposedValue = e.Row("et_codpaga2")
                     Me.ValCodice(e, "PAGA", "xx_codpaga2", oApp.Tr(Me, 129570006759687500, "Codice pagamento |" & NTSCInt(e.ProposedValue).ToString & "| non corretto"), "N", dttAppPaga2)
+                    Return False
                 End If
                 ' The change is refused when it equals the first term while et_pagato2valu is
                 ' zero, or when MessaggiTesserePrepagate returns False.
@@ -46,8 +47,8 @@ Partial Public Class CLEREGSRE
                 End If
 
                 dttPaga2 = dttAppPaga2
-                ' et_pagato is recomputed from its current amount against the newly accepted term.
-                e.Row("et_pagato") = SuperamentoPagamentoTesseraPrepagata(NTSCDec(e.Row("et_pagato")), dttPaga2)
+                ' et_pagato2 is recomputed from its current amount against the newly accepted term.
+                e.Row("et_pagato2") = SuperamentoPagamentoTesseraPrepagata(NTSCDec(e.Row("et_pagato2")), dttPaga2)
             End If
 
             Return True

@@ -104,17 +104,22 @@ CREATE TABLE TABPEAC (
   tb_ascorpo VARCHAR(1) DEFAULT 'N'
 );
 
--- Payments.
+-- Payments, with their instalment terms: tb_numrate instalments of type tb_tippaga, the first
+-- tb_ggprima days after the reference date (after the end of its month when tb_decpaga is 2),
+-- then one every tb_ggrate days, and tb_ivaprima 'S' puts all the VAT on the first instalment.
 CREATE TABLE TABPAGA (
   codditt VARCHAR(12) DEFAULT '',
   tb_codpaga INT DEFAULT 0,
   tb_despaga VARCHAR(60) DEFAULT '',
-  tb_tippaga VARCHAR(1) DEFAULT '',
+  tb_tippaga INT DEFAULT 1,
   tb_tipincecr VARCHAR(1) DEFAULT '',
   tb_numrate INT DEFAULT 1,
   tb_decpaga INT DEFAULT 0,
   tb_speinca DECIMAL(18,6) DEFAULT 0,
-  tb_scopaga DECIMAL(18,6) DEFAULT 0
+  tb_scopaga DECIMAL(18,6) DEFAULT 0,
+  tb_ggprima INT DEFAULT 0,
+  tb_ggrate INT DEFAULT 30,
+  tb_ivaprima VARCHAR(1) DEFAULT 'N'
 );
 
 -- Bill/invoice types of the documents.
@@ -136,7 +141,8 @@ CREATE TABLE TABTPBF (
   tb_tcaumag INT DEFAULT 0,
   tb_tprofor VARCHAR(1) DEFAULT 'N',
   tb_tscorpo VARCHAR(1) DEFAULT 'N',
-  tb_przbol VARCHAR(1) DEFAULT 'N'
+  tb_przbol VARCHAR(1) DEFAULT 'N',
+  tb_splitpay VARCHAR(1) DEFAULT 'N'
 );
 
 -- VAT codes.
@@ -255,7 +261,8 @@ CREATE TABLE ANAGRA (
   an_vett INT DEFAULT 0,
   an_vett2 INT DEFAULT 0,
   an_contfatt INT DEFAULT 0,
-  an_listino INT DEFAULT 0
+  an_listino INT DEFAULT 0,
+  an_fido DECIMAL(18,6) DEFAULT 0
 );
 
 -- Delivery destinations of the customers.
@@ -1157,6 +1164,57 @@ CREATE TABLE MOVORD (
 -- ==== Lines and pricing ====
 
 -- ==== Header, totals and the ticket ====
+
+-- Agents, carriers, our banks, seasons, packaging aspect, transaction natures, statistical
+-- regimes (numeric codes), delivery terms and transport modes (text codes).
+CREATE TABLE TABCAGE (codditt VARCHAR(12) DEFAULT '', tb_codcage INT DEFAULT 0, tb_descage VARCHAR(60) DEFAULT '');
+CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '');
+CREATE TABLE TABBANC (codditt VARCHAR(12) DEFAULT '', tb_codbanc INT DEFAULT 0, tb_desbanc VARCHAR(60) DEFAULT '');
+CREATE TABLE TABSTAG (codditt VARCHAR(12) DEFAULT '', tb_codstag INT DEFAULT 0, tb_desstag VARCHAR(60) DEFAULT '');
+CREATE TABLE TABASPE (codditt VARCHAR(12) DEFAULT '', tb_codaspe INT DEFAULT 0, tb_desaspe VARCHAR(60) DEFAULT '');
+CREATE TABLE TABNTRA (codditt VARCHAR(12) DEFAULT '', tb_codntra INT DEFAULT 0, tb_desntra VARCHAR(60) DEFAULT '');
+CREATE TABLE TABRSTA (codditt VARCHAR(12) DEFAULT '', tb_codrsta INT DEFAULT 0, tb_desrsta VARCHAR(60) DEFAULT '');
+CREATE TABLE TABPORT (codditt VARCHAR(12) DEFAULT '', tb_codport VARCHAR(3) DEFAULT '', tb_desport VARCHAR(60) DEFAULT '');
+CREATE TABLE TABMPOR (codditt VARCHAR(12) DEFAULT '', tb_codmpor VARCHAR(3) DEFAULT '', tb_desmpor VARCHAR(60) DEFAULT '');
+
+-- Bank codes: ABI (bank) and CAB (branch of a bank).
+CREATE TABLE ABI (codditt VARCHAR(12) DEFAULT '', ab_abi INT DEFAULT 0, ab_descr VARCHAR(60) DEFAULT '');
+CREATE TABLE CAB (codditt VARCHAR(12) DEFAULT '', cb_abi INT DEFAULT 0, cb_cab INT DEFAULT 0, cb_descr VARCHAR(60) DEFAULT '');
+
+-- Currencies, with the decimals of their amounts and unit prices.
+CREATE TABLE TABVALU (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codvalu INT DEFAULT 0,
+  tb_nomvalu VARCHAR(30) DEFAULT '',
+  tb_decimp INT DEFAULT 2,
+  tb_decpru INT DEFAULT 5
+);
+
+-- Financial years: year tb_codesco runs from tb_dtinies to tb_dtfines.
+CREATE TABLE TABESCO (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codesco INT DEFAULT 0,
+  tb_dtinies DATETIME,
+  tb_dtfines DATETIME
+);
+
+-- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc.
+CREATE TABLE MOVCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  mc_codrepc VARCHAR(60) DEFAULT '',
+  mc_causale VARCHAR(1) DEFAULT '',
+  mc_datmov DATETIME,
+  mc_oramovi DECIMAL(18,6) DEFAULT 0
+);
+
+-- Till closings: when (hh.mm) and by whom closing cc_progchiu was made.
+CREATE TABLE CHIUCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  cc_progchiu INT DEFAULT 0,
+  cc_dachiu DATETIME,
+  cc_orachiu DECIMAL(18,6) DEFAULT 0,
+  cc_opnome VARCHAR(60) DEFAULT ''
+);
 
 -- ==== Documents ====
 

@@ -117,8 +117,15 @@ Public Class CLERECORE
         Throw New NotImplementedException("IsBis")
     End Function
 
+    ''' <summary>
+    ''' The last opening of this workstation's till (a MOVCASSA movement with causale "A"): one
+    ''' row with mc_datmov and mc_oramovi, both empty when the till was never opened.
+    ''' </summary>
     Public Overridable Function DatiUltimaApertura(ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("DatiUltimaApertura")
+        dtt = ocldBase.OpenRecordset("SELECT mc_datmov, mc_oramovi FROM MOVCASSA WHERE codditt = @p0 AND mc_codrepc = @p1 AND mc_causale = 'A'" & _
+                                     " ORDER BY mc_datmov DESC, mc_oramovi DESC LIMIT 1", strDittaCorrente, CLN__STD.GetPcName(False))
+        If dtt.Rows.Count = 0 Then dtt.Rows.Add()
+        Return True
     End Function
 
     ''' <summary>
