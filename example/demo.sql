@@ -20,10 +20,20 @@ INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefCommeca',
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefSubCommeca', ' ');
 INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', 'RE', ' ', 0, 0);
 -- ==== Lines and pricing ====
+-- Two articles with a barcode (the coffee also sold by the pack of 6), the public price list
+-- (VAT included) with their prices, and the customer's price list.
+INSERT INTO ARTICO (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES ('DEMO', 'PENNA', 'Penna a sfera blu', 'PZ', 22);
+INSERT INTO ARTICO (codditt, ar_codart, ar_descr, ar_unmis, ar_confez2, ar_qtacon2, ar_codiva) VALUES ('DEMO', 'CAFFE', 'Caffe macinato 250 g', 'PZ', 'CF', 6, 10);
+INSERT INTO BARCODE (codditt, bc_code, bc_codart, bc_unmis) VALUES ('DEMO', '8001234567895', 'PENNA', 'PZ');
+INSERT INTO BARCODE (codditt, bc_code, bc_codart, bc_unmis) VALUES ('DEMO', '8009876543217', 'CAFFE', 'PZ');
+INSERT INTO TABLIST (codditt, tb_codlist, tb_deslist, tb_ivato) VALUES ('DEMO', 1, 'Listino al pubblico', 'S');
+INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 'PENNA', 1, 1.22);
+INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 'CAFFE', 1, 3.30);
+UPDATE ANAGRA SET an_listino = 1 WHERE codditt = 'DEMO' AND an_conto = 1000;
 -- ==== Header, totals and the ticket ====
--- A bill type for the counter (prices with VAT), the defaults for company customers, a
--- customer with agent, carrier, delivery terms and a payment in two instalments.
-INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf, tb_tscorpo) VALUES ('DEMO', 1, 'Vendita al banco', 'S');
+-- A bill type for the counter, the defaults for company customers, a customer with its price
+-- list, agent, carrier, delivery terms and a payment in two instalments.
+INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf) VALUES ('DEMO', 1, 'Vendita al banco');
 UPDATE PERSONAL SET val = '1' WHERE pe_nome = 'RetailDefTipobf';
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga', '0');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipoRkAzi', 'C');
@@ -33,6 +43,6 @@ INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr, 
 INSERT INTO TABCAGE (codditt, tb_codcage, tb_descage) VALUES ('DEMO', 5, 'Mario Bianchi');
 INSERT INTO TABVETT (codditt, tb_codvett, tb_desvett) VALUES ('DEMO', 1, 'Corriere espresso');
 INSERT INTO TABPORT (codditt, tb_codport, tb_desport) VALUES ('DEMO', 'F', 'Franco');
-INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1, an_citta, an_codpag, an_agente, an_vett, an_porto) VALUES ('DEMO', 2001, 'C', 'Rossi SpA', 'Milano', 3, 5, 1, 'F');
+INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1, an_citta, an_codpag, an_agente, an_vett, an_porto, an_listino) VALUES ('DEMO', 2001, 'C', 'Rossi SpA', 'Milano', 3, 5, 1, 'F', 1);
 -- ==== Documents ====
 -- ==== Cash register and POS terminal ====
