@@ -47,11 +47,11 @@ Module Program
             oPos.CalcolaTotali()
             Console.WriteLine("Cliente " & .Item("et_conto").ToString & " " & oPos.dttClie.Rows(0)("an_descr1").ToString & _
                               ", pagamento " & .Item("et_codpaga").ToString & " " & .Item("xx_codpaga").ToString & ", agente " & .Item("xx_codagen").ToString)
-            Console.WriteLine("Merce " & .Item("et_totmerce").ToString & ", imponibile " & .Item("xx_totimpon").ToString & ", IVA " & _
-                              .Item("xx_totiva").ToString & ", totale " & .Item("et_totdoc").ToString & ", da pagare " & .Item("xx_dapagare").ToString)
+            Console.WriteLine("Merce " & Imp(.Item("et_totmerce")) & ", imponibile " & Imp(.Item("xx_totimpon")) & ", IVA " & Imp(.Item("xx_totiva")) & _
+                              ", totale " & Imp(.Item("et_totdoc")) & ", pagato " & Imp(.Item("et_pagato")))
             For i As Integer = 1 To 8
                 If CInt(.Item("et_codiva_" & i)) <> 0 Then Console.WriteLine("  IVA " & .Item("et_codiva_" & i).ToString & ": imponibile " & _
-                                                                          .Item("et_imponib_" & i).ToString & ", imposta " & .Item("et_imposta_" & i).ToString)
+                                                                          Imp(.Item("et_imponib_" & i)) & ", imposta " & Imp(.Item("et_imposta_" & i)))
             Next
         End With
 
@@ -60,12 +60,16 @@ Module Program
         If Not oPos.SalvaComanda("S") OrElse Not oPos.NuovaComanda("DEMO", ds) Then Return
         oPos.ApriDocu(" ", 0, " ", lNumcom, ds)
         Console.WriteLine("Comanda n. " & oPos.dttEt.Rows(0)("et_numcom").ToString & " riaperta: cliente " & oPos.dttEt.Rows(0)("et_conto").ToString & _
-                          ", totale " & oPos.dttEt.Rows(0)("et_totdoc").ToString & ", " & oPos.dttEc.Rows.Count & " righe")
-        For Each dtrEc As DataRow In oPos.dttEc.Rows
-            Console.WriteLine("  " & dtrEc("ec_codart").ToString & " " & dtrEc("ec_descr").ToString & ": " & dtrEc("ec_quant").ToString & " x " & _
-                              dtrEc("ec_prezzo").ToString & " = " & dtrEc("ec_valore").ToString)
+                          ", totale " & Imp(oPos.dttEt.Rows(0)("et_totdoc")))
+        For Each dtr As DataRow In oPos.dttEc.Rows
+            Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
+                              ", prezzo " & Imp(dtr("ec_prezzo")) & ", IVA " & dtr("ec_codiva").ToString & ", valore " & Imp(dtr("ec_valore")))
         Next
     End Sub
+
+    Function Imp(ByVal oValore As Object) As String
+        Return CDec(oValore).ToString("0.00")
+    End Function
 
     ''' <summary>A new line: the code (article or barcode), the quantity when given, then the checks and the save on confirm.</summary>
     Sub Riga(ByVal oPos As CLEREGSRE, ByVal strCodice As String, ByVal dQuant As Decimal)

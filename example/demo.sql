@@ -31,10 +31,12 @@ INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 
 INSERT INTO LISTINI (codditt, lc_codart, lc_listino, lc_prezzo) VALUES ('DEMO', 'CAFFE', 1, 3.30);
 UPDATE ANAGRA SET an_listino = 1 WHERE codditt = 'DEMO' AND an_conto = 1000;
 -- ==== Header, totals and the ticket ====
--- A bill type for the counter, the defaults for company customers, a customer with its price
--- list, agent, carrier, delivery terms and a payment in two instalments.
+-- A bill type for the counter, the descriptive article of the subtotal lines, the defaults for
+-- company customers, a customer with agent, carrier, delivery terms and a payment in two
+-- instalments.
 INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf) VALUES ('DEMO', 1, 'Vendita al banco');
 UPDATE PERSONAL SET val = '1' WHERE pe_nome = 'RetailDefTipobf';
+INSERT INTO ARTICO (codditt, ar_codart, ar_descr) VALUES ('DEMO', 'D', 'Riga descrittiva');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga', '0');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefTipoRkAzi', 'C');
 INSERT INTO PERSONAL (codditt, pe_nome, val) VALUES ('DEMO', 'RetailDefPaga2Azi', '0');

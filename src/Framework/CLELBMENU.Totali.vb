@@ -143,7 +143,7 @@ Partial Public Class CLELBMENU
                     Dim dAliq As Decimal = AliquotaIva(strDitta, nCodiva)
                     Dim dBase As Decimal = dValore
                     If bScorpo Then
-                        If NTSCDec(dtrEc("xxo_valoreiva")) <> 0 Then
+                        If dttEc.Columns.Contains("xxo_valoreiva") AndAlso NTSCDec(dtrEc("xxo_valoreiva")) <> 0 Then
                             dBase = NTSCDec(dtrEc("xxo_valoreiva"))
                         Else
                             dBase = dValore + ArrDbl(dValore * dAliq / 100, nDec)
