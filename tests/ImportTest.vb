@@ -2,7 +2,7 @@
 Public Class ImportTest
 
     ''' <summary>
-    ''' The customer 2000, the bill type and causale the orders need, the article "D", and two
+    ''' The customer 2000, the bill type and causale the orders need, and two
     ''' customer orders: n. 1 (5 Jan, payment 1, header discount 2) with 6 pens still open of 10,
     ''' n. 2 (10 Jan, payment 2, header discount 2.5) with 5 pens and 2 coffees.
     ''' </summary>
@@ -11,7 +11,6 @@ Public Class ImportTest
         "INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf) VALUES ('DEMO', 1, 'Vendita');" & _
         "INSERT INTO TABCAUM (codditt, tb_codcaum, tb_descaum) VALUES ('DEMO', 1, 'Vendita');" & _
         "UPDATE TABPEVE SET tb_vcaumag = 1; UPDATE PERSONAL SET val = '1' WHERE pe_nome = 'RetailDefTipobf';" & _
-        "INSERT INTO ARTICO (codditt, ar_codart, ar_descr, ar_codiva) VALUES ('DEMO', 'D', 'Descrittivo', 22);" & _
         "INSERT INTO TESTORD (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_datord, td_codpaga, td_magaz, td_subcommeca, td_scont1)" & _
         " VALUES ('DEMO', 'R', 2024, ' ', 1, 2000, '2024-01-05 00:00:00', 1, 1, ' ', 2);" & _
         "INSERT INTO TESTORD (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_datord, td_codpaga, td_magaz, td_subcommeca, td_scont1)" & _
@@ -37,6 +36,30 @@ Public Class ImportTest
     Private Shared Function Valori(ByVal dtt As DataTable, ByVal strColonna As String) As String
         Return String.Join("|", dtt.Rows.Cast(Of DataRow).Select(Function(r) CLN__STD.NTSCStr(r(strColonna)).Trim))
     End Function
+
+    <Fact>
+    Public Sub ComandaStampataPerBarcodeEScelta()
+        Dim b As New Banco
+        Dim oPos As CLEREGSRE = b.Comanda()
+        b.Riga("PENNA", 2)
+        b.Riga("CAFFE")
+        Assert.True(oPos.SalvaComanda("S"))
+        Assert.True(oPos.NuovaComanda("DEMO", b.ds))
+        Assert.Equal(DataRowState.Detached, b.Riga("GPVC000001").RowState)
+        Assert.Equal("PENNA|CAFFE", Valori(oPos.dttEc, "ec_codart"))
+        Assert.Equal("1|1", Valori(oPos.dttEc, "xxo_comanda"))
+        Assert.Equal(DataRowState.Detached, b.Riga("GPVC1").RowState)
+        Assert.Contains(b.Messaggi, Function(m) m.Message = "La comanda è già stata importata.")
+        Assert.Equal(2, oPos.dttEc.Rows.Count)
+
+        Assert.True(oPos.NuovaComanda("DEMO", b.ds))
+        Dim dtt As New DataTable
+        Assert.True(oPos.CercaComande(dtt))
+        dtt.Columns.Add("xxt_sel")
+        dtt.Rows(0)("xxt_sel") = "S"
+        Assert.True(oPos.ImportaOrdini("C", dtt))
+        Assert.Equal("PENNA|CAFFE", Valori(oPos.dttEc, "ec_codart"))
+    End Sub
 
     <Fact>
     Public Sub RigheDaFileConTaglieMatricoleECodiceIgnoto()
