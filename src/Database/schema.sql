@@ -167,6 +167,15 @@ CREATE TABLE TESTMAGC (
   tm_numsco INT DEFAULT 0,
   tm_datsco DATETIME,
   tm_orasco DECIMAL(18,6) DEFAULT 0,
+  tm_codrepc VARCHAR(60) DEFAULT '',
+  tm_codstab INT DEFAULT 0,
+  tm_datpromo DATETIME,
+  tm_orpromo DECIMAL(18,6) DEFAULT 0,
+  tm_codtes INT DEFAULT 0,
+  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2valu INT DEFAULT 0,
+  tm_retail VARCHAR(1) DEFAULT 'N',
   tm_ccontr_1 INT DEFAULT 0,
   tm_ccontr_2 INT DEFAULT 0,
   tm_ccontr_3 INT DEFAULT 0,
@@ -255,7 +264,8 @@ CREATE TABLE ANAGRA (
   an_vett INT DEFAULT 0,
   an_vett2 INT DEFAULT 0,
   an_contfatt INT DEFAULT 0,
-  an_listino INT DEFAULT 0
+  an_listino INT DEFAULT 0,
+  an_ultagg DATETIME
 );
 
 -- Delivery destinations of the customers.
@@ -599,7 +609,6 @@ CREATE TABLE TESTMAG (
   tm_tipork VARCHAR(255) DEFAULT '',
   tm_serie VARCHAR(255) DEFAULT '',
   tm_scorpo VARCHAR(255) DEFAULT '',
-  tm_codrepc VARCHAR(255) DEFAULT '',
   tm_opnome VARCHAR(255) DEFAULT '',
   tm_opcreaz VARCHAR(255) DEFAULT '',
   tm_note VARCHAR(255) DEFAULT '',
@@ -621,7 +630,6 @@ CREATE TABLE TESTMAG (
   tm_porto VARCHAR(255) DEFAULT '',
   tm_intra VARCHAR(255) DEFAULT '',
   tm_proforma VARCHAR(255) DEFAULT '',
-  tm_retail VARCHAR(255) DEFAULT '',
   tm_soloasa VARCHAR(255) DEFAULT '',
   tm_subcommeca VARCHAR(255) DEFAULT '',
   tm_vistato VARCHAR(255) DEFAULT '',
@@ -661,8 +669,6 @@ CREATE TABLE TESTMAG (
   tm_codntra INT DEFAULT 0,
   tm_codrsta INT DEFAULT 0,
   tm_codstag INT DEFAULT 0,
-  tm_codstab INT DEFAULT 0,
-  tm_codtes INT DEFAULT 0,
   tm_commeca INT DEFAULT 0,
   tm_controp INT DEFAULT 0,
   tm_tipobf INT DEFAULT 0,
@@ -676,7 +682,6 @@ CREATE TABLE TESTMAG (
   tm_annpar INT DEFAULT 0,
   tm_numpar INT DEFAULT 0,
   tm_ccambiati INT DEFAULT 0,
-  tm_pagato2valu INT DEFAULT 0,
   tm_codiva_1 INT DEFAULT 0,
   tm_codiva_2 INT DEFAULT 0,
   tm_codiva_3 INT DEFAULT 0,
@@ -690,8 +695,6 @@ CREATE TABLE TESTMAG (
   tm_impprov DECIMAL(18,6) DEFAULT 0,
   tm_pagato DECIMAL(18,6) DEFAULT 0,
   tm_pagato2 DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
   tm_peso DECIMAL(18,6) DEFAULT 0,
   tm_pesonetto DECIMAL(18,6) DEFAULT 0,
   tm_resto DECIMAL(18,6) DEFAULT 0,
@@ -710,7 +713,6 @@ CREATE TABLE TESTMAG (
   tm_totprov DECIMAL(18,6) DEFAULT 0,
   tm_totprov2 DECIMAL(18,6) DEFAULT 0,
   tm_oriniz DECIMAL(18,6) DEFAULT 0,
-  tm_orpromo DECIMAL(18,6) DEFAULT 0,
   tm_orcreaz DECIMAL(18,6) DEFAULT 0,
   tm_imponib_1 DECIMAL(18,6) DEFAULT 0,
   tm_imponib_2 DECIMAL(18,6) DEFAULT 0,
@@ -739,9 +741,7 @@ CREATE TABLE TESTMAG (
   tm_datdoc DATETIME,
   tm_dtcomiva DATETIME,
   tm_dtiniz DATETIME,
-  tm_datcons DATETIME,
   tm_datpar DATETIME,
-  tm_datpromo DATETIME,
   tm_datcreaz DATETIME,
   tm_datapag DATETIME,
   tm_datapag2 DATETIME,
@@ -886,25 +886,17 @@ CREATE TABLE TESTORD (
   td_riferim VARCHAR(255) DEFAULT '',
   td_acuradi VARCHAR(255) DEFAULT '',
   td_alfpar VARCHAR(255) DEFAULT '',
-  td_andescr1 VARCHAR(255) DEFAULT '',
-  td_andescr2 VARCHAR(255) DEFAULT '',
-  td_anindir VARCHAR(255) DEFAULT '',
-  td_ancap VARCHAR(255) DEFAULT '',
-  td_ancitta VARCHAR(255) DEFAULT '',
   td_anprov VARCHAR(255) DEFAULT '',
-  td_ancodfis VARCHAR(255) DEFAULT '',
   td_aspetto VARCHAR(255) DEFAULT '',
   td_banc1 VARCHAR(255) DEFAULT '',
   td_banc2 VARCHAR(255) DEFAULT '',
   td_codcfam VARCHAR(255) DEFAULT '',
-  td_codport VARCHAR(255) DEFAULT '',
   td_porto VARCHAR(255) DEFAULT '',
   td_intra VARCHAR(255) DEFAULT '',
   td_proforma VARCHAR(255) DEFAULT '',
   td_retail VARCHAR(255) DEFAULT '',
   td_soloasa VARCHAR(255) DEFAULT '',
   td_subcommeca VARCHAR(255) DEFAULT '',
-  td_vistato VARCHAR(255) DEFAULT '',
   td_flboll VARCHAR(255) DEFAULT '',
   td_flspinc VARCHAR(255) DEFAULT '',
   td_stampato VARCHAR(255) DEFAULT '',
@@ -933,13 +925,10 @@ CREATE TABLE TESTORD (
   td_magaz INT DEFAULT 0,
   td_magaz2 INT DEFAULT 0,
   td_magimp INT DEFAULT 0,
-  td_causale INT DEFAULT 0,
   td_caustra INT DEFAULT 0,
   td_codcena INT DEFAULT 0,
   td_coddivi INT DEFAULT 0,
   td_codese INT DEFAULT 0,
-  td_codntra INT DEFAULT 0,
-  td_codrsta INT DEFAULT 0,
   td_codstag INT DEFAULT 0,
   td_codstab INT DEFAULT 0,
   td_codtes INT DEFAULT 0,
@@ -1057,9 +1046,7 @@ CREATE TABLE MOVORD (
   mo_flsc4mod VARCHAR(255) DEFAULT '',
   mo_flsc5mod VARCHAR(255) DEFAULT '',
   mo_flsc6mod VARCHAR(255) DEFAULT '',
-  mo_flstat VARCHAR(255) DEFAULT '',
   mo_matric VARCHAR(255) DEFAULT '',
-  mo_nmatric VARCHAR(255) DEFAULT '',
   mo_stasino VARCHAR(255) DEFAULT '',
   mo_tctaglia VARCHAR(255) DEFAULT '',
   mo_tiporiga VARCHAR(255) DEFAULT '',
@@ -1067,20 +1054,12 @@ CREATE TABLE MOVORD (
   mo_ump VARCHAR(255) DEFAULT '',
   mo_umprz VARCHAR(255) DEFAULT '',
   mo_unmis VARCHAR(255) DEFAULT '',
-  mo_actipo VARCHAR(255) DEFAULT '',
-  mo_acserie VARCHAR(255) DEFAULT '',
-  mo_orserie VARCHAR(255) DEFAULT '',
-  mo_ortipo VARCHAR(255) DEFAULT '',
   mo_codcfam VARCHAR(255) DEFAULT '',
-  mo_codnomc VARCHAR(255) DEFAULT '',
   mo_subcommeca VARCHAR(255) DEFAULT '',
   mo_salcon VARCHAR(255) DEFAULT '',
-  mo_proorig VARCHAR(255) DEFAULT '',
   mo_anno INT DEFAULT 0,
   mo_numord INT DEFAULT 0,
   mo_riga INT DEFAULT 0,
-  mo_causale INT DEFAULT 0,
-  mo_causale2 INT DEFAULT 0,
   mo_codcena INT DEFAULT 0,
   mo_coddivi INT DEFAULT 0,
   mo_codiva INT DEFAULT 0,
@@ -1092,11 +1071,6 @@ CREATE TABLE MOVORD (
   mo_magaz INT DEFAULT 0,
   mo_magaz2 INT DEFAULT 0,
   mo_ktriga INT DEFAULT 0,
-  mo_oranno INT DEFAULT 0,
-  mo_ornum INT DEFAULT 0,
-  mo_orriga INT DEFAULT 0,
-  mo_acanno INT DEFAULT 0,
-  mo_acnum INT DEFAULT 0,
   mo_codclie INT DEFAULT 0,
   mo_lotto INT DEFAULT 0,
   mo_tcindtagl INT DEFAULT 0,
@@ -1116,7 +1090,6 @@ CREATE TABLE MOVORD (
   mo_misura1 DECIMAL(18,6) DEFAULT 0,
   mo_misura2 DECIMAL(18,6) DEFAULT 0,
   mo_misura3 DECIMAL(18,6) DEFAULT 0,
-  mo_percvst DECIMAL(18,6) DEFAULT 0,
   mo_perqta DECIMAL(18,6) DEFAULT 0,
   mo_prelist DECIMAL(18,6) DEFAULT 0,
   mo_preziva DECIMAL(18,6) DEFAULT 0,
@@ -1127,6 +1100,7 @@ CREATE TABLE MOVORD (
   mo_przpiva DECIMAL(18,6) DEFAULT 0,
   mo_qtap DECIMAL(18,6) DEFAULT 0,
   mo_quant DECIMAL(18,6) DEFAULT 0,
+  mo_quaeva DECIMAL(18,6) DEFAULT 0,
   mo_scont1 DECIMAL(18,6) DEFAULT 0,
   mo_scont2 DECIMAL(18,6) DEFAULT 0,
   mo_scont3 DECIMAL(18,6) DEFAULT 0,
@@ -1136,11 +1110,8 @@ CREATE TABLE MOVORD (
   mo_scontp DECIMAL(18,6) DEFAULT 0,
   mo_scontv DECIMAL(18,6) DEFAULT 0,
   mo_valore DECIMAL(18,6) DEFAULT 0,
-  mo_valstat DECIMAL(18,6) DEFAULT 0,
   mo_vprovv DECIMAL(18,6) DEFAULT 0,
   mo_vprovv2 DECIMAL(18,6) DEFAULT 0,
-  mo_massakg DECIMAL(18,6) DEFAULT 0,
-  mo_massaum2 DECIMAL(18,6) DEFAULT 0,
   mo_ricimp DECIMAL(18,6) DEFAULT 0,
   mo_qtadisimp DECIMAL(18,6) DEFAULT 0,
   mo_valdisimp DECIMAL(18,6) DEFAULT 0,
@@ -1159,6 +1130,79 @@ CREATE TABLE MOVORD (
 -- ==== Header, totals and the ticket ====
 
 -- ==== Documents ====
+-- Stock of an article by warehouse, phase, job order (0 = none) and size (blank = none).
+CREATE TABLE ARTPRO (
+  codditt VARCHAR(12) DEFAULT '',
+  ap_codart VARCHAR(50) DEFAULT '',
+  ap_magaz INT DEFAULT 0,
+  ap_fase INT DEFAULT 0,
+  ap_commeca INT DEFAULT 0,
+  ap_tctaglia VARCHAR(10) DEFAULT '',
+  ap_esist DECIMAL(18,6) DEFAULT 0,
+  ap_prenot DECIMAL(18,6) DEFAULT 0,
+  ap_impeg DECIMAL(18,6) DEFAULT 0,
+  ap_ordin DECIMAL(18,6) DEFAULT 0,
+  ap_ultcos DECIMAL(18,6) DEFAULT 0
+);
+
+-- Serial numbers of the lines of a document.
+CREATE TABLE MOVMATR (
+  codditt VARCHAR(12) DEFAULT '',
+  mma_tipork VARCHAR(1) DEFAULT '',
+  mma_anno INT DEFAULT 0,
+  mma_serie VARCHAR(3) DEFAULT ' ',
+  mma_numdoc INT DEFAULT 0,
+  mma_riga INT DEFAULT 0,
+  mma_rigaa INT DEFAULT 0,
+  mma_quant DECIMAL(18,6) DEFAULT 0,
+  mma_matric VARCHAR(50) DEFAULT '',
+  mma_note VARCHAR(255) DEFAULT ''
+);
+
+-- Button layout of the point of sale, by store and department.
+CREATE TABLE CONFPULS (
+  codditt VARCHAR(12) DEFAULT '',
+  pu_codstab INT DEFAULT 0,
+  pu_codrere INT DEFAULT 0,
+  pu_pulsante INT DEFAULT 0,
+  pu_descr VARCHAR(60) DEFAULT '',
+  pu_codart VARCHAR(50) DEFAULT ''
+);
+
+-- Cash movements (prepaid and gift cards), with the document they belong to.
+CREATE TABLE MOVCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  mc_progr INT DEFAULT 0,
+  mc_tipork VARCHAR(1) DEFAULT '',
+  mc_anno INT DEFAULT 0,
+  mc_serie VARCHAR(3) DEFAULT ' ',
+  mc_numdoc INT DEFAULT 0
+);
+
+-- Movements of gift cards and vouchers (mg_matric) and of prepaid cards (mg_codtes) by document.
+CREATE TABLE MOVGIFT (
+  codditt VARCHAR(12) DEFAULT '',
+  mg_matric VARCHAR(50) DEFAULT '',
+  mg_codtes INT DEFAULT 0,
+  mg_tipork VARCHAR(1) DEFAULT '',
+  mg_anno INT DEFAULT 0,
+  mg_serie VARCHAR(3) DEFAULT ' ',
+  mg_numdoc INT DEFAULT 0,
+  mg_valore DECIMAL(18,6) DEFAULT 0,
+  mg_valoreivato DECIMAL(18,6) DEFAULT 0
+);
+
+-- Loyalty points of a card by document.
+CREATE TABLE TESPUNTI (
+  codditt VARCHAR(12) DEFAULT '',
+  tp_codtes INT DEFAULT 0,
+  tp_tipork VARCHAR(1) DEFAULT '',
+  tp_anno INT DEFAULT 0,
+  tp_serie VARCHAR(3) DEFAULT ' ',
+  tp_numdoc INT DEFAULT 0,
+  tp_punti INT DEFAULT 0
+);
+
 
 -- ==== Cash register and POS terminal ====
 

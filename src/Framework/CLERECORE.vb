@@ -133,24 +133,59 @@ Public Class CLERECORE
         Return dttMastri.Select("val = " & CLN__STD.CStrSQL(dttConto.Rows(0)("an_codmast"))).Length > 0
     End Function
 
+    ''' <summary>
+    ''' Opens a saved document as the sale: ds gets its header, lines, header extension (TESTAC)
+    ''' and return practice, set up by the entity's ImpostaDataset "D", and the entity takes it as
+    ''' an existing document (strTipo "D", bNew False). False when the document does not exist.
+    ''' </summary>
     Public Overridable Function ApriDocumento(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
-        Throw New NotImplementedException("ApriDocumento")
+        Return ApriSalvato("D", strTipoRk, lAnno, strSerie, lNum, ds)
     End Function
 
+    ''' <summary>As ApriDocumento, for a saved order (ImpostaDataset "O", strTipo "O").</summary>
     Public Overridable Function ApriOrdine(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
-        Throw New NotImplementedException("ApriOrdine")
+        Return ApriSalvato("O", strTipoRk, lAnno, strSerie, lNum, ds)
+    End Function
+
+    Private Function ApriSalvato(ByVal strTipoSale As String, ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
+        ' CLEREGSRE hides strTipo and bNew with Shadows: they are set on the entity.
+        Dim oPos As CLEREGSRE = CType(Me, CLEREGSRE)
+        Try
+            Dim bTrovato As Boolean
+            If strTipoSale = "D" Then
+                bTrovato = oPos.oCldGsre.ApriDocumento(strDittaCorrente, strTipoRk, lAnno, strSerie, lNum, ds)
+            Else
+                bTrovato = oPos.oCldGsre.ApriOrdine(strDittaCorrente, strTipoRk, lAnno, strSerie, lNum, ds)
+            End If
+            oPos.ApriPraticaDiReso(strTipoRk, lAnno, strSerie, lNum, ds)
+            If Not oPos.ImpostaDataset(ds, strTipoSale) Then Return False
+            oPos.strTipo = strTipoSale
+            oPos.bNew = False
+            Return bTrovato
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
     Public Overridable Function ValidaTessera(ByVal strTessera As String, ByRef dtt As DataTable) As Boolean
         Throw New NotImplementedException("ValidaTessera")
     End Function
 
+    ''' <summary>The points the loyalty card holds, over all its documents (0 without a card).</summary>
     Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
-        Throw New NotImplementedException("TotalePuntiCatalogoCorrente")
+        nPunti = 0
+        If lTessera = 0 Then Return
+        nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(tp_punti) FROM TESPUNTI WHERE codditt = @p0 AND tp_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
     End Sub
 
+    ''' <summary>
+    ''' Hands the loyalty card to the host, which looks up the prizes it can redeem (event
+    ''' "PREMIRIT", message the card code); nothing without a card.
+    ''' </summary>
     Public Overridable Sub PremiRitirabili(ByVal lTessera As Integer)
-        Throw New NotImplementedException("PremiRitirabili")
+        If lTessera <> 0 Then ThrowRemoteEvent(New NTSEventArgs("PREMIRIT", lTessera.ToString))
     End Sub
 
 End Class
