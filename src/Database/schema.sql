@@ -1433,6 +1433,15 @@ CREATE TABLE MOVGIFT (
   mg_valoreivato DECIMAL(18,6) DEFAULT 0
 );
 
+-- Gift-card articles: value, whether a card must be used up at once, expiry.
+CREATE TABLE ARTICOGIFT (
+  codditt VARCHAR(12) DEFAULT '',
+  ag_codart VARCHAR(50) DEFAULT '',
+  ag_valore DECIMAL(18,6) DEFAULT 0,
+  ag_asaldo VARCHAR(1) DEFAULT 'N',
+  ag_dtscad DATETIME
+);
+
 -- Loyalty points of a card by document.
 CREATE TABLE TESPUNTI (
   codditt VARCHAR(12) DEFAULT '',

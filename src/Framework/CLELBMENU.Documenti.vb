@@ -83,9 +83,19 @@ Partial Public Class CLELBMENU
         Return ocldBase.OpenRecordset(strSQL, strDitta, strCodart, nMagaz, nFase, lCommeca, strTctaglia).Rows(0)
     End Function
 
-    ''' <summary>The units of measure of the article.</summary>
+    ''' <summary>
+    ''' The units of measure of the article (primary, secondary, pack, by measures), each once,
+    ''' separated by ";"; empty for an unknown article.
+    ''' </summary>
     Public Overridable Function TrovaArticoUnMis(ByVal strDitta As String, ByVal strCodart As String) As String
-        Throw New NotImplementedException("TrovaArticoUnMis")
+        Dim dttArt As DataTable = Nothing
+        If Not ocldBase.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", "", dttArt) Then Return ""
+        Dim lstUnmis As New List(Of String)
+        For Each strCol As String In {"ar_unmis", "ar_unmis2", "ar_confez2", "ar_um4"}
+            Dim strUnmis As String = NTSCStr(dttArt.Rows(0)(strCol)).Trim
+            If strUnmis <> "" AndAlso Not lstUnmis.Contains(strUnmis) Then lstUnmis.Add(strUnmis)
+        Next
+        Return String.Join(";", lstUnmis)
     End Function
 
 End Class
