@@ -39,7 +39,37 @@ Module Program
             Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
                               ", prezzo " & CDec(dtr("ec_prezzo")).ToString("0.00") & ", IVA " & dtr("ec_codiva").ToString & ", valore " & CDec(dtr("ec_valore")).ToString("0.00"))
         Next
+
+        ' The header: the customer and the payment, then the totals.
+        With oPos.dttEt.Rows(0)
+            .Item("et_conto") = 2001
+            .Item("et_codpaga") = 2
+            oPos.CalcolaTotali()
+            Console.WriteLine("Cliente " & .Item("et_conto").ToString & " " & oPos.dttClie.Rows(0)("an_descr1").ToString & _
+                              ", pagamento " & .Item("et_codpaga").ToString & " " & .Item("xx_codpaga").ToString & ", agente " & .Item("xx_codagen").ToString)
+            Console.WriteLine("Merce " & Imp(.Item("et_totmerce")) & ", imponibile " & Imp(.Item("xx_totimpon")) & ", IVA " & Imp(.Item("xx_totiva")) & _
+                              ", totale " & Imp(.Item("et_totdoc")) & ", pagato " & Imp(.Item("et_pagato")))
+            For i As Integer = 1 To 8
+                If CInt(.Item("et_codiva_" & i)) <> 0 Then Console.WriteLine("  IVA " & .Item("et_codiva_" & i).ToString & ": imponibile " & _
+                                                                          Imp(.Item("et_imponib_" & i)) & ", imposta " & Imp(.Item("et_imposta_" & i)))
+            Next
+        End With
+
+        ' The ticket saved, then reopened by its number.
+        Dim lNumcom As Integer = CInt(oPos.dttEt.Rows(0)("et_numcom"))
+        If Not oPos.SalvaComanda("S") OrElse Not oPos.NuovaComanda("DEMO", ds) Then Return
+        oPos.ApriDocu(" ", 0, " ", lNumcom, ds)
+        Console.WriteLine("Comanda n. " & oPos.dttEt.Rows(0)("et_numcom").ToString & " riaperta: cliente " & oPos.dttEt.Rows(0)("et_conto").ToString & _
+                          ", totale " & Imp(oPos.dttEt.Rows(0)("et_totdoc")))
+        For Each dtr As DataRow In oPos.dttEc.Rows
+            Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
+                              ", prezzo " & Imp(dtr("ec_prezzo")) & ", IVA " & dtr("ec_codiva").ToString & ", valore " & Imp(dtr("ec_valore")))
+        Next
     End Sub
+
+    Function Imp(ByVal oValore As Object) As String
+        Return CDec(oValore).ToString("0.00")
+    End Function
 
     ''' <summary>A new line: the code (article or barcode), the quantity when given, then the checks and the save on confirm.</summary>
     Sub Riga(ByVal oPos As CLEREGSRE, ByVal strCodice As String, ByVal dQuant As Decimal)
