@@ -1410,7 +1410,7 @@ CREATE TABLE TABESCO (
   tb_dtfines DATETIME
 );
 
--- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc; mc_progr
+-- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc, mc_progr
 -- numbers a movement, mc_tipork/mc_anno/mc_serie/mc_numdoc give the document it belongs to.
 CREATE TABLE MOVCASSA (
   codditt VARCHAR(12) DEFAULT '',
