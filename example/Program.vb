@@ -65,6 +65,16 @@ Module Program
             Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
                               ", prezzo " & Imp(dtr("ec_prezzo")) & ", IVA " & dtr("ec_codiva").ToString & ", valore " & Imp(dtr("ec_valore")))
         Next
+
+        ' The ticket becomes its document (a receipt), read back from the database.
+        If Not oPos.GeneraDocumento(False) Then Return
+        For Each dtr As DataRow In oMenu.ocldBase.OpenRecordset("SELECT tm_tipork, tm_numdoc, tm_anno, tm_totdoc, (SELECT COUNT(*) FROM MOVMAG WHERE mm_tipork = tm_tipork" & _
+                                                                " AND mm_anno = tm_anno AND mm_serie = tm_serie AND mm_numdoc = tm_numdoc) AS righe FROM TESTMAG" & _
+                                                                " WHERE tm_tipork = @p0 AND tm_anno = @p1 AND tm_numdoc = @p2", oPos.dttEt.Rows(0)("et_tipork"), _
+                                                                oPos.dttEt.Rows(0)("et_anno"), oPos.dttEt.Rows(0)("et_numcom")).Rows
+            Console.WriteLine("Documento " & dtr("tm_tipork").ToString & " n. " & dtr("tm_numdoc").ToString & "/" & dtr("tm_anno").ToString & _
+                              ": " & dtr("righe").ToString & " righe, totale " & Imp(dtr("tm_totdoc")))
+        Next
     End Sub
 
     Function Imp(ByVal oValore As Object) As String

@@ -129,10 +129,7 @@ Partial Public Class CLEREGSRE
                             If strTestEsistArtTc = "T" AndAlso CLN__STD.NTSCStr(xdr.Item("ec_tctaglia")).Trim <> "" Then
                                 esistNo = CType(oCleComm, CLELBMENU).TrovaEsistDaXproTC(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCStr(xdr.Item("ec_tctaglia")), CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
                             Else
-                                ' Only the size-aware call receives ordinNo and impegNo. This one
-                                ' gets zeros in those positions, so with "I" the warehouse-level
-                                ' ordered and committed figures stay in use.
-                                esistNo = CType(oCleComm, CLELBMENU).TrovaEsistDaXpro(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", 0, 0, prenotNo)
+                                esistNo = CType(oCleComm, CLELBMENU).TrovaEsistDaXpro(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
                             End If
                         End If
 
@@ -195,7 +192,7 @@ Partial Public Class CLEREGSRE
                                                 "(quantità occorrente |" & (CLN__STD.ArrDbl(TotEsistFinale, 3) * -1).ToString(oApp.FormatQta) _
                                                 & "|, quantità esistente |" & CLN__STD.ArrDbl(esistNo, 3).ToString(oApp.FormatQta) & "|).")
 
-                            Select Case strTestEsist
+                            Select Case strTestEsist.ToUpper
                                 Case "A"
                                     myEvent = New NTSEventArgs("MSG_YESNOCANC", msg & vbCrLf & vbCrLf & oApp.Tr(Me, 128669105652031250, "Continuare il controllo?"))
                                     ThrowRemoteEvent(myEvent)

@@ -82,7 +82,8 @@ Partial Public Class CLDREGSRE
     ''' The documents matching the filters, one row each (et_tipork, et_anno, et_serie, et_numdoc,
     ''' et_datdoc, et_conto, et_totdoc, et_opnome): saved documents of the kinds asked for, tickets
     ''' (type " ") with bComanda, customer orders (R) and quotes (Q). A zero or blank filter, and a
-    ''' date not after 1900, leaves that filter out; dates include both ends.
+    ''' date not after 1900, leaves that filter out; dates include both ends; documents of no store
+    ''' are found from every store.
     ''' </summary>
     Public Overridable Function CercaDoc(ByVal strDitta As String, ByVal lCliente As Integer, ByVal dtDaData As Date, ByVal dtAData As Date, _
                                          ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, _
@@ -124,7 +125,7 @@ Partial Public Class CLDREGSRE
         strSQL &= " WHERE t.codditt = @p" & valori.Count
         valori.Add(strDitta)
         Dim Filtro = Sub(strCond As String, oValore As Object)
-                         strSQL &= " AND " & strCond & valori.Count
+                         strSQL &= " AND " & strCond.Replace("@p", "@p" & valori.Count)
                          valori.Add(oValore)
                      End Sub
         If strTipi IsNot Nothing Then
@@ -143,7 +144,7 @@ Partial Public Class CLDREGSRE
         If bSoloOperatCorrente Then Filtro(strPref & "opnome = @p", oApp.User.Nome)
         If strNomePc <> "" Then Filtro(strPrefC & "codrepc = @p", strNomePc)
         If nNumSco <> 0 Then Filtro(strPrefC & "numsco = @p", nNumSco)
-        If lCodstab <> 0 Then Filtro(strPrefC & "codstab = @p", lCodstab)
+        If lCodstab <> 0 Then Filtro("COALESCE(" & strPrefC & "codstab, 0) IN (0, @p)", lCodstab)
         Return strSQL
     End Function
 
