@@ -1380,7 +1380,7 @@ CREATE TABLE RETAILAUT (codditt VARCHAR(12) DEFAULT '', ra_opnome VARCHAR(60) DE
 -- Agents, carriers, our banks, seasons, packaging aspect, transaction natures, statistical
 -- regimes (numeric codes), delivery terms and transport modes (text codes).
 CREATE TABLE TABCAGE (codditt VARCHAR(12) DEFAULT '', tb_codcage INT DEFAULT 0, tb_descage VARCHAR(60) DEFAULT '');
-CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '');
+CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '', tb_codforn INT DEFAULT 0);
 CREATE TABLE TABBANC (codditt VARCHAR(12) DEFAULT '', tb_codbanc INT DEFAULT 0, tb_desbanc VARCHAR(60) DEFAULT '');
 CREATE TABLE TABSTAG (codditt VARCHAR(12) DEFAULT '', tb_codstag INT DEFAULT 0, tb_desstag VARCHAR(60) DEFAULT '');
 CREATE TABLE TABASPE (codditt VARCHAR(12) DEFAULT '', tb_codaspe INT DEFAULT 0, tb_desaspe VARCHAR(60) DEFAULT '');
