@@ -91,7 +91,7 @@ Public Class ImportTest
         Assert.Contains("- Sconto 1 di testata 2.50%", strDomanda)
         Assert.Equal("PENNA", Valori(oPos.dttEc, "ec_codart"))
         Assert.Equal({6D, 1D}, {CDec(oPos.dttEc.Rows(0)("ec_quant")), CDec(oPos.dttEc.Rows(0)("ec_ornum"))})
-        Assert.Equal(1, CInt(oPos.dttEt.Rows(0)("et_codpaga")))
+        Assert.Equal({1D, 2D}, {CDec(oPos.dttEt.Rows(0)("et_codpaga")), CDec(oPos.dttEt.Rows(0)("et_scont1"))})
     End Sub
 
     <Fact>
@@ -189,6 +189,17 @@ Public Class ImportTest
         Assert.True(oPos.ImportaPrecAcquisti(dttPrec.Select()))
         Assert.Equal("CAFFE", oPos.dttEc.Rows(2)("ec_codart"))
         Assert.Equal("Rif. a D.D.T.emesso anno 2024 num. 45/A riga 3", oPos.dttEc.Rows(2)("ec_note"))
+    End Sub
+
+    <Fact>
+    Public Sub DocumentoNonRetailRifiutatoDallImportExport()
+        Dim b As New Banco(DATI)
+        Dim oPos As CLEREGSRE = b.Comanda()
+        b.Riga("PENNA", 2)
+        Assert.True(oPos.GeneraDocumento(False))
+        b.Esegui("UPDATE TESTMAGC SET tm_retail = 'N'")
+        Assert.False(oPos.NuovoDocDaImportExport("DEMO", "C", Today.Year, "", 1))
+        Assert.Contains(b.Messaggi, Function(m) m.Message = "Il documento non è codificato come documento GPV")
     End Sub
 
 End Class
