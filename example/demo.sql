@@ -23,3 +23,7 @@ INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DE
 -- ==== Header, totals and the ticket ====
 -- ==== Documents ====
 -- ==== Cash register and POS terminal ====
+INSERT INTO TABREEC (codditt, tb_codreec, tb_desreec, tb_dirfile, tb_sagenfile, tb_sanomefile, tb_safilesema, tb_samaxdesart, tb_saesresto, tb_cfgstr2, tb_cfgstr3, tb_cfgnum1) VALUES ('DEMO', 1, 'Registratore di cassa', 'cassa', 'S', 'SR_DATI.TXT', 'SR_START.TXT', 24, 'S', 'R', 'START', 20);
+UPDATE TABREPC SET tb_codreec = 1 WHERE codditt = 'DEMO';
+UPDATE TABCIVA SET tb_reparto = 1 WHERE codditt = 'DEMO' AND tb_codciva = 22;
+UPDATE TABCIVA SET tb_reparto = 2 WHERE codditt = 'DEMO' AND tb_codciva = 10;

@@ -144,7 +144,8 @@ CREATE TABLE TABCIVA (
   codditt VARCHAR(12) DEFAULT '',
   tb_codciva INT DEFAULT 0,
   tb_desciva VARCHAR(60) DEFAULT '',
-  tb_aliq DECIMAL(18,6) DEFAULT 0
+  tb_aliq DECIMAL(18,6) DEFAULT 0,
+  tb_reparto INT DEFAULT 0
 );
 
 -- Warehouses.
@@ -1161,6 +1162,43 @@ CREATE TABLE MOVORD (
 -- ==== Documents ====
 
 -- ==== Cash register and POS terminal ====
+
+-- Cash registers (the workstation's tb_codreec). File mode (tb_sagenfile 'S'): the receipt is written
+-- to tb_sanomefile in tb_dirfile, then the semaphore tb_safilesema (a copy of SR_STARX.001 there, or
+-- the text tb_cfgstr3). Otherwise the export profile tb_profilo copies tb_tabellain to tb_tabellaou.
+-- tb_cfgstr1 display layout (N off, 1, 2, U) of width tb_cfgnum1; tb_cfgstr2 'R' non-fiscal receipts;
+-- tb_cfgstr4 document reference (T text, B/X barcode); tb_cfgchk1..6 the writer's options.
+CREATE TABLE TABREEC (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codreec INT DEFAULT 0,
+  tb_desreec VARCHAR(60) DEFAULT '',
+  tb_profilo INT DEFAULT 0,
+  tb_tabellain VARCHAR(30) DEFAULT '',
+  tb_tabellaou VARCHAR(30) DEFAULT '',
+  tb_dirfile VARCHAR(255) DEFAULT '',
+  tb_timeout INT DEFAULT 0,
+  tb_comando VARCHAR(255) DEFAULT '',
+  tb_sagenfile VARCHAR(1) DEFAULT 'N',
+  tb_sanomefile VARCHAR(60) DEFAULT '',
+  tb_safilesema VARCHAR(60) DEFAULT '',
+  tb_samaxdesart INT DEFAULT 20,
+  tb_sascval VARCHAR(1) DEFAULT 'N',
+  tb_saesvalnet VARCHAR(1) DEFAULT 'N',
+  tb_saestppag VARCHAR(1) DEFAULT 'N',
+  tb_saesresto VARCHAR(1) DEFAULT 'N',
+  tb_saqtaprzdescr VARCHAR(1) DEFAULT 'N',
+  tb_cfgstr1 VARCHAR(1) DEFAULT 'N',
+  tb_cfgstr2 VARCHAR(1) DEFAULT '',
+  tb_cfgstr3 VARCHAR(60) DEFAULT '',
+  tb_cfgstr4 VARCHAR(1) DEFAULT '',
+  tb_cfgchk1 VARCHAR(1) DEFAULT 'N',
+  tb_cfgchk2 VARCHAR(1) DEFAULT 'N',
+  tb_cfgchk3 VARCHAR(1) DEFAULT 'N',
+  tb_cfgchk4 VARCHAR(1) DEFAULT 'N',
+  tb_cfgchk5 VARCHAR(1) DEFAULT 'N',
+  tb_cfgchk6 VARCHAR(1) DEFAULT 'N',
+  tb_cfgnum1 INT DEFAULT 0
+);
 
 -- ==== Gift cards, vouchers, prepaid cards, points, returns ====
 
