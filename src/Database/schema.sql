@@ -1166,8 +1166,9 @@ CREATE TABLE MOVORD (
 -- Cash registers (the workstation's tb_codreec). File mode (tb_sagenfile 'S'): the receipt is written
 -- to tb_sanomefile in tb_dirfile, then the semaphore tb_safilesema (a copy of SR_STARX.001 there, or
 -- the text tb_cfgstr3). Otherwise the export profile tb_profilo copies tb_tabellain to tb_tabellaou.
--- tb_cfgstr1 display layout (N off, 1, 2, U) of width tb_cfgnum1; tb_cfgstr2 'R' non-fiscal receipts;
--- tb_cfgstr4 document reference (T text, B/X barcode); tb_cfgchk1..6 the writer's options.
+-- tb_cfgstr1 display layout (N off, 1, 2, U) of width tb_cfgnum1, tb_cfgstr2 'R' non-fiscal receipts,
+-- tb_cfgstr4 document reference (T text, B/X barcode), tb_cfgchk1..6 the writer's options. The export
+-- profile selects the document's lines, so its input table is MOVMAG.
 CREATE TABLE TABREEC (
   codditt VARCHAR(12) DEFAULT '',
   tb_codreec INT DEFAULT 0,
