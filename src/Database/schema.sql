@@ -174,6 +174,15 @@ CREATE TABLE TESTMAGC (
   tm_numsco INT DEFAULT 0,
   tm_datsco DATETIME,
   tm_orasco DECIMAL(18,6) DEFAULT 0,
+  tm_codrepc VARCHAR(60) DEFAULT '',
+  tm_codstab INT DEFAULT 0,
+  tm_datpromo DATETIME,
+  tm_orpromo DECIMAL(18,6) DEFAULT 0,
+  tm_codtes INT DEFAULT 0,
+  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2valu INT DEFAULT 0,
+  tm_retail VARCHAR(1) DEFAULT 'N',
   tm_ccontr_1 INT DEFAULT 0,
   tm_ccontr_2 INT DEFAULT 0,
   tm_ccontr_3 INT DEFAULT 0,
@@ -263,7 +272,8 @@ CREATE TABLE ANAGRA (
   an_vett2 INT DEFAULT 0,
   an_contfatt INT DEFAULT 0,
   an_listino INT DEFAULT 0,
-  an_fido DECIMAL(18,6) DEFAULT 0
+  an_fido DECIMAL(18,6) DEFAULT 0,
+  an_ultagg DATETIME
 );
 
 -- Delivery destinations of the customers.
@@ -608,7 +618,6 @@ CREATE TABLE TESTMAG (
   tm_tipork VARCHAR(255) DEFAULT '',
   tm_serie VARCHAR(255) DEFAULT '',
   tm_scorpo VARCHAR(255) DEFAULT '',
-  tm_codrepc VARCHAR(255) DEFAULT '',
   tm_opnome VARCHAR(255) DEFAULT '',
   tm_opcreaz VARCHAR(255) DEFAULT '',
   tm_note VARCHAR(255) DEFAULT '',
@@ -630,7 +639,6 @@ CREATE TABLE TESTMAG (
   tm_porto VARCHAR(255) DEFAULT '',
   tm_intra VARCHAR(255) DEFAULT '',
   tm_proforma VARCHAR(255) DEFAULT '',
-  tm_retail VARCHAR(255) DEFAULT '',
   tm_soloasa VARCHAR(255) DEFAULT '',
   tm_subcommeca VARCHAR(255) DEFAULT '',
   tm_vistato VARCHAR(255) DEFAULT '',
@@ -670,8 +678,6 @@ CREATE TABLE TESTMAG (
   tm_codntra INT DEFAULT 0,
   tm_codrsta INT DEFAULT 0,
   tm_codstag INT DEFAULT 0,
-  tm_codstab INT DEFAULT 0,
-  tm_codtes INT DEFAULT 0,
   tm_commeca INT DEFAULT 0,
   tm_controp INT DEFAULT 0,
   tm_tipobf INT DEFAULT 0,
@@ -685,7 +691,6 @@ CREATE TABLE TESTMAG (
   tm_annpar INT DEFAULT 0,
   tm_numpar INT DEFAULT 0,
   tm_ccambiati INT DEFAULT 0,
-  tm_pagato2valu INT DEFAULT 0,
   tm_codiva_1 INT DEFAULT 0,
   tm_codiva_2 INT DEFAULT 0,
   tm_codiva_3 INT DEFAULT 0,
@@ -699,8 +704,6 @@ CREATE TABLE TESTMAG (
   tm_impprov DECIMAL(18,6) DEFAULT 0,
   tm_pagato DECIMAL(18,6) DEFAULT 0,
   tm_pagato2 DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
   tm_peso DECIMAL(18,6) DEFAULT 0,
   tm_pesonetto DECIMAL(18,6) DEFAULT 0,
   tm_resto DECIMAL(18,6) DEFAULT 0,
@@ -719,7 +722,6 @@ CREATE TABLE TESTMAG (
   tm_totprov DECIMAL(18,6) DEFAULT 0,
   tm_totprov2 DECIMAL(18,6) DEFAULT 0,
   tm_oriniz DECIMAL(18,6) DEFAULT 0,
-  tm_orpromo DECIMAL(18,6) DEFAULT 0,
   tm_orcreaz DECIMAL(18,6) DEFAULT 0,
   tm_imponib_1 DECIMAL(18,6) DEFAULT 0,
   tm_imponib_2 DECIMAL(18,6) DEFAULT 0,
@@ -748,9 +750,7 @@ CREATE TABLE TESTMAG (
   tm_datdoc DATETIME,
   tm_dtcomiva DATETIME,
   tm_dtiniz DATETIME,
-  tm_datcons DATETIME,
   tm_datpar DATETIME,
-  tm_datpromo DATETIME,
   tm_datcreaz DATETIME,
   tm_datapag DATETIME,
   tm_datapag2 DATETIME,
@@ -895,25 +895,17 @@ CREATE TABLE TESTORD (
   td_riferim VARCHAR(255) DEFAULT '',
   td_acuradi VARCHAR(255) DEFAULT '',
   td_alfpar VARCHAR(255) DEFAULT '',
-  td_andescr1 VARCHAR(255) DEFAULT '',
-  td_andescr2 VARCHAR(255) DEFAULT '',
-  td_anindir VARCHAR(255) DEFAULT '',
-  td_ancap VARCHAR(255) DEFAULT '',
-  td_ancitta VARCHAR(255) DEFAULT '',
   td_anprov VARCHAR(255) DEFAULT '',
-  td_ancodfis VARCHAR(255) DEFAULT '',
   td_aspetto VARCHAR(255) DEFAULT '',
   td_banc1 VARCHAR(255) DEFAULT '',
   td_banc2 VARCHAR(255) DEFAULT '',
   td_codcfam VARCHAR(255) DEFAULT '',
-  td_codport VARCHAR(255) DEFAULT '',
   td_porto VARCHAR(255) DEFAULT '',
   td_intra VARCHAR(255) DEFAULT '',
   td_proforma VARCHAR(255) DEFAULT '',
   td_retail VARCHAR(255) DEFAULT '',
   td_soloasa VARCHAR(255) DEFAULT '',
   td_subcommeca VARCHAR(255) DEFAULT '',
-  td_vistato VARCHAR(255) DEFAULT '',
   td_flboll VARCHAR(255) DEFAULT '',
   td_flspinc VARCHAR(255) DEFAULT '',
   td_stampato VARCHAR(255) DEFAULT '',
@@ -942,13 +934,10 @@ CREATE TABLE TESTORD (
   td_magaz INT DEFAULT 0,
   td_magaz2 INT DEFAULT 0,
   td_magimp INT DEFAULT 0,
-  td_causale INT DEFAULT 0,
   td_caustra INT DEFAULT 0,
   td_codcena INT DEFAULT 0,
   td_coddivi INT DEFAULT 0,
   td_codese INT DEFAULT 0,
-  td_codntra INT DEFAULT 0,
-  td_codrsta INT DEFAULT 0,
   td_codstag INT DEFAULT 0,
   td_codstab INT DEFAULT 0,
   td_codtes INT DEFAULT 0,
@@ -1066,9 +1055,7 @@ CREATE TABLE MOVORD (
   mo_flsc4mod VARCHAR(255) DEFAULT '',
   mo_flsc5mod VARCHAR(255) DEFAULT '',
   mo_flsc6mod VARCHAR(255) DEFAULT '',
-  mo_flstat VARCHAR(255) DEFAULT '',
   mo_matric VARCHAR(255) DEFAULT '',
-  mo_nmatric VARCHAR(255) DEFAULT '',
   mo_stasino VARCHAR(255) DEFAULT 'S',
   mo_tctaglia VARCHAR(255) DEFAULT '',
   mo_tiporiga VARCHAR(255) DEFAULT 'N',
@@ -1076,20 +1063,12 @@ CREATE TABLE MOVORD (
   mo_ump VARCHAR(255) DEFAULT '',
   mo_umprz VARCHAR(255) DEFAULT '',
   mo_unmis VARCHAR(255) DEFAULT '',
-  mo_actipo VARCHAR(255) DEFAULT '',
-  mo_acserie VARCHAR(255) DEFAULT '',
-  mo_orserie VARCHAR(255) DEFAULT '',
-  mo_ortipo VARCHAR(255) DEFAULT '',
   mo_codcfam VARCHAR(255) DEFAULT '',
-  mo_codnomc VARCHAR(255) DEFAULT '',
   mo_subcommeca VARCHAR(255) DEFAULT '',
   mo_salcon VARCHAR(255) DEFAULT '',
-  mo_proorig VARCHAR(255) DEFAULT '',
   mo_anno INT DEFAULT 0,
   mo_numord INT DEFAULT 0,
   mo_riga INT DEFAULT 0,
-  mo_causale INT DEFAULT 0,
-  mo_causale2 INT DEFAULT 0,
   mo_codcena INT DEFAULT 0,
   mo_coddivi INT DEFAULT 0,
   mo_codiva INT DEFAULT 0,
@@ -1101,11 +1080,6 @@ CREATE TABLE MOVORD (
   mo_magaz INT DEFAULT 0,
   mo_magaz2 INT DEFAULT 0,
   mo_ktriga INT DEFAULT 0,
-  mo_oranno INT DEFAULT 0,
-  mo_ornum INT DEFAULT 0,
-  mo_orriga INT DEFAULT 0,
-  mo_acanno INT DEFAULT 0,
-  mo_acnum INT DEFAULT 0,
   mo_codclie INT DEFAULT 0,
   mo_lotto INT DEFAULT 0,
   mo_tcindtagl INT DEFAULT 0,
@@ -1125,7 +1099,6 @@ CREATE TABLE MOVORD (
   mo_misura1 DECIMAL(18,6) DEFAULT 0,
   mo_misura2 DECIMAL(18,6) DEFAULT 0,
   mo_misura3 DECIMAL(18,6) DEFAULT 0,
-  mo_percvst DECIMAL(18,6) DEFAULT 0,
   mo_perqta DECIMAL(18,6) DEFAULT 1,
   mo_prelist DECIMAL(18,6) DEFAULT 0,
   mo_preziva DECIMAL(18,6) DEFAULT 0,
@@ -1136,6 +1109,7 @@ CREATE TABLE MOVORD (
   mo_przpiva DECIMAL(18,6) DEFAULT 0,
   mo_qtap DECIMAL(18,6) DEFAULT 0,
   mo_quant DECIMAL(18,6) DEFAULT 0,
+  mo_quaeva DECIMAL(18,6) DEFAULT 0,
   mo_scont1 DECIMAL(18,6) DEFAULT 0,
   mo_scont2 DECIMAL(18,6) DEFAULT 0,
   mo_scont3 DECIMAL(18,6) DEFAULT 0,
@@ -1145,11 +1119,8 @@ CREATE TABLE MOVORD (
   mo_scontp DECIMAL(18,6) DEFAULT 0,
   mo_scontv DECIMAL(18,6) DEFAULT 0,
   mo_valore DECIMAL(18,6) DEFAULT 0,
-  mo_valstat DECIMAL(18,6) DEFAULT 0,
   mo_vprovv DECIMAL(18,6) DEFAULT 0,
   mo_vprovv2 DECIMAL(18,6) DEFAULT 0,
-  mo_massakg DECIMAL(18,6) DEFAULT 0,
-  mo_massaum2 DECIMAL(18,6) DEFAULT 0,
   mo_ricimp DECIMAL(18,6) DEFAULT 0,
   mo_qtadisimp DECIMAL(18,6) DEFAULT 0,
   mo_valdisimp DECIMAL(18,6) DEFAULT 0,
@@ -1410,7 +1381,7 @@ CREATE TABLE RETAILAUT (codditt VARCHAR(12) DEFAULT '', ra_opnome VARCHAR(60) DE
 -- Agents, carriers, our banks, seasons, packaging aspect, transaction natures, statistical
 -- regimes (numeric codes), delivery terms and transport modes (text codes).
 CREATE TABLE TABCAGE (codditt VARCHAR(12) DEFAULT '', tb_codcage INT DEFAULT 0, tb_descage VARCHAR(60) DEFAULT '');
-CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '');
+CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '', tb_codforn INT DEFAULT 0);
 CREATE TABLE TABBANC (codditt VARCHAR(12) DEFAULT '', tb_codbanc INT DEFAULT 0, tb_desbanc VARCHAR(60) DEFAULT '');
 CREATE TABLE TABSTAG (codditt VARCHAR(12) DEFAULT '', tb_codstag INT DEFAULT 0, tb_desstag VARCHAR(60) DEFAULT '');
 CREATE TABLE TABASPE (codditt VARCHAR(12) DEFAULT '', tb_codaspe INT DEFAULT 0, tb_desaspe VARCHAR(60) DEFAULT '');
@@ -1440,13 +1411,19 @@ CREATE TABLE TABESCO (
   tb_dtfines DATETIME
 );
 
--- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc.
+-- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc, mc_progr
+-- numbers a movement, mc_tipork/mc_anno/mc_serie/mc_numdoc give the document it belongs to.
 CREATE TABLE MOVCASSA (
   codditt VARCHAR(12) DEFAULT '',
   mc_codrepc VARCHAR(60) DEFAULT '',
   mc_causale VARCHAR(1) DEFAULT '',
   mc_datmov DATETIME,
-  mc_oramovi DECIMAL(18,6) DEFAULT 0
+  mc_oramovi DECIMAL(18,6) DEFAULT 0,
+  mc_progr INT DEFAULT 0,
+  mc_tipork VARCHAR(1) DEFAULT '',
+  mc_anno INT DEFAULT 0,
+  mc_serie VARCHAR(3) DEFAULT ' ',
+  mc_numdoc INT DEFAULT 0
 );
 
 -- Till closings: when (hh.mm) and by whom closing cc_progchiu was made.
@@ -1459,6 +1436,78 @@ CREATE TABLE CHIUCASSA (
 );
 
 -- ==== Documents ====
+-- Stock of an article by warehouse, phase, job order (0 = none) and size (blank = none).
+CREATE TABLE ARTPRO (
+  codditt VARCHAR(12) DEFAULT '',
+  ap_codart VARCHAR(50) DEFAULT '',
+  ap_magaz INT DEFAULT 0,
+  ap_fase INT DEFAULT 0,
+  ap_commeca INT DEFAULT 0,
+  ap_tctaglia VARCHAR(10) DEFAULT '',
+  ap_esist DECIMAL(18,6) DEFAULT 0,
+  ap_prenot DECIMAL(18,6) DEFAULT 0,
+  ap_impeg DECIMAL(18,6) DEFAULT 0,
+  ap_ordin DECIMAL(18,6) DEFAULT 0,
+  ap_ultcos DECIMAL(18,6) DEFAULT 0
+);
+
+-- Serial numbers of the lines of a document.
+CREATE TABLE MOVMATR (
+  codditt VARCHAR(12) DEFAULT '',
+  mma_tipork VARCHAR(1) DEFAULT '',
+  mma_anno INT DEFAULT 0,
+  mma_serie VARCHAR(3) DEFAULT ' ',
+  mma_numdoc INT DEFAULT 0,
+  mma_riga INT DEFAULT 0,
+  mma_rigaa INT DEFAULT 0,
+  mma_quant DECIMAL(18,6) DEFAULT 0,
+  mma_matric VARCHAR(50) DEFAULT '',
+  mma_note VARCHAR(255) DEFAULT ''
+);
+
+-- Button layout of the point of sale, by store and department.
+CREATE TABLE CONFPULS (
+  codditt VARCHAR(12) DEFAULT '',
+  pu_codstab INT DEFAULT 0,
+  pu_codrere INT DEFAULT 0,
+  pu_pulsante INT DEFAULT 0,
+  pu_descr VARCHAR(60) DEFAULT '',
+  pu_codart VARCHAR(50) DEFAULT ''
+);
+
+-- Movements of gift cards and vouchers (mg_matric) and of prepaid cards (mg_codtes) by document.
+CREATE TABLE MOVGIFT (
+  codditt VARCHAR(12) DEFAULT '',
+  mg_matric VARCHAR(50) DEFAULT '',
+  mg_codtes INT DEFAULT 0,
+  mg_tipork VARCHAR(1) DEFAULT '',
+  mg_anno INT DEFAULT 0,
+  mg_serie VARCHAR(3) DEFAULT ' ',
+  mg_numdoc INT DEFAULT 0,
+  mg_valore DECIMAL(18,6) DEFAULT 0,
+  mg_valoreivato DECIMAL(18,6) DEFAULT 0
+);
+
+-- Gift-card articles: value, whether a card must be used up at once, expiry.
+CREATE TABLE ARTICOGIFT (
+  codditt VARCHAR(12) DEFAULT '',
+  ag_codart VARCHAR(50) DEFAULT '',
+  ag_valore DECIMAL(18,6) DEFAULT 0,
+  ag_asaldo VARCHAR(1) DEFAULT 'N',
+  ag_dtscad DATETIME
+);
+
+-- Loyalty points of a card by document.
+CREATE TABLE TESPUNTI (
+  codditt VARCHAR(12) DEFAULT '',
+  tp_codtes INT DEFAULT 0,
+  tp_tipork VARCHAR(1) DEFAULT '',
+  tp_anno INT DEFAULT 0,
+  tp_serie VARCHAR(3) DEFAULT ' ',
+  tp_numdoc INT DEFAULT 0,
+  tp_punti INT DEFAULT 0
+);
+
 
 -- ==== Cash register and POS terminal ====
 
