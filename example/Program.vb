@@ -44,6 +44,7 @@ Module Program
         With oPos.dttEt.Rows(0)
             .Item("et_conto") = 2001
             .Item("et_codpaga") = 2
+            .Item("et_tipobf") = 2
             oPos.CalcolaTotali()
             Console.WriteLine("Cliente " & .Item("et_conto").ToString & " " & oPos.dttClie.Rows(0)("an_descr1").ToString & _
                               ", pagamento " & .Item("et_codpaga").ToString & " " & .Item("xx_codpaga").ToString & ", agente " & .Item("xx_codagen").ToString)
@@ -75,7 +76,30 @@ Module Program
             Console.WriteLine("Documento " & dtr("tm_tipork").ToString & " n. " & dtr("tm_numdoc").ToString & "/" & dtr("tm_anno").ToString & _
                               ": " & dtr("righe").ToString & " righe, totale " & Imp(dtr("tm_totdoc")))
         Next
+
+        ' The receipt printed on the cash register: its program (the stand-in) answers in its folder.
+        oPos.GetRegistratoreCassa()
+        Dim dtrReg As DataRow = oPos.dttRegistratore.Rows(0)
+        Dim strFile As String = Path.Combine(Path.GetFullPath(dtrReg("tb_dirfile").ToString), dtrReg("tb_sanomefile").ToString)
+        Directory.CreateDirectory(Path.GetDirectoryName(strFile))
+        Dim oReg As Diagnostics.Process = Registratore(Path.GetDirectoryName(strFile), dtrReg("tb_sanomefile").ToString, dtrReg("tb_safilesema").ToString, "15")
+        Dim bStampato As Boolean = oPos.FileRegcassa()
+        oReg.WaitForExit(15000)
+        Console.WriteLine("File per il registratore " & strFile & ":" & vbCrLf & File.ReadAllText(strFile).TrimEnd)
+        Dim dttSco As New DataTable
+        If bStampato AndAlso oPos.CheckScontrinoStampato(dttSco) Then
+            Console.WriteLine("Scontrino n. " & dttSco.Rows(0)("tm_numsco").ToString & " del " & CDate(dttSco.Rows(0)("tm_datsco")).ToShortDateString & _
+                              " alle " & CDec(dttSco.Rows(0)("tm_orasco")).ToString("00.00").Replace(",", ":").Replace(".", ":"))
+        End If
     End Sub
+
+    ''' <summary>Starts the cash-register program that stands next to this one (through mono on Mono).</summary>
+    Function Registratore(ByVal ParamArray arArgomenti() As String) As Diagnostics.Process
+        Dim strExe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Registratore.exe")
+        Dim strArg As String = """" & String.Join(""" """, arArgomenti) & """"
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Return Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", """" & strExe & """ " & strArg) With {.UseShellExecute = False})
+        Return Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(strExe, strArg) With {.UseShellExecute = False})
+    End Function
 
     Function Imp(ByVal oValore As Object) As String
         Return CDec(oValore).ToString("0.00")

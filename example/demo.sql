@@ -48,7 +48,10 @@ INSERT INTO TABPORT (codditt, tb_codport, tb_desport) VALUES ('DEMO', 'F', 'Fran
 INSERT INTO ANAGRA (codditt, an_conto, an_tipo, an_descr1, an_citta, an_codpag, an_agente, an_vett, an_porto, an_listino) VALUES ('DEMO', 2001, 'C', 'Rossi SpA', 'Milano', 3, 5, 1, 'F', 1);
 -- ==== Documents ====
 -- ==== Cash register and POS terminal ====
-INSERT INTO TABREEC (codditt, tb_codreec, tb_desreec, tb_dirfile, tb_sagenfile, tb_sanomefile, tb_safilesema, tb_samaxdesart, tb_saesresto, tb_cfgstr2, tb_cfgstr3, tb_cfgnum1) VALUES ('DEMO', 1, 'Registratore di cassa', 'cassa', 'S', 'SR_DATI.TXT', 'SR_START.TXT', 24, 'S', 'R', 'START', 20);
+-- The workstation's register: its program reads SR_DATI.TXT in the folder ./cassa (next to where the
+-- example runs) when SR_START.TXT appears. A bill type with VAT-inclusive prices, as a fiscal receipt needs.
+INSERT INTO TABREEC (codditt, tb_codreec, tb_desreec, tb_dirfile, tb_sagenfile, tb_sanomefile, tb_safilesema, tb_samaxdesart, tb_saesresto, tb_saestppag, tb_cfgstr2, tb_cfgstr3, tb_cfgnum1) VALUES ('DEMO', 1, 'Registratore di cassa', './cassa', 'S', 'SR_DATI.TXT', 'SR_START.TXT', 24, 'S', 'S', 'R', 'START', 20);
 UPDATE TABREPC SET tb_codreec = 1 WHERE codditt = 'DEMO';
 UPDATE TABCIVA SET tb_reparto = 1 WHERE codditt = 'DEMO' AND tb_codciva = 22;
 UPDATE TABCIVA SET tb_reparto = 2 WHERE codditt = 'DEMO' AND tb_codciva = 10;
+INSERT INTO TABTPBF (codditt, tb_codtpbf, tb_destpbf, tb_tscorpo) VALUES ('DEMO', 2, 'Vendita al banco IVA inclusa', 'S');

@@ -60,7 +60,7 @@ Partial Public Class CLEREGSRE
 
     ''' <summary>
     ''' True means the caller should go on with the receipt, not that the line passed. A discarded
-    ''' line also returns True when the user agrees to continue.
+    ''' line also returns True when the user agrees to continue, with dQuant -1 so that it is left out.
     ''' </summary>
     Public Overridable Function GeneraFileSarema_CreaFile_TestPreliminari(ByVal bEsponiValoreNetto As Boolean, _
                                                                           ByRef dtrT As DataRow, _
@@ -72,12 +72,14 @@ Partial Public Class CLEREGSRE
                 AndAlso (NTSCDec(dtrT("ec_preziva")) * 100 < 0 _
                 And NTSCInt(dtrT("ec_acnum")) = 0 _
                 And NTSCStr(dtrT("xxo_gift")) = "N") Then
+                dQuant = -1
                 Return AvvisaRigaScartata( _
                     oApp.Tr(Me, 128693117972187500, "ATTENZIONE! Riga |" & NTSCStr(dtrT("ec_riga")) & "|, articolo |" & NTSCStr(dtrT("ec_descr")).ToUpper & "| con prezzo negativo. Riga scartata dalla stampa dello scontrino.") _
                     )
             End If
             dQuant = GeneraFileSarema_GetQta(dtrT)
             If dQuant > 9999 Then
+                dQuant = -1
                 Return AvvisaRigaScartata( _
                         oApp.Tr(Me, 128693119386250000, "Attenzione! impossibile stampare su registratore di cassa quantità superiori a 9999 (quantità indicata nella riga |" & dtrT("ec_riga").ToString & "|: |" & NTSCDec(dtrT("ec_quant")).ToString(oApp.FormatQta) & "|). Questa riga verrà scartata dalla stampa.") _
                         )
@@ -85,6 +87,7 @@ Partial Public Class CLEREGSRE
             If bEsponiValoreNetto = False Then
                 ' The multiplier only matters when gross prices are printed.
                 If NTSCInt(dtrT("ec_perqta")) <> 1 Then
+                    dQuant = -1
                     Return AvvisaRigaScartata( _
                         oApp.Tr(Me, 128693119764062500, "Attenzione! impossibile stampare su registratore di cassa prezzi con moltiplicatore diverso da 1 (moltiplicatore indicato nella riga |" & dtrT("ec_riga").ToString & "| : |" & dtrT("ec_perqta").ToString & "|). Questa riga verrà scartata dalla stampa.") _
                         )
@@ -92,6 +95,7 @@ Partial Public Class CLEREGSRE
             End If
             ' Prices are compared in cents, so the largest accepted price is 9999999.99.
             If NTSCDec(dtrT("ec_preziva")) * 100 > 999999999 Then
+                dQuant = -1
                 Return AvvisaRigaScartata( _
                     oApp.Tr(Me, 128693121642812500, "Attenzione! impossibile stampare su registratore di cassa prezzi superiori a 9999999.99 (prezzo indicato nella riga |" & dtrT("ec_riga").ToString & "| : |" & ((NTSCDec(dtrT("ec_preziva")) * 100) / 100).ToString(oApp.FormatPrzUn) & "|). Questa riga verrà scartata dalla stampa.") _
                     )

@@ -237,23 +237,23 @@ Partial Public Class CLEREGSRE
       dCoeffMoltipl = 100 + AliquotaIva(nIvaRif)
       If Not NTSCDec(dttEt.Rows(0)("et_speacc")) = 0 Then
         w1.WriteLine("PLUD,CODE[             ],n01" & _
-                       ",P" & (NTSCDec(dttEt.Rows(0)("et_speacc")) * dCoeffMoltipl) & _
+                       ",P" & ArrDbl(NTSCDec(dttEt.Rows(0)("et_speacc")) * dCoeffMoltipl, 0) & _
                        ",q1,:" & oApp.Tr(Me, 129942621730849776, "Trasporto") & ";")
       End If
       If Not NTSCDec(dttEt.Rows(0)("et_speimb")) = 0 Then
         w1.WriteLine("PLUD,CODE[             ],n01" & _
-                       ",P" & (NTSCDec(dttEt.Rows(0)("et_speimb")) * dCoeffMoltipl) & _
+                       ",P" & ArrDbl(NTSCDec(dttEt.Rows(0)("et_speimb")) * dCoeffMoltipl, 0) & _
                        ",q1,:" & oApp.Tr(Me, 129942622950724754, "Imballo") & ";")
       End If
       ' Collection and stamp charges are only sent when their document flags are "S".
       If Not NTSCDec(dttEt.Rows(0)("et_speinc")) = 0 AndAlso NTSCStr(dttEt.Rows(0)("et_flspinc")) = "S" Then
         w1.WriteLine("PLUD,CODE[             ],n01" & _
-                       ",P" & (NTSCDec(dttEt.Rows(0)("et_speinc")) * dCoeffMoltipl) & _
+                       ",P" & ArrDbl(NTSCDec(dttEt.Rows(0)("et_speinc")) * dCoeffMoltipl, 0) & _
                        ",q1,:" & oApp.Tr(Me, 129942622942287038, "Incasso") & ";")
       End If
       If Not NTSCDec(dttEt.Rows(0)("et_bolli")) = 0 AndAlso NTSCStr(dttEt.Rows(0)("et_flboll")) = "S" Then
         w1.WriteLine("PLUD,CODE[             ],n01" & _
-                       ",P" & (NTSCDec(dttEt.Rows(0)("et_bolli")) * dCoeffMoltipl) & _
+                       ",P" & ArrDbl(NTSCDec(dttEt.Rows(0)("et_bolli")) * dCoeffMoltipl, 0) & _
                        ",q1,:" & oApp.Tr(Me, 129942622934474338, "Bolli") & ";")
       End If
     Catch ex As Exception

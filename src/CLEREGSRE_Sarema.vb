@@ -69,6 +69,7 @@ Partial Public Class CLEREGSRE
                 GeneraFileSarema_CreaFile = False
                 Exit Function
             End If
+            If dPreINETTO < 0 Then Return True
 
             ''****** se già su 'ScontiAValore': niente da 'eliminare'*********************************
             If bScontiAValore Then
@@ -140,17 +141,19 @@ Partial Public Class CLEREGSRE
                         End If
                     Else
 
-                        ' Net row value: price times quantity, reduced by each row percentage in
+                        ' Net row value: price times the quantity the item line printed (the packs
+                        ' for a price per pack, ec_umprz "S"), reduced by each row percentage in
                         ' turn, minus ec_scontv, rounded, then scaled by
                         ' dMoltiplicatoreScontiTestata. For example, price 10, quantity 2,
                         ' ec_scont1 10, multiplier 1 gives 18.00. Unlike the gift values below,
                         ' this one is not divided by ec_perqta.
-                        dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) _
+                        Dim strColQta As String = If(NTSCStr(dtrT("ec_umprz")) = "S", "ec_colli", "ec_quant")
+                        dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT(strColQta)) _
                             * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 _
                             * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                             * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 _
                             * (100 - NTSCDec(dtrT("ec_scontp"))) / 100 - NTSCDec(dtrT("ec_scontv")), 2) * dMoltiplicatoreScontiTestata, 2)
-                        Dim dPrezzoIniziale As Decimal = ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")), 2)
+                        Dim dPrezzoIniziale As Decimal = ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT(strColQta)), 2)
                         Dim dScontoDeterminato As Decimal = ArrDbl(dPrezzoIniziale - dScontoVAL, 2)
                         Dim sPerc As String
                         Dim nSconti As Integer

@@ -368,9 +368,9 @@ Partial Public Class CLEREGSRE
 				Thread.Sleep(25)
 			Next
 			If File.Exists(strFileCompleto) = True Then File.Delete(strFileCompleto)
-			' The FINESCO file is found by replacing "SR_DATI" anywhere in the full path, so it is
-			' deleted only when that text appears in it.
-			If File.Exists(strFileCompleto.Replace("SR_DATI", "FINESCO")) = True Then File.Delete(strFileCompleto.Replace("SR_DATI", "FINESCO"))
+			' The FINESCO file is named as VerificaScontrinoStampato looks for it: the file name
+			' upper-cased, with "SR_DATI" replaced.
+			If File.Exists(strPath & strFile.ToUpper.Replace("SR_DATI", "FINESCO")) = True Then File.Delete(strPath & strFile.ToUpper.Replace("SR_DATI", "FINESCO"))
 			' Append mode starts from an empty file here, because any previous file was deleted
 			' just above.
 			tmStrFLGScC = New StreamWriter(strFileCompleto, True)
@@ -492,12 +492,13 @@ Partial Public Class CLEREGSRE
 					End If
 				End If
 
+				' Only the fiscal receipt: the non-fiscal one has its reference inside its block.
+				Call GeneraFileSarema_AggiungiRiferimentiDoc(tmStrFLGScC, False, 2)
 			End If
 
 
 			' Runs for both fiscal and non-fiscal files. CLFS; is written only for types A and S,
 			' the same types that get the invoice header.
-			Call GeneraFileSarema_AggiungiRiferimentiDoc(tmStrFLGScC, False, 2)
 			Select Case CLN__STD.NTSCStr(dttEt.Rows(0).Item("et_tipork"))
 				Case "A", "S"
 					tmStrFLGScC.WriteLine("CLFS;")

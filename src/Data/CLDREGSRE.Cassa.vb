@@ -10,7 +10,7 @@ Partial Public Class CLDREGSRE
     Public Overridable Function GetWhereStampaRegCassa(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                                                        ByVal lNumdoc As Integer) As String
         Return "codditt = " & CLN__STD.CStrSQL(strDitta) & " AND mm_tipork = " & CLN__STD.CStrSQL(strTipork) & _
-               " AND mm_anno = " & nAnno.ToString & " AND mm_serie = " & CLN__STD.CStrSQL(CLN__STD.TrascodificaSerie(strSerie)) & _
+               " AND mm_anno = " & nAnno.ToString & " AND mm_serie = " & CLN__STD.CStrSQL(strSerie) & _
                " AND mm_numdoc = " & lNumdoc.ToString
     End Function
 
@@ -18,7 +18,7 @@ Partial Public Class CLDREGSRE
     Public Overridable Function CaricaRigheDocumento(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                                                      ByVal lNumdoc As Integer) As DataTable
         Dim dtt As DataTable = OpenRecordset("SELECT * FROM MOVMAG WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 ORDER BY mm_riga", _
-                                             strDitta, strTipork, nAnno, CLN__STD.TrascodificaSerie(strSerie), lNumdoc)
+                                             strDitta, strTipork, nAnno, strSerie, lNumdoc)
         dtt.TableName = "Tab1"
         Return dtt
     End Function
@@ -27,7 +27,7 @@ Partial Public Class CLDREGSRE
     Public Overridable Function AggiornaDataNumeroSco(ByVal strDitta As String, ByVal dtrEt As DataRow, ByVal dtDatsco As Date, ByVal dOrasco As Decimal, _
                                                       ByVal lNumsco As Integer) As Boolean
         Dim arChiave() As Object = {strDitta, CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), _
-                                    CLN__STD.TrascodificaSerie(CLN__STD.NTSCStr(dtrEt("et_serie"))), CLN__STD.NTSCInt(dtrEt("et_numcom")), _
+                                    CLN__STD.NTSCStr(dtrEt("et_serie")), CLN__STD.NTSCInt(dtrEt("et_numcom")), _
                                     lNumsco, dtDatsco, dOrasco}
         If Execute("UPDATE TESTMAGC SET tm_numsco = @p5, tm_datsco = @p6, tm_orasco = @p7 WHERE codditt = @p0 AND tm_tipork = @p1" & _
                    " AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4", arChiave) = 0 Then
@@ -47,7 +47,7 @@ Partial Public Class CLDREGSRE
     Public Overridable Sub AggiornaPagamentoDaPOS(ByVal oDoc As NTSDoc, ByVal strIndice As String, ByVal lCodpaga As Integer)
         Execute("UPDATE TESTMAG SET " & If(strIndice = "2", "tm_codpaga2", "tm_codpaga") & " = @p5 WHERE codditt = @p0 AND tm_tipork = @p1" & _
                 " AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4", _
-                oDoc.strDitta, oDoc.strTipork, oDoc.nAnno, CLN__STD.TrascodificaSerie(oDoc.strSerie), oDoc.lNumdoc, lCodpaga)
+                oDoc.strDitta, oDoc.strTipork, oDoc.nAnno, oDoc.strSerie, oDoc.lNumdoc, lCodpaga)
     End Sub
 
 End Class
