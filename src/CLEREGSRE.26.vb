@@ -149,9 +149,7 @@ Partial Public Class CLEREGSRE
             End If
 
 
-            DeterminaResiduoGiftCard(dttMovimenti, bSkipCheckInDocu, dResiduo, dResiduoIva)
-
-            Return True
+            Return DeterminaResiduoGiftCard(dttMovimenti, bSkipCheckInDocu, dResiduo, dResiduoIva)
         Catch ex As Exception
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(ex, Me))
@@ -187,7 +185,7 @@ Partial Public Class CLEREGSRE
                 Return False
             End If
 
-            DeterminaResiduoGiftCard(dttMovimenti, False, dResiduo, dResidivo)
+            If Not DeterminaResiduoGiftCard(dttMovimenti, False, dResiduo, dResidivo) Then Return False
 
 
             ' "B" marks the row as a voucher. The credit and the strBuoniASaldo setting are stored
@@ -272,6 +270,7 @@ Partial Public Class CLEREGSRE
                 Return False
             End If
 
+            Return True
 
         Catch ex As Exception
             If GestErrorCallThrow() Then

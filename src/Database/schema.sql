@@ -290,7 +290,7 @@ CREATE TABLE SERIEPC (
   sp_serie VARCHAR(3) DEFAULT ' '
 );
 
--- Return cases of a sale.
+-- Return cases of a sale, numbered (pr_progr) by store (pr_codstab).
 CREATE TABLE REPRATRESI (
   codditt VARCHAR(12) DEFAULT '',
   pr_progr INT DEFAULT 0,
@@ -311,7 +311,8 @@ CREATE TABLE REPRATRESI (
   pr_telef VARCHAR(30) DEFAULT '',
   pr_fax VARCHAR(30) DEFAULT '',
   pr_email VARCHAR(60) DEFAULT '',
-  pr_totpratica DECIMAL(18,6) DEFAULT 0
+  pr_totpratica DECIMAL(18,6) DEFAULT 0,
+  pr_codstab INT DEFAULT 0
 );
 
 CREATE TABLE TESTCOM (
@@ -1163,5 +1164,92 @@ CREATE TABLE MOVORD (
 -- ==== Cash register and POS terminal ====
 
 -- ==== Gift cards, vouchers, prepaid cards, points, returns ====
+
+-- Gift-card articles: the value of a card (ag_valore), whether its credit is spent only when it
+-- covers the whole amount due (ag_asaldo 'S') and the day after which a card can no longer be
+-- sold nor spent (ag_dtscad).
+CREATE TABLE ARTICOGIFT (
+  codditt VARCHAR(12) DEFAULT '',
+  ag_codart VARCHAR(50) DEFAULT '',
+  ag_valore DECIMAL(18,6) DEFAULT 0,
+  ag_asaldo VARCHAR(1) DEFAULT 'N',
+  ag_dtscad DATETIME
+);
+
+-- Movements of gift cards and vouchers (mg_matric: the card's or voucher's code, mg_codart: the
+-- gift-card article, 'D' for a voucher) and of prepaid cards (mg_codtes), each booked by a
+-- document (mg_tipork, mg_anno, mg_serie, mg_numdoc). A card's credit is the sum of its
+-- movements (net mg_valore, with VAT mg_valoreivato): a sale or a top-up adds, a use or a
+-- payment takes away. mg_progrmc is the cash movement (MOVCASSA) of a top-up.
+CREATE TABLE MOVGIFT (
+  mg_progr INTEGER PRIMARY KEY,
+  codditt VARCHAR(12) DEFAULT '',
+  mg_matric VARCHAR(50) DEFAULT '',
+  mg_codtes INT DEFAULT 0,
+  mg_codart VARCHAR(50) DEFAULT '',
+  mg_dtmov DATETIME,
+  mg_dtscad DATETIME,
+  mg_tipork VARCHAR(1) DEFAULT '',
+  mg_anno INT DEFAULT 0,
+  mg_serie VARCHAR(3) DEFAULT ' ',
+  mg_numdoc INT DEFAULT 0,
+  mg_valore DECIMAL(18,6) DEFAULT 0,
+  mg_valoreivato DECIMAL(18,6) DEFAULT 0,
+  mg_progrmc INT DEFAULT 0
+);
+
+-- Prepaid and loyalty cards of the customers (et_codtes of a sale).
+CREATE TABLE RETESSERE (
+  codditt VARCHAR(12) DEFAULT '',
+  ret_codtes INT DEFAULT 0,
+  ret_descr VARCHAR(60) DEFAULT ''
+);
+
+-- Loyalty points a document booked on a card.
+CREATE TABLE PUNTITES (
+  codditt VARCHAR(12) DEFAULT '',
+  pu_codtes INT DEFAULT 0,
+  pu_tipork VARCHAR(1) DEFAULT '',
+  pu_anno INT DEFAULT 0,
+  pu_serie VARCHAR(3) DEFAULT ' ',
+  pu_numdoc INT DEFAULT 0,
+  pu_punti INT DEFAULT 0,
+  pu_datmov DATETIME
+);
+
+-- The prize catalogue: a prize costs pm_punti points and is in the catalogue from pm_dtini to
+-- pm_dtfin (open when empty).
+CREATE TABLE PREMI (
+  codditt VARCHAR(12) DEFAULT '',
+  pm_codpremio INT DEFAULT 0,
+  pm_descr VARCHAR(60) DEFAULT '',
+  pm_punti INT DEFAULT 0,
+  pm_dtini DATETIME,
+  pm_dtfin DATETIME
+);
+
+-- Retail operation types of the cash movements: tb_ricarica 'S' marks the card top-up.
+CREATE TABLE TABRETO (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codreto INT DEFAULT 0,
+  tb_desreto VARCHAR(60) DEFAULT '',
+  tb_ricarica VARCHAR(1) DEFAULT 'N'
+);
+
+-- Cash movements of the tills (mc_progr numbers them by company).
+CREATE TABLE MOVCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  mc_progr INT DEFAULT 0,
+  mc_causale VARCHAR(1) DEFAULT '',
+  mc_codreto INT DEFAULT 0,
+  mc_conto INT DEFAULT 0,
+  mc_note VARCHAR(255) DEFAULT '',
+  mc_codpaga INT DEFAULT 0,
+  mc_importo DECIMAL(18,6) DEFAULT 0,
+  mc_opnome VARCHAR(60) DEFAULT '',
+  mc_datmov DATETIME,
+  mc_oramovi DECIMAL(18,6) DEFAULT 0,
+  mc_codrepc VARCHAR(60) DEFAULT ''
+);
 
 -- ==== Imports ====

@@ -141,16 +141,37 @@ Public Class CLERECORE
         Throw New NotImplementedException("ApriOrdine")
     End Function
 
+    ''' <summary>
+    ''' The customer's card strTessera (RETESSERE) with its credit in xx_residuo, the sum of its
+    ''' movements; an unknown card is reported and refused.
+    ''' </summary>
     Public Overridable Function ValidaTessera(ByVal strTessera As String, ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("ValidaTessera")
+        dtt = ocldBase.OpenRecordset("SELECT * FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDittaCorrente, CLN__STD.NTSCInt(strTessera))
+        If dtt.Rows.Count = 0 Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Tessera |" & strTessera & "| inesistente")))
+            Return False
+        End If
+        dtt.Columns.Add("xx_residuo", GetType(Decimal))
+        dtt.Rows(0)("xx_residuo") = CLN__STD.NTSCDec(ocldBase.OpenRecordset("SELECT SUM(mg_valoreivato) FROM MOVGIFT WHERE codditt = @p0 AND mg_codtes = @p1", _
+                                                                            strDittaCorrente, CLN__STD.NTSCInt(strTessera)).Rows(0)(0))
+        Return True
     End Function
 
+    ''' <summary>The points the card has collected (0 without a card).</summary>
     Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
-        Throw New NotImplementedException("TotalePuntiCatalogoCorrente")
+        nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(pu_punti) FROM PUNTITES WHERE codditt = @p0 AND pu_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
     End Sub
 
+    ''' <summary>The prizes of today's catalogue that the card's points can take (PremiRitirabili).</summary>
+    Public dttPremi As DataTable = New DataTable
+
+    ''' <summary>Loads into dttPremi the prizes of today's catalogue the card's points reach.</summary>
     Public Overridable Sub PremiRitirabili(ByVal lTessera As Integer)
-        Throw New NotImplementedException("PremiRitirabili")
+        Dim nPunti As Integer
+        TotalePuntiCatalogoCorrente(lTessera, nPunti)
+        dttPremi = ocldBase.OpenRecordset("SELECT * FROM PREMI WHERE codditt = @p0 AND pm_punti <= @p1 AND @p2 <> 0" & _
+                                          " AND (pm_dtini IS NULL OR date(pm_dtini) <= date(@p3)) AND (pm_dtfin IS NULL OR date(pm_dtfin) >= date(@p3))" & _
+                                          " ORDER BY pm_punti DESC", strDittaCorrente, nPunti, lTessera, Date.Today)
     End Sub
 
 End Class
