@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Data layer of the sale: gift cards, vouchers, prepaid and loyalty cards, return practices.
-''' Card and voucher movements live in MOVGIFT, points in PUNTITES, return cases in REPRATRESI.
+''' Card and voucher movements live in MOVGIFT, points in TESPUNTI, return cases in REPRATRESI.
 ''' </summary>
 Partial Public Class CLDREGSRE
 
@@ -110,9 +110,11 @@ Partial Public Class CLDREGSRE
         Return If(dtt.Rows.Count > 0, CLN__STD.NTSCInt(dtt.Rows(0)(0)), 0)
     End Function
 
-    ''' <summary>Links the card movement of the top-up made by cash movement lProgr to the document.</summary>
+    ''' <summary>Links the top-up made by cash movement lProgr, and its card movement, to the document.</summary>
     Public Overridable Sub AggiornaRiferimentiDocSuMovgift(ByVal strDitta As String, ByVal lProgr As Integer, ByVal strTipork As String, ByVal nAnno As Integer, _
                                                           ByVal strSerie As String, ByVal lNumdoc As Integer)
+        Execute("UPDATE MOVCASSA SET mc_tipork = @p2, mc_anno = @p3, mc_serie = @p4, mc_numdoc = @p5 WHERE codditt = @p0 AND mc_progr = @p1", _
+                strDitta, lProgr, strTipork, nAnno, strSerie, lNumdoc)
         Execute("UPDATE MOVGIFT SET mg_tipork = @p2, mg_anno = @p3, mg_serie = @p4, mg_numdoc = @p5 WHERE codditt = @p0 AND mg_progrmc = @p1", _
                 strDitta, lProgr, strTipork, nAnno, strSerie, lNumdoc)
     End Sub
@@ -120,22 +122,22 @@ Partial Public Class CLDREGSRE
     ''' <summary>The loyalty points booked by a document (one row, column punti; none when none).</summary>
     Public Overridable Sub PuntiCollegati(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                                           ByVal lNumdoc As Integer, ByRef dtt As DataTable)
-        dtt = OpenRecordset("SELECT SUM(pu_punti) AS punti FROM PUNTITES WHERE codditt = @p0 AND pu_tipork = @p1 AND pu_anno = @p2 AND pu_serie = @p3 AND pu_numdoc = @p4" & _
-                            " GROUP BY pu_tipork", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        dtt = OpenRecordset("SELECT SUM(tp_punti) AS punti FROM TESPUNTI WHERE codditt = @p0 AND tp_tipork = @p1 AND tp_anno = @p2 AND tp_serie = @p3 AND tp_numdoc = @p4" & _
+                            " GROUP BY tp_tipork", strDitta, strTipork, nAnno, strSerie, lNumdoc)
     End Sub
 
     ''' <summary>Books the points of the document of the header row (xx_totpunti) on its card, under series strSerie.</summary>
     Public Overridable Function SalvaPunti(ByVal dtrEt As DataRow, ByVal strSerie As String) As Boolean
         If CLN__STD.NTSCInt(dtrEt("et_codtes")) = 0 Then Return True
-        Execute("INSERT INTO PUNTITES (codditt, pu_codtes, pu_tipork, pu_anno, pu_serie, pu_numdoc, pu_punti, pu_datmov) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", _
+        Execute("INSERT INTO TESPUNTI (codditt, tp_codtes, tp_tipork, tp_anno, tp_serie, tp_numdoc, tp_punti) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", _
                 CLN__STD.NTSCStr(dtrEt("codditt")), CLN__STD.NTSCInt(dtrEt("et_codtes")), CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), _
-                strSerie, CLN__STD.NTSCInt(dtrEt("et_numcom")), CLN__STD.NTSCInt(dtrEt("xx_totpunti")), CLN__STD.NTSCDate(dtrEt("et_datcom")).Date)
+                strSerie, CLN__STD.NTSCInt(dtrEt("et_numcom")), CLN__STD.NTSCInt(dtrEt("xx_totpunti")))
         Return True
     End Function
 
     ''' <summary>Cancels the points booked by the document of the header row.</summary>
     Public Overridable Function CancellaPunti(ByVal dtrEt As DataRow) As Boolean
-        Execute("DELETE FROM PUNTITES WHERE codditt = @p0 AND pu_tipork = @p1 AND pu_anno = @p2 AND pu_serie = @p3 AND pu_numdoc = @p4", _
+        Execute("DELETE FROM TESPUNTI WHERE codditt = @p0 AND tp_tipork = @p1 AND tp_anno = @p2 AND tp_serie = @p3 AND tp_numdoc = @p4", _
                 CLN__STD.NTSCStr(dtrEt("codditt")), CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), CLN__STD.NTSCStr(dtrEt("et_serie")), _
                 CLN__STD.NTSCInt(dtrEt("et_numcom")))
         Return True

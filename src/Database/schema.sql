@@ -1206,15 +1206,14 @@ CREATE TABLE RETESSERE (
 );
 
 -- Loyalty points a document booked on a card.
-CREATE TABLE PUNTITES (
+CREATE TABLE TESPUNTI (
   codditt VARCHAR(12) DEFAULT '',
-  pu_codtes INT DEFAULT 0,
-  pu_tipork VARCHAR(1) DEFAULT '',
-  pu_anno INT DEFAULT 0,
-  pu_serie VARCHAR(3) DEFAULT ' ',
-  pu_numdoc INT DEFAULT 0,
-  pu_punti INT DEFAULT 0,
-  pu_datmov DATETIME
+  tp_codtes INT DEFAULT 0,
+  tp_tipork VARCHAR(1) DEFAULT '',
+  tp_anno INT DEFAULT 0,
+  tp_serie VARCHAR(3) DEFAULT ' ',
+  tp_numdoc INT DEFAULT 0,
+  tp_punti INT DEFAULT 0
 );
 
 -- The prize catalogue: a prize costs pm_punti points and is in the catalogue from pm_dtini to
@@ -1236,10 +1235,15 @@ CREATE TABLE TABRETO (
   tb_ricarica VARCHAR(1) DEFAULT 'N'
 );
 
--- Cash movements of the tills (mc_progr numbers them by company).
+-- Cash movements of the tills (mc_progr numbers them by company), with the document they
+-- belong to (mc_tipork, mc_anno, mc_serie, mc_numdoc).
 CREATE TABLE MOVCASSA (
   codditt VARCHAR(12) DEFAULT '',
   mc_progr INT DEFAULT 0,
+  mc_tipork VARCHAR(1) DEFAULT '',
+  mc_anno INT DEFAULT 0,
+  mc_serie VARCHAR(3) DEFAULT ' ',
+  mc_numdoc INT DEFAULT 0,
   mc_causale VARCHAR(1) DEFAULT '',
   mc_codreto INT DEFAULT 0,
   mc_conto INT DEFAULT 0,

@@ -159,7 +159,7 @@ Public Class CLERECORE
 
     ''' <summary>The points the card has collected (0 without a card).</summary>
     Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
-        nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(pu_punti) FROM PUNTITES WHERE codditt = @p0 AND pu_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
+        nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(tp_punti) FROM TESPUNTI WHERE codditt = @p0 AND tp_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
     End Sub
 
     ''' <summary>The prizes of today's catalogue that the card's points can take (PremiRitirabili).</summary>
