@@ -104,17 +104,22 @@ CREATE TABLE TABPEAC (
   tb_ascorpo VARCHAR(1) DEFAULT 'N'
 );
 
--- Payments.
+-- Payments, with their instalment terms: tb_numrate instalments of type tb_tippaga, the first
+-- tb_ggprima days after the reference date (after the end of its month when tb_decpaga is 2),
+-- then one every tb_ggrate days, and tb_ivaprima 'S' puts all the VAT on the first instalment.
 CREATE TABLE TABPAGA (
   codditt VARCHAR(12) DEFAULT '',
   tb_codpaga INT DEFAULT 0,
   tb_despaga VARCHAR(60) DEFAULT '',
-  tb_tippaga VARCHAR(1) DEFAULT '',
+  tb_tippaga INT DEFAULT 1,
   tb_tipincecr VARCHAR(1) DEFAULT '',
   tb_numrate INT DEFAULT 1,
   tb_decpaga INT DEFAULT 0,
   tb_speinca DECIMAL(18,6) DEFAULT 0,
-  tb_scopaga DECIMAL(18,6) DEFAULT 0
+  tb_scopaga DECIMAL(18,6) DEFAULT 0,
+  tb_ggprima INT DEFAULT 0,
+  tb_ggrate INT DEFAULT 30,
+  tb_ivaprima VARCHAR(1) DEFAULT 'N'
 );
 
 -- Bill/invoice types of the documents.
@@ -136,7 +141,8 @@ CREATE TABLE TABTPBF (
   tb_tcaumag INT DEFAULT 0,
   tb_tprofor VARCHAR(1) DEFAULT 'N',
   tb_tscorpo VARCHAR(1) DEFAULT 'N',
-  tb_przbol VARCHAR(1) DEFAULT 'N'
+  tb_przbol VARCHAR(1) DEFAULT 'N',
+  tb_splitpay VARCHAR(1) DEFAULT 'N'
 );
 
 -- VAT codes.
@@ -167,6 +173,15 @@ CREATE TABLE TESTMAGC (
   tm_numsco INT DEFAULT 0,
   tm_datsco DATETIME,
   tm_orasco DECIMAL(18,6) DEFAULT 0,
+  tm_codrepc VARCHAR(60) DEFAULT '',
+  tm_codstab INT DEFAULT 0,
+  tm_datpromo DATETIME,
+  tm_orpromo DECIMAL(18,6) DEFAULT 0,
+  tm_codtes INT DEFAULT 0,
+  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
+  tm_pagato2valu INT DEFAULT 0,
+  tm_retail VARCHAR(1) DEFAULT 'N',
   tm_ccontr_1 INT DEFAULT 0,
   tm_ccontr_2 INT DEFAULT 0,
   tm_ccontr_3 INT DEFAULT 0,
@@ -255,7 +270,9 @@ CREATE TABLE ANAGRA (
   an_vett INT DEFAULT 0,
   an_vett2 INT DEFAULT 0,
   an_contfatt INT DEFAULT 0,
-  an_listino INT DEFAULT 0
+  an_listino INT DEFAULT 0,
+  an_fido DECIMAL(18,6) DEFAULT 0,
+  an_ultagg DATETIME
 );
 
 -- Delivery destinations of the customers.
@@ -601,7 +618,6 @@ CREATE TABLE TESTMAG (
   tm_tipork VARCHAR(255) DEFAULT '',
   tm_serie VARCHAR(255) DEFAULT '',
   tm_scorpo VARCHAR(255) DEFAULT '',
-  tm_codrepc VARCHAR(255) DEFAULT '',
   tm_opnome VARCHAR(255) DEFAULT '',
   tm_opcreaz VARCHAR(255) DEFAULT '',
   tm_note VARCHAR(255) DEFAULT '',
@@ -623,7 +639,6 @@ CREATE TABLE TESTMAG (
   tm_porto VARCHAR(255) DEFAULT '',
   tm_intra VARCHAR(255) DEFAULT '',
   tm_proforma VARCHAR(255) DEFAULT '',
-  tm_retail VARCHAR(255) DEFAULT '',
   tm_soloasa VARCHAR(255) DEFAULT '',
   tm_subcommeca VARCHAR(255) DEFAULT '',
   tm_vistato VARCHAR(255) DEFAULT '',
@@ -663,8 +678,6 @@ CREATE TABLE TESTMAG (
   tm_codntra INT DEFAULT 0,
   tm_codrsta INT DEFAULT 0,
   tm_codstag INT DEFAULT 0,
-  tm_codstab INT DEFAULT 0,
-  tm_codtes INT DEFAULT 0,
   tm_commeca INT DEFAULT 0,
   tm_controp INT DEFAULT 0,
   tm_tipobf INT DEFAULT 0,
@@ -678,7 +691,6 @@ CREATE TABLE TESTMAG (
   tm_annpar INT DEFAULT 0,
   tm_numpar INT DEFAULT 0,
   tm_ccambiati INT DEFAULT 0,
-  tm_pagato2valu INT DEFAULT 0,
   tm_codiva_1 INT DEFAULT 0,
   tm_codiva_2 INT DEFAULT 0,
   tm_codiva_3 INT DEFAULT 0,
@@ -692,8 +704,6 @@ CREATE TABLE TESTMAG (
   tm_impprov DECIMAL(18,6) DEFAULT 0,
   tm_pagato DECIMAL(18,6) DEFAULT 0,
   tm_pagato2 DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2v DECIMAL(18,6) DEFAULT 0,
-  tm_pagato2cambio DECIMAL(18,6) DEFAULT 0,
   tm_peso DECIMAL(18,6) DEFAULT 0,
   tm_pesonetto DECIMAL(18,6) DEFAULT 0,
   tm_resto DECIMAL(18,6) DEFAULT 0,
@@ -712,7 +722,6 @@ CREATE TABLE TESTMAG (
   tm_totprov DECIMAL(18,6) DEFAULT 0,
   tm_totprov2 DECIMAL(18,6) DEFAULT 0,
   tm_oriniz DECIMAL(18,6) DEFAULT 0,
-  tm_orpromo DECIMAL(18,6) DEFAULT 0,
   tm_orcreaz DECIMAL(18,6) DEFAULT 0,
   tm_imponib_1 DECIMAL(18,6) DEFAULT 0,
   tm_imponib_2 DECIMAL(18,6) DEFAULT 0,
@@ -741,9 +750,7 @@ CREATE TABLE TESTMAG (
   tm_datdoc DATETIME,
   tm_dtcomiva DATETIME,
   tm_dtiniz DATETIME,
-  tm_datcons DATETIME,
   tm_datpar DATETIME,
-  tm_datpromo DATETIME,
   tm_datcreaz DATETIME,
   tm_datapag DATETIME,
   tm_datapag2 DATETIME,
@@ -888,25 +895,17 @@ CREATE TABLE TESTORD (
   td_riferim VARCHAR(255) DEFAULT '',
   td_acuradi VARCHAR(255) DEFAULT '',
   td_alfpar VARCHAR(255) DEFAULT '',
-  td_andescr1 VARCHAR(255) DEFAULT '',
-  td_andescr2 VARCHAR(255) DEFAULT '',
-  td_anindir VARCHAR(255) DEFAULT '',
-  td_ancap VARCHAR(255) DEFAULT '',
-  td_ancitta VARCHAR(255) DEFAULT '',
   td_anprov VARCHAR(255) DEFAULT '',
-  td_ancodfis VARCHAR(255) DEFAULT '',
   td_aspetto VARCHAR(255) DEFAULT '',
   td_banc1 VARCHAR(255) DEFAULT '',
   td_banc2 VARCHAR(255) DEFAULT '',
   td_codcfam VARCHAR(255) DEFAULT '',
-  td_codport VARCHAR(255) DEFAULT '',
   td_porto VARCHAR(255) DEFAULT '',
   td_intra VARCHAR(255) DEFAULT '',
   td_proforma VARCHAR(255) DEFAULT '',
   td_retail VARCHAR(255) DEFAULT '',
   td_soloasa VARCHAR(255) DEFAULT '',
   td_subcommeca VARCHAR(255) DEFAULT '',
-  td_vistato VARCHAR(255) DEFAULT '',
   td_flboll VARCHAR(255) DEFAULT '',
   td_flspinc VARCHAR(255) DEFAULT '',
   td_stampato VARCHAR(255) DEFAULT '',
@@ -935,13 +934,10 @@ CREATE TABLE TESTORD (
   td_magaz INT DEFAULT 0,
   td_magaz2 INT DEFAULT 0,
   td_magimp INT DEFAULT 0,
-  td_causale INT DEFAULT 0,
   td_caustra INT DEFAULT 0,
   td_codcena INT DEFAULT 0,
   td_coddivi INT DEFAULT 0,
   td_codese INT DEFAULT 0,
-  td_codntra INT DEFAULT 0,
-  td_codrsta INT DEFAULT 0,
   td_codstag INT DEFAULT 0,
   td_codstab INT DEFAULT 0,
   td_codtes INT DEFAULT 0,
@@ -1059,9 +1055,7 @@ CREATE TABLE MOVORD (
   mo_flsc4mod VARCHAR(255) DEFAULT '',
   mo_flsc5mod VARCHAR(255) DEFAULT '',
   mo_flsc6mod VARCHAR(255) DEFAULT '',
-  mo_flstat VARCHAR(255) DEFAULT '',
   mo_matric VARCHAR(255) DEFAULT '',
-  mo_nmatric VARCHAR(255) DEFAULT '',
   mo_stasino VARCHAR(255) DEFAULT 'S',
   mo_tctaglia VARCHAR(255) DEFAULT '',
   mo_tiporiga VARCHAR(255) DEFAULT 'N',
@@ -1069,20 +1063,12 @@ CREATE TABLE MOVORD (
   mo_ump VARCHAR(255) DEFAULT '',
   mo_umprz VARCHAR(255) DEFAULT '',
   mo_unmis VARCHAR(255) DEFAULT '',
-  mo_actipo VARCHAR(255) DEFAULT '',
-  mo_acserie VARCHAR(255) DEFAULT '',
-  mo_orserie VARCHAR(255) DEFAULT '',
-  mo_ortipo VARCHAR(255) DEFAULT '',
   mo_codcfam VARCHAR(255) DEFAULT '',
-  mo_codnomc VARCHAR(255) DEFAULT '',
   mo_subcommeca VARCHAR(255) DEFAULT '',
   mo_salcon VARCHAR(255) DEFAULT '',
-  mo_proorig VARCHAR(255) DEFAULT '',
   mo_anno INT DEFAULT 0,
   mo_numord INT DEFAULT 0,
   mo_riga INT DEFAULT 0,
-  mo_causale INT DEFAULT 0,
-  mo_causale2 INT DEFAULT 0,
   mo_codcena INT DEFAULT 0,
   mo_coddivi INT DEFAULT 0,
   mo_codiva INT DEFAULT 0,
@@ -1094,11 +1080,6 @@ CREATE TABLE MOVORD (
   mo_magaz INT DEFAULT 0,
   mo_magaz2 INT DEFAULT 0,
   mo_ktriga INT DEFAULT 0,
-  mo_oranno INT DEFAULT 0,
-  mo_ornum INT DEFAULT 0,
-  mo_orriga INT DEFAULT 0,
-  mo_acanno INT DEFAULT 0,
-  mo_acnum INT DEFAULT 0,
   mo_codclie INT DEFAULT 0,
   mo_lotto INT DEFAULT 0,
   mo_tcindtagl INT DEFAULT 0,
@@ -1118,7 +1099,6 @@ CREATE TABLE MOVORD (
   mo_misura1 DECIMAL(18,6) DEFAULT 0,
   mo_misura2 DECIMAL(18,6) DEFAULT 0,
   mo_misura3 DECIMAL(18,6) DEFAULT 0,
-  mo_percvst DECIMAL(18,6) DEFAULT 0,
   mo_perqta DECIMAL(18,6) DEFAULT 1,
   mo_prelist DECIMAL(18,6) DEFAULT 0,
   mo_preziva DECIMAL(18,6) DEFAULT 0,
@@ -1129,6 +1109,7 @@ CREATE TABLE MOVORD (
   mo_przpiva DECIMAL(18,6) DEFAULT 0,
   mo_qtap DECIMAL(18,6) DEFAULT 0,
   mo_quant DECIMAL(18,6) DEFAULT 0,
+  mo_quaeva DECIMAL(18,6) DEFAULT 0,
   mo_scont1 DECIMAL(18,6) DEFAULT 0,
   mo_scont2 DECIMAL(18,6) DEFAULT 0,
   mo_scont3 DECIMAL(18,6) DEFAULT 0,
@@ -1138,11 +1119,8 @@ CREATE TABLE MOVORD (
   mo_scontp DECIMAL(18,6) DEFAULT 0,
   mo_scontv DECIMAL(18,6) DEFAULT 0,
   mo_valore DECIMAL(18,6) DEFAULT 0,
-  mo_valstat DECIMAL(18,6) DEFAULT 0,
   mo_vprovv DECIMAL(18,6) DEFAULT 0,
   mo_vprovv2 DECIMAL(18,6) DEFAULT 0,
-  mo_massakg DECIMAL(18,6) DEFAULT 0,
-  mo_massaum2 DECIMAL(18,6) DEFAULT 0,
   mo_ricimp DECIMAL(18,6) DEFAULT 0,
   mo_qtadisimp DECIMAL(18,6) DEFAULT 0,
   mo_valdisimp DECIMAL(18,6) DEFAULT 0,
@@ -1400,21 +1378,108 @@ CREATE TABLE RETAILAUT (codditt VARCHAR(12) DEFAULT '', ra_opnome VARCHAR(60) DE
 
 -- ==== Header, totals and the ticket ====
 
--- ==== Documents ====
+-- Agents, carriers, our banks, seasons, packaging aspect, transaction natures, statistical
+-- regimes (numeric codes), delivery terms and transport modes (text codes).
+CREATE TABLE TABCAGE (codditt VARCHAR(12) DEFAULT '', tb_codcage INT DEFAULT 0, tb_descage VARCHAR(60) DEFAULT '');
+CREATE TABLE TABVETT (codditt VARCHAR(12) DEFAULT '', tb_codvett INT DEFAULT 0, tb_desvett VARCHAR(60) DEFAULT '', tb_codforn INT DEFAULT 0);
+CREATE TABLE TABBANC (codditt VARCHAR(12) DEFAULT '', tb_codbanc INT DEFAULT 0, tb_desbanc VARCHAR(60) DEFAULT '');
+CREATE TABLE TABSTAG (codditt VARCHAR(12) DEFAULT '', tb_codstag INT DEFAULT 0, tb_desstag VARCHAR(60) DEFAULT '');
+CREATE TABLE TABASPE (codditt VARCHAR(12) DEFAULT '', tb_codaspe INT DEFAULT 0, tb_desaspe VARCHAR(60) DEFAULT '');
+CREATE TABLE TABNTRA (codditt VARCHAR(12) DEFAULT '', tb_codntra INT DEFAULT 0, tb_desntra VARCHAR(60) DEFAULT '');
+CREATE TABLE TABRSTA (codditt VARCHAR(12) DEFAULT '', tb_codrsta INT DEFAULT 0, tb_desrsta VARCHAR(60) DEFAULT '');
+CREATE TABLE TABPORT (codditt VARCHAR(12) DEFAULT '', tb_codport VARCHAR(3) DEFAULT '', tb_desport VARCHAR(60) DEFAULT '');
+CREATE TABLE TABMPOR (codditt VARCHAR(12) DEFAULT '', tb_codmpor VARCHAR(3) DEFAULT '', tb_desmpor VARCHAR(60) DEFAULT '');
 
--- ==== Cash register and POS terminal ====
+-- Bank codes: ABI (bank) and CAB (branch of a bank).
+CREATE TABLE ABI (codditt VARCHAR(12) DEFAULT '', ab_abi INT DEFAULT 0, ab_descr VARCHAR(60) DEFAULT '');
+CREATE TABLE CAB (codditt VARCHAR(12) DEFAULT '', cb_abi INT DEFAULT 0, cb_cab INT DEFAULT 0, cb_descr VARCHAR(60) DEFAULT '');
 
--- ==== Gift cards, vouchers, prepaid cards, points, returns ====
-
--- Gift-card articles: the value of a card (ag_valore), whether its credit is spent only when it
--- covers the whole amount due (ag_asaldo 'S') and the day after which a card can no longer be
--- sold nor spent (ag_dtscad).
-CREATE TABLE ARTICOGIFT (
+-- Currencies, with the decimals of their amounts and unit prices.
+CREATE TABLE TABVALU (
   codditt VARCHAR(12) DEFAULT '',
-  ag_codart VARCHAR(50) DEFAULT '',
-  ag_valore DECIMAL(18,6) DEFAULT 0,
-  ag_asaldo VARCHAR(1) DEFAULT 'N',
-  ag_dtscad DATETIME
+  tb_codvalu INT DEFAULT 0,
+  tb_nomvalu VARCHAR(30) DEFAULT '',
+  tb_decimp INT DEFAULT 2,
+  tb_decpru INT DEFAULT 5
+);
+
+-- Financial years: year tb_codesco runs from tb_dtinies to tb_dtfines.
+CREATE TABLE TABESCO (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codesco INT DEFAULT 0,
+  tb_dtinies DATETIME,
+  tb_dtfines DATETIME
+);
+
+-- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc, mc_progr
+-- numbers a movement, mc_tipork/mc_anno/mc_serie/mc_numdoc give the document it belongs to,
+-- mc_importo is its amount, collected by payment mc_codpaga for retail operation mc_codreto.
+CREATE TABLE MOVCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  mc_codrepc VARCHAR(60) DEFAULT '',
+  mc_causale VARCHAR(1) DEFAULT '',
+  mc_datmov DATETIME,
+  mc_oramovi DECIMAL(18,6) DEFAULT 0,
+  mc_progr INT DEFAULT 0,
+  mc_tipork VARCHAR(1) DEFAULT '',
+  mc_anno INT DEFAULT 0,
+  mc_serie VARCHAR(3) DEFAULT ' ',
+  mc_numdoc INT DEFAULT 0,
+  mc_codreto INT DEFAULT 0,
+  mc_conto INT DEFAULT 0,
+  mc_note VARCHAR(255) DEFAULT '',
+  mc_codpaga INT DEFAULT 0,
+  mc_importo DECIMAL(18,6) DEFAULT 0,
+  mc_opnome VARCHAR(60) DEFAULT ''
+);
+
+-- Till closings: when (hh.mm) and by whom closing cc_progchiu was made.
+CREATE TABLE CHIUCASSA (
+  codditt VARCHAR(12) DEFAULT '',
+  cc_progchiu INT DEFAULT 0,
+  cc_dachiu DATETIME,
+  cc_orachiu DECIMAL(18,6) DEFAULT 0,
+  cc_opnome VARCHAR(60) DEFAULT ''
+);
+
+-- ==== Documents ====
+-- Stock of an article by warehouse, phase, job order (0 = none) and size (blank = none).
+CREATE TABLE ARTPRO (
+  codditt VARCHAR(12) DEFAULT '',
+  ap_codart VARCHAR(50) DEFAULT '',
+  ap_magaz INT DEFAULT 0,
+  ap_fase INT DEFAULT 0,
+  ap_commeca INT DEFAULT 0,
+  ap_tctaglia VARCHAR(10) DEFAULT '',
+  ap_esist DECIMAL(18,6) DEFAULT 0,
+  ap_prenot DECIMAL(18,6) DEFAULT 0,
+  ap_impeg DECIMAL(18,6) DEFAULT 0,
+  ap_ordin DECIMAL(18,6) DEFAULT 0,
+  ap_ultcos DECIMAL(18,6) DEFAULT 0
+);
+
+-- Serial numbers of the lines of a document.
+CREATE TABLE MOVMATR (
+  codditt VARCHAR(12) DEFAULT '',
+  mma_tipork VARCHAR(1) DEFAULT '',
+  mma_anno INT DEFAULT 0,
+  mma_serie VARCHAR(3) DEFAULT ' ',
+  mma_numdoc INT DEFAULT 0,
+  mma_riga INT DEFAULT 0,
+  mma_rigaa INT DEFAULT 0,
+  mma_quant DECIMAL(18,6) DEFAULT 0,
+  mma_matric VARCHAR(50) DEFAULT '',
+  mma_note VARCHAR(255) DEFAULT ''
+);
+
+-- Button layout of the point of sale, by store and department.
+CREATE TABLE CONFPULS (
+  codditt VARCHAR(12) DEFAULT '',
+  pu_codstab INT DEFAULT 0,
+  pu_codrere INT DEFAULT 0,
+  pu_pulsante INT DEFAULT 0,
+  pu_descr VARCHAR(60) DEFAULT '',
+  pu_codart VARCHAR(50) DEFAULT ''
 );
 
 -- Movements of gift cards and vouchers (mg_matric: the card's or voucher's code, mg_codart: the
@@ -1439,14 +1504,16 @@ CREATE TABLE MOVGIFT (
   mg_progrmc INT DEFAULT 0
 );
 
--- Prepaid and loyalty cards of the customers (et_codtes of a sale).
-CREATE TABLE RETESSERE (
+-- Gift-card articles: value, whether a card must be used up at once, expiry.
+CREATE TABLE ARTICOGIFT (
   codditt VARCHAR(12) DEFAULT '',
-  ret_codtes INT DEFAULT 0,
-  ret_descr VARCHAR(60) DEFAULT ''
+  ag_codart VARCHAR(50) DEFAULT '',
+  ag_valore DECIMAL(18,6) DEFAULT 0,
+  ag_asaldo VARCHAR(1) DEFAULT 'N',
+  ag_dtscad DATETIME
 );
 
--- Loyalty points a document booked on a card.
+-- Loyalty points of a card by document.
 CREATE TABLE TESPUNTI (
   codditt VARCHAR(12) DEFAULT '',
   tp_codtes INT DEFAULT 0,
@@ -1457,15 +1524,16 @@ CREATE TABLE TESPUNTI (
   tp_punti INT DEFAULT 0
 );
 
--- The prize catalogue: a prize costs pm_punti points and is in the catalogue from pm_dtini to
--- pm_dtfin (open when empty).
-CREATE TABLE PREMI (
+
+-- ==== Cash register and POS terminal ====
+
+-- ==== Gift cards, vouchers, prepaid cards, points, returns ====
+
+-- Prepaid and loyalty cards of the customers (et_codtes of a sale).
+CREATE TABLE RETESSERE (
   codditt VARCHAR(12) DEFAULT '',
-  pm_codpremio INT DEFAULT 0,
-  pm_descr VARCHAR(60) DEFAULT '',
-  pm_punti INT DEFAULT 0,
-  pm_dtini DATETIME,
-  pm_dtfin DATETIME
+  ret_codtes INT DEFAULT 0,
+  ret_descr VARCHAR(60) DEFAULT ''
 );
 
 -- Retail operation types of the cash movements: tb_ricarica 'S' marks the card top-up.
@@ -1474,27 +1542,6 @@ CREATE TABLE TABRETO (
   tb_codreto INT DEFAULT 0,
   tb_desreto VARCHAR(60) DEFAULT '',
   tb_ricarica VARCHAR(1) DEFAULT 'N'
-);
-
--- Cash movements of the tills (mc_progr numbers them by company), with the document they
--- belong to (mc_tipork, mc_anno, mc_serie, mc_numdoc).
-CREATE TABLE MOVCASSA (
-  codditt VARCHAR(12) DEFAULT '',
-  mc_progr INT DEFAULT 0,
-  mc_tipork VARCHAR(1) DEFAULT '',
-  mc_anno INT DEFAULT 0,
-  mc_serie VARCHAR(3) DEFAULT ' ',
-  mc_numdoc INT DEFAULT 0,
-  mc_causale VARCHAR(1) DEFAULT '',
-  mc_codreto INT DEFAULT 0,
-  mc_conto INT DEFAULT 0,
-  mc_note VARCHAR(255) DEFAULT '',
-  mc_codpaga INT DEFAULT 0,
-  mc_importo DECIMAL(18,6) DEFAULT 0,
-  mc_opnome VARCHAR(60) DEFAULT '',
-  mc_datmov DATETIME,
-  mc_oramovi DECIMAL(18,6) DEFAULT 0,
-  mc_codrepc VARCHAR(60) DEFAULT ''
 );
 
 -- ==== Imports ====

@@ -163,8 +163,15 @@ Public Class CLERECORE
         Return nBis = 1
     End Function
 
+    ''' <summary>
+    ''' The last opening of this workstation's till (a MOVCASSA movement with causale "A"): one
+    ''' row with mc_datmov and mc_oramovi, both empty when the till was never opened.
+    ''' </summary>
     Public Overridable Function DatiUltimaApertura(ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("DatiUltimaApertura")
+        dtt = ocldBase.OpenRecordset("SELECT mc_datmov, mc_oramovi FROM MOVCASSA WHERE codditt = @p0 AND mc_codrepc = @p1 AND mc_causale = 'A'" & _
+                                     " ORDER BY mc_datmov DESC, mc_oramovi DESC LIMIT 1", strDittaCorrente, CLN__STD.GetPcName(False))
+        If dtt.Rows.Count = 0 Then dtt.Rows.Add()
+        Return True
     End Function
 
     ''' <summary>
@@ -179,12 +186,40 @@ Public Class CLERECORE
         Return dttMastri.Select("val = " & CLN__STD.CStrSQL(dttConto.Rows(0)("an_codmast"))).Length > 0
     End Function
 
+    ''' <summary>
+    ''' Opens a saved document as the sale: ds gets its header, lines, header extension (TESTAC)
+    ''' and return practice, set up by the entity's ImpostaDataset "D", and the entity takes it as
+    ''' an existing document (strTipo "D", bNew False). False when the document does not exist.
+    ''' </summary>
     Public Overridable Function ApriDocumento(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
-        Throw New NotImplementedException("ApriDocumento")
+        Return ApriSalvato("D", strTipoRk, lAnno, strSerie, lNum, ds)
     End Function
 
+    ''' <summary>As ApriDocumento, for a saved order (ImpostaDataset "O", strTipo "O").</summary>
     Public Overridable Function ApriOrdine(ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
-        Throw New NotImplementedException("ApriOrdine")
+        Return ApriSalvato("O", strTipoRk, lAnno, strSerie, lNum, ds)
+    End Function
+
+    Private Function ApriSalvato(ByVal strTipoSale As String, ByVal strTipoRk As String, ByVal lAnno As Integer, ByVal strSerie As String, ByVal lNum As Integer, ByRef ds As DataSet) As Boolean
+        ' CLEREGSRE hides strTipo and bNew with Shadows: they are set on the entity.
+        Dim oPos As CLEREGSRE = CType(Me, CLEREGSRE)
+        Try
+            Dim bTrovato As Boolean
+            If strTipoSale = "D" Then
+                bTrovato = oPos.oCldGsre.ApriDocumento(strDittaCorrente, strTipoRk, lAnno, strSerie, lNum, ds)
+            Else
+                bTrovato = oPos.oCldGsre.ApriOrdine(strDittaCorrente, strTipoRk, lAnno, strSerie, lNum, ds)
+            End If
+            oPos.ApriPraticaDiReso(strTipoRk, lAnno, strSerie, lNum, ds)
+            If Not oPos.ImpostaDataset(ds, strTipoSale) Then Return False
+            oPos.strTipo = strTipoSale
+            oPos.bNew = False
+            Return bTrovato
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
 
     ''' <summary>
@@ -203,21 +238,19 @@ Public Class CLERECORE
         Return True
     End Function
 
-    ''' <summary>The points the card has collected (0 without a card).</summary>
+    ''' <summary>The points the loyalty card holds, over all its documents (0 without a card).</summary>
     Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
+        nPunti = 0
+        If lTessera = 0 Then Return
         nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(tp_punti) FROM TESPUNTI WHERE codditt = @p0 AND tp_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
     End Sub
 
-    ''' <summary>The prizes of today's catalogue that the card's points can take (PremiRitirabili).</summary>
-    Public dttPremi As DataTable = New DataTable
-
-    ''' <summary>Loads into dttPremi the prizes of today's catalogue the card's points reach.</summary>
+    ''' <summary>
+    ''' Hands the loyalty card to the host, which looks up the prizes it can redeem (event
+    ''' "PREMIRIT", message the card code); nothing without a card.
+    ''' </summary>
     Public Overridable Sub PremiRitirabili(ByVal lTessera As Integer)
-        Dim nPunti As Integer
-        TotalePuntiCatalogoCorrente(lTessera, nPunti)
-        dttPremi = ocldBase.OpenRecordset("SELECT * FROM PREMI WHERE codditt = @p0 AND pm_punti <= @p1 AND @p2 <> 0" & _
-                                          " AND (pm_dtini IS NULL OR date(pm_dtini) <= date(@p3)) AND (pm_dtfin IS NULL OR date(pm_dtfin) >= date(@p3))" & _
-                                          " ORDER BY pm_punti DESC", strDittaCorrente, nPunti, lTessera, Date.Today)
+        If lTessera <> 0 Then ThrowRemoteEvent(New NTSEventArgs("PREMIRIT", lTessera.ToString))
     End Sub
 
 End Class
