@@ -119,11 +119,11 @@ Partial Public Class CLDREGSRE
                 strDitta, lProgr, strTipork, nAnno, strSerie, lNumdoc)
     End Sub
 
-    ''' <summary>The loyalty points booked by a document (one row, column punti; none when none).</summary>
+    ''' <summary>The loyalty points booked by a document (one row, column punti; none when none). A blank series is one space.</summary>
     Public Overridable Sub PuntiCollegati(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                                           ByVal lNumdoc As Integer, ByRef dtt As DataTable)
         dtt = OpenRecordset("SELECT SUM(tp_punti) AS punti FROM TESPUNTI WHERE codditt = @p0 AND tp_tipork = @p1 AND tp_anno = @p2 AND tp_serie = @p3 AND tp_numdoc = @p4" & _
-                            " GROUP BY tp_tipork", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+                            " GROUP BY tp_tipork", strDitta, strTipork, nAnno, CLN__STD.TrascodificaSerie(strSerie), lNumdoc)
     End Sub
 
     ''' <summary>Books the points of the document of the header row (xx_totpunti) on its card, under series strSerie.</summary>
@@ -131,14 +131,14 @@ Partial Public Class CLDREGSRE
         If CLN__STD.NTSCInt(dtrEt("et_codtes")) = 0 Then Return True
         Execute("INSERT INTO TESPUNTI (codditt, tp_codtes, tp_tipork, tp_anno, tp_serie, tp_numdoc, tp_punti) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", _
                 CLN__STD.NTSCStr(dtrEt("codditt")), CLN__STD.NTSCInt(dtrEt("et_codtes")), CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), _
-                strSerie, CLN__STD.NTSCInt(dtrEt("et_numcom")), CLN__STD.NTSCInt(dtrEt("xx_totpunti")))
+                CLN__STD.TrascodificaSerie(strSerie), CLN__STD.NTSCInt(dtrEt("et_numcom")), CLN__STD.NTSCInt(dtrEt("xx_totpunti")))
         Return True
     End Function
 
     ''' <summary>Cancels the points booked by the document of the header row.</summary>
     Public Overridable Function CancellaPunti(ByVal dtrEt As DataRow) As Boolean
         Execute("DELETE FROM TESPUNTI WHERE codditt = @p0 AND tp_tipork = @p1 AND tp_anno = @p2 AND tp_serie = @p3 AND tp_numdoc = @p4", _
-                CLN__STD.NTSCStr(dtrEt("codditt")), CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), CLN__STD.NTSCStr(dtrEt("et_serie")), _
+                CLN__STD.NTSCStr(dtrEt("codditt")), CLN__STD.NTSCStr(dtrEt("et_tipork")), CLN__STD.NTSCInt(dtrEt("et_anno")), CLN__STD.TrascodificaSerie(CLN__STD.NTSCStr(dtrEt("et_serie"))), _
                 CLN__STD.NTSCInt(dtrEt("et_numcom")))
         Return True
     End Function
