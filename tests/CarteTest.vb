@@ -21,7 +21,7 @@ Public Class CarteTest
 
     ''' <summary>Prepaid card 7 with 30 of credit, and payment 4 that takes it.</summary>
     Private Const Tessera As String = _
-        "INSERT INTO RETESSERE (codditt, ret_codtes, ret_descr) VALUES ('DEMO', 7, 'Carta fedelta');" & _
+        "INSERT INTO RETESSERE (codditt, ret_codtes) VALUES ('DEMO', 7);" & _
         "INSERT INTO MOVGIFT (codditt, mg_codtes, mg_valore, mg_valoreivato) VALUES ('DEMO', 7, 30, 30);" & _
         "INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 4, 'Tessera prepagata', 4, 'T')"
 

@@ -1571,15 +1571,13 @@ CREATE TABLE TABREEC (
 -- Prepaid and loyalty cards of the customers (et_codtes of a sale).
 CREATE TABLE RETESSERE (
   codditt VARCHAR(12) DEFAULT '',
-  ret_codtes INT DEFAULT 0,
-  ret_descr VARCHAR(60) DEFAULT ''
+  ret_codtes INT DEFAULT 0
 );
 
 -- Retail operation types of the cash movements: tb_ricarica 'S' marks the card top-up.
 CREATE TABLE TABRETO (
   codditt VARCHAR(12) DEFAULT '',
   tb_codreto INT DEFAULT 0,
-  tb_desreto VARCHAR(60) DEFAULT '',
   tb_ricarica VARCHAR(1) DEFAULT 'N'
 );
 
