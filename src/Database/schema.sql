@@ -308,7 +308,7 @@ CREATE TABLE SERIEPC (
   sp_serie VARCHAR(3) DEFAULT ' '
 );
 
--- Return cases of a sale.
+-- Return cases of a sale, numbered (pr_progr) by store (pr_codstab).
 CREATE TABLE REPRATRESI (
   codditt VARCHAR(12) DEFAULT '',
   pr_progr INT DEFAULT 0,
@@ -329,7 +329,8 @@ CREATE TABLE REPRATRESI (
   pr_telef VARCHAR(30) DEFAULT '',
   pr_fax VARCHAR(30) DEFAULT '',
   pr_email VARCHAR(60) DEFAULT '',
-  pr_totpratica DECIMAL(18,6) DEFAULT 0
+  pr_totpratica DECIMAL(18,6) DEFAULT 0,
+  pr_codstab INT DEFAULT 0
 );
 
 CREATE TABLE TESTCOM (
@@ -1465,7 +1466,8 @@ CREATE TABLE TABESCO (
 );
 
 -- Cash movements of the tills: mc_causale 'A' is the opening of the till mc_codrepc, mc_progr
--- numbers a movement, mc_tipork/mc_anno/mc_serie/mc_numdoc give the document it belongs to.
+-- numbers a movement, mc_tipork/mc_anno/mc_serie/mc_numdoc give the document it belongs to,
+-- mc_importo is its amount, collected by payment mc_codpaga for retail operation mc_codreto.
 CREATE TABLE MOVCASSA (
   codditt VARCHAR(12) DEFAULT '',
   mc_codrepc VARCHAR(60) DEFAULT '',
@@ -1476,7 +1478,13 @@ CREATE TABLE MOVCASSA (
   mc_tipork VARCHAR(1) DEFAULT '',
   mc_anno INT DEFAULT 0,
   mc_serie VARCHAR(3) DEFAULT ' ',
-  mc_numdoc INT DEFAULT 0
+  mc_numdoc INT DEFAULT 0,
+  mc_codreto INT DEFAULT 0,
+  mc_conto INT DEFAULT 0,
+  mc_note VARCHAR(255) DEFAULT '',
+  mc_codpaga INT DEFAULT 0,
+  mc_importo DECIMAL(18,6) DEFAULT 0,
+  mc_opnome VARCHAR(60) DEFAULT ''
 );
 
 -- Till closings: when (hh.mm) and by whom closing cc_progchiu was made.
@@ -1528,17 +1536,26 @@ CREATE TABLE CONFPULS (
   pu_codart VARCHAR(50) DEFAULT ''
 );
 
--- Movements of gift cards and vouchers (mg_matric) and of prepaid cards (mg_codtes) by document.
+-- Movements of gift cards and vouchers (mg_matric: the card's or voucher's code, mg_codart: the
+-- gift-card article, 'D' for a voucher) and of prepaid cards (mg_codtes), each booked by a
+-- document (mg_tipork, mg_anno, mg_serie, mg_numdoc). A card's credit is the sum of its
+-- movements (net mg_valore, with VAT mg_valoreivato): a sale or a top-up adds, a use or a
+-- payment takes away. mg_progrmc is the cash movement (MOVCASSA) of a top-up.
 CREATE TABLE MOVGIFT (
+  mg_progr INTEGER PRIMARY KEY,
   codditt VARCHAR(12) DEFAULT '',
   mg_matric VARCHAR(50) DEFAULT '',
   mg_codtes INT DEFAULT 0,
+  mg_codart VARCHAR(50) DEFAULT '',
+  mg_dtmov DATETIME,
+  mg_dtscad DATETIME,
   mg_tipork VARCHAR(1) DEFAULT '',
   mg_anno INT DEFAULT 0,
   mg_serie VARCHAR(3) DEFAULT ' ',
   mg_numdoc INT DEFAULT 0,
   mg_valore DECIMAL(18,6) DEFAULT 0,
-  mg_valoreivato DECIMAL(18,6) DEFAULT 0
+  mg_valoreivato DECIMAL(18,6) DEFAULT 0,
+  mg_progrmc INT DEFAULT 0
 );
 
 -- Gift-card articles: value, whether a card must be used up at once, expiry.
@@ -1603,6 +1620,19 @@ CREATE TABLE TABREEC (
 );
 
 -- ==== Gift cards, vouchers, prepaid cards, points, returns ====
+
+-- Prepaid and loyalty cards of the customers (et_codtes of a sale).
+CREATE TABLE RETESSERE (
+  codditt VARCHAR(12) DEFAULT '',
+  ret_codtes INT DEFAULT 0
+);
+
+-- Retail operation types of the cash movements: tb_ricarica 'S' marks the card top-up.
+CREATE TABLE TABRETO (
+  codditt VARCHAR(12) DEFAULT '',
+  tb_codreto INT DEFAULT 0,
+  tb_ricarica VARCHAR(1) DEFAULT 'N'
+);
 
 -- ==== Imports ====
 

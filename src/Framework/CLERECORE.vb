@@ -222,8 +222,20 @@ Public Class CLERECORE
         End Try
     End Function
 
+    ''' <summary>
+    ''' The customer's card strTessera (RETESSERE) with its credit in xx_residuo, the sum of its
+    ''' movements; an unknown card is reported and refused.
+    ''' </summary>
     Public Overridable Function ValidaTessera(ByVal strTessera As String, ByRef dtt As DataTable) As Boolean
-        Throw New NotImplementedException("ValidaTessera")
+        dtt = ocldBase.OpenRecordset("SELECT * FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDittaCorrente, CLN__STD.NTSCInt(strTessera))
+        If dtt.Rows.Count = 0 Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Tessera |" & strTessera & "| inesistente")))
+            Return False
+        End If
+        dtt.Columns.Add("xx_residuo", GetType(Decimal))
+        dtt.Rows(0)("xx_residuo") = CLN__STD.NTSCDec(ocldBase.OpenRecordset("SELECT SUM(mg_valoreivato) FROM MOVGIFT WHERE codditt = @p0 AND mg_codtes = @p1", _
+                                                                            strDittaCorrente, CLN__STD.NTSCInt(strTessera)).Rows(0)(0))
+        Return True
     End Function
 
     ''' <summary>The points the loyalty card holds, over all its documents (0 without a card).</summary>
