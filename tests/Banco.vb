@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A fresh database with the example's rows, and the entity created and started the way the
 ''' example (the host) does it. Messages the entity raises are collected; questions get Risposta.

@@ -73,6 +73,16 @@ Public Class CarteTest
     End Sub
 
     <Fact>
+    Public Sub GiftCardSuVenditaAPrezziNetti()
+        Dim b As New Banco(Carte & ";INSERT INTO MOVGIFT (codditt, mg_matric, mg_codart, mg_dtmov, mg_dtscad, mg_valore, mg_valoreivato)" & _
+                           " VALUES ('DEMO', 'GC1', 'GIFT', '2020-01-01', '2099-12-31', 40.98, 50)")
+        Dim oPos As CLEREGSRE = b.Comanda()
+        b.Riga("PENNA", 20)
+        Assert.Equal(-20D, CDec(b.Riga("GC1")("ec_prezzo")))
+        Assert.Equal(0D, CDec(oPos.dttEt.Rows(0)("xx_dapagare")))
+    End Sub
+
+    <Fact>
     Public Sub GiftCardGiaLettaOScadutaRifiutata()
         Dim b As New Banco(Carte & ";INSERT INTO MOVGIFT (codditt, mg_matric, mg_codart, mg_dtmov, mg_dtscad, mg_valore, mg_valoreivato)" & _
                            " VALUES ('DEMO', 'GC1', 'GIFT', '2020-01-01', '2099-12-31', 40.98, 50)")

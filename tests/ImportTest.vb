@@ -192,7 +192,7 @@ Public Class ImportTest
     End Sub
 
     <Fact>
-    Public Sub DocumentoNonRetailRifiutatoDallImportExport()
+    Public Sub DocumentoRetailRisalvatoNonRetailRifiutato()
         Dim b As New Banco(DATI)
         Dim oPos As CLEREGSRE = b.Comanda()
         b.Riga("PENNA", 2)
@@ -200,6 +200,9 @@ Public Class ImportTest
         b.Esegui("UPDATE TESTMAGC SET tm_retail = 'N'")
         Assert.False(oPos.NuovoDocDaImportExport("DEMO", "C", Today.Year, "", 1))
         Assert.Contains(b.Messaggi, Function(m) m.Message = "Il documento non è codificato come documento GPV")
+        b.Esegui("UPDATE TESTMAGC SET tm_retail = 'S'")
+        Assert.True(oPos.NuovoDocDaImportExport("DEMO", "C", Today.Year, "", 1))
+        Assert.Equal(Environment.MachineName, oPos.dttEt.Rows(0)("et_codrepc").ToString)
     End Sub
 
 End Class

@@ -122,8 +122,8 @@ Partial Public Class CLELBMENU
                     Dim dtrEc As DataRow = dttEc.Rows(i)
                     If oCorpo IsNot Nothing AndAlso i <= oCorpo.GetUpperBound(0) Then oCorpo(i) = New OutCorpo
                     If dtrEc.RowState = DataRowState.Deleted Then Continue For
-                    Dim dValore As Decimal = NTSCDec(dtrEc("ec_valore"))
                     Dim nCodiva As Integer = If(oclPar.nCodese <> 0, oclPar.nCodese, NTSCInt(dtrEc("ec_codiva")))
+                    Dim dValore As Decimal = ValoreRiga(dtrEc, dMoltTest, False, If(bScorpo, AliquotaIva(strDitta, NTSCInt(dtrEc("ec_codiva"))), -1), nDec)
                     .dTotMerce += dValore
                     If dMoltTest <> 0 Then .dTotlordo += ArrDbl(dValore / dMoltTest, nDec)
                     Select Case NTSCStr(dtrEc("ec_stasino"))
@@ -142,13 +142,7 @@ Partial Public Class CLELBMENU
                     If nCodiva = 0 Then Continue For
                     Dim dAliq As Decimal = AliquotaIva(strDitta, nCodiva)
                     Dim dBase As Decimal = dValore
-                    If bScorpo Then
-                        If dttEc.Columns.Contains("xxo_valoreiva") AndAlso NTSCDec(dtrEc("xxo_valoreiva")) <> 0 Then
-                            dBase = NTSCDec(dtrEc("xxo_valoreiva"))
-                        Else
-                            dBase = dValore + ArrDbl(dValore * dAliq / 100, nDec)
-                        End If
-                    End If
+                    If bScorpo Then dBase = ValoreRiga(dtrEc, dMoltTest, True, -1, nDec)
                     If dAliq = 0 Then dEsente += dValore
                     dicIva(nCodiva) = If(dicIva.ContainsKey(nCodiva), dicIva(nCodiva), 0) + dBase
                     Dim nContr As Integer = NTSCInt(dtrEc("ec_controp"))
@@ -211,6 +205,26 @@ Partial Public Class CLELBMENU
             ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The value of a line from its price (bIvato: the VAT-inclusive one), quantity (packs when the
+    ''' price is per pack), the quantity its price is for, its discounts and the header discounts
+    ''' (dMolt), as the entity's SettaValoriRiga works it out: the totals do not wait for the line's
+    ''' value to be refreshed. With dAliqScontv >= 0 the value discount, which includes VAT, is
+    ''' taken net of that rate.
+    ''' </summary>
+    Private Function ValoreRiga(ByVal dtrEc As DataRow, ByVal dMolt As Decimal, ByVal bIvato As Boolean, ByVal dAliqScontv As Decimal, ByVal nDec As Integer) As Decimal
+        Dim dQta As Decimal = NTSCDec(dtrEc("ec_quant"))
+        If NTSCStr(dtrEc("ec_umprz")) = "S" AndAlso NTSCStr(dtrEc("ec_unmis")).ToUpper <> NTSCStr(dtrEc("ec_ump")).ToUpper Then dQta = NTSCDec(dtrEc("ec_colli"))
+        Dim dPerqta As Decimal = NTSCDec(dtrEc("ec_perqta"))
+        Dim dValore As Decimal = NTSCDec(dtrEc(If(bIvato, "ec_preziva", "ec_prezzo"))) * dQta / If(dPerqta = 0, 1, dPerqta)
+        For Each strSconto As String In {"ec_scont1", "ec_scont2", "ec_scont3", "ec_scont4", "ec_scont5", "ec_scont6", "ec_scontp"}
+            dValore = dValore * (100 - NTSCDec(dtrEc(strSconto))) / 100
+        Next
+        Dim dScontv As Decimal = NTSCDec(dtrEc("ec_scontv"))
+        If dAliqScontv >= 0 Then dScontv = ArrDbl(dScontv * 100 / (100 + dAliqScontv), oApp.NDecPrzUn)
+        Return ArrDbl(ArrDbl(dValore - dScontv, nDec) * dMolt, nDec)
     End Function
 
     ''' <summary>Adds a charge to the amount of its VAT code, grossed up when prices include VAT.</summary>

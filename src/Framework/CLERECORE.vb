@@ -212,6 +212,18 @@ Public Class CLERECORE
             End If
             oPos.ApriPraticaDiReso(strTipoRk, lAnno, strSerie, lNum, ds)
             If Not oPos.ImpostaDataset(ds, strTipoSale) Then Return False
+            If strTipoSale = "D" AndAlso dttEt.Rows.Count > 0 AndAlso oPos.dttEtc.Rows.Count > 0 Then
+                ' The header fields a document keeps in TESTMAGC fill the columns ImpostaDataset adds
+                ' for them, as loaded data: the column handlers are off meanwhile.
+                RemoveHandler dttEt.ColumnChanging, AddressOf oPos.BeforeColUpdate_TESTA
+                RemoveHandler dttEt.ColumnChanged, AddressOf oPos.AfterColUpdate_TESTA
+                For Each strCampo As String In {"codrepc", "codstab", "datpromo", "orpromo", "codtes", "pagato2v", "pagato2cambio", "pagato2valu"}
+                    dttEt.Rows(0)("et_" & strCampo) = oPos.dttEtc.Rows(0)("tm_" & strCampo)
+                Next
+                dttEt.AcceptChanges()
+                AddHandler dttEt.ColumnChanging, AddressOf oPos.BeforeColUpdate_TESTA
+                AddHandler dttEt.ColumnChanged, AddressOf oPos.AfterColUpdate_TESTA
+            End If
             oPos.strTipo = strTipoSale
             oPos.bNew = False
             Return bTrovato
