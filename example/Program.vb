@@ -6,6 +6,8 @@
 Module Program
 
     Sub Main(ByVal args() As String)
+        ' The point of sale works in Italian: dates, amounts and the hour,minute figures it builds.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
         Dim strDb As String = If(args.Length > 0, args(0), "pos.db")
         Dim bNuovo As Boolean = Not File.Exists(strDb)
 

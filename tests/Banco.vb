@@ -13,6 +13,8 @@ Public Class Banco
     Public Risposta As String = "YES"
 
     Public Sub New(Optional ByVal strSqlExtra As String = "")
+        ' As in the example: the point of sale works in Italian.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
         Dim strDb As String = Path.Combine(Path.GetTempPath(), "pos_" & Guid.NewGuid.ToString("N") & ".db")
         oApp = New CLE__APP(strDb, "DEMO", "test")
         oMenu = New CLELBMENU

@@ -27,7 +27,7 @@ Public Class DocumentiTest
         Dim b As New Banco(Numera("C", 6))
         Dim oPos As CLEREGSRE = Vendita(b)
         Assert.True(oPos.SalvaComanda("S"))
-        Dim strTotale As String = CDec(oPos.dttEt.Rows(0)("et_totdoc")).ToString("0.00")
+        Dim strTotale As String = CDec(oPos.dttEt.Rows(0)("et_totdoc")).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
         Genera(b)
         Assert.Equal("C|7|1000|" & strTotale, Righe(b, "SELECT tm_tipork, tm_numdoc, tm_conto, printf('%.2f', tm_totdoc) FROM TESTMAG"))
         Assert.Equal("PENNA|2;CAFFE|1", Righe(b, "SELECT mm_codart, CAST(mm_quant AS INT) FROM MOVMAG WHERE mm_tipork = 'C' AND mm_numdoc = 7 ORDER BY mm_riga"))

@@ -88,7 +88,7 @@ Public Class ImportTest
         Assert.True(oPos.ImportaOrdini("T", dtt))
         Dim strDomanda As String = b.Messaggi.Single(Function(m) m.TipoEvento = "MSG_YESNO").Message
         Assert.Contains("- Codice pagamento 2", strDomanda)
-        Assert.Contains("- Sconto 1 di testata 2.50%", strDomanda)
+        Assert.Contains("- Sconto 1 di testata 2,50%", strDomanda)
         Assert.Equal("PENNA", Valori(oPos.dttEc, "ec_codart"))
         Assert.Equal({6D, 1D}, {CDec(oPos.dttEc.Rows(0)("ec_quant")), CDec(oPos.dttEc.Rows(0)("ec_ornum"))})
         Assert.Equal({1D, 2D}, {CDec(oPos.dttEt.Rows(0)("et_codpaga")), CDec(oPos.dttEt.Rows(0)("et_scont1"))})
