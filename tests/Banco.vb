@@ -67,6 +67,21 @@ Public Class Banco
         Return dtr
     End Function
 
+    ''' <summary>True when a message containing strTesto was raised.</summary>
+    Public Function Messaggio(ByVal strTesto As String) As Boolean
+        Return Messaggi.Any(Function(m) m.Message.Contains(strTesto))
+    End Function
+
+    ''' <summary>The rows of a query as "a|b|..." joined by ";".</summary>
+    Public Function Righe(ByVal strSql As String) As String
+        Return String.Join(";", Leggi(strSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+    End Function
+
+    ''' <summary>Generates the sale's document; a failure shows the messages raised.</summary>
+    Public Sub Genera()
+        Assert.True(oPos.GeneraDocumento(False), String.Join(" / ", Messaggi.Select(Function(m) m.Message)))
+    End Sub
+
     Private Sub Evento(ByVal sender As Object, ByRef e As NTSEventArgs)
         Messaggi.Add(e)
         If e.TipoEvento.StartsWith("MSG_YESNO") Then e.RetValue = Risposta

@@ -25,10 +25,6 @@ Public Class CarteTest
         "INSERT INTO MOVGIFT (codditt, mg_codtes, mg_valore, mg_valoreivato) VALUES ('DEMO', 7, 30, 30);" & _
         "INSERT INTO TABPAGA (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_tipincecr) VALUES ('DEMO', 4, 'Tessera prepagata', 4, 'T')"
 
-    Private Shared Function Messaggio(ByVal b As Banco, ByVal strInizio As String) As Boolean
-        Return b.Messaggi.Any(Function(m) m.Message.StartsWith(strInizio))
-    End Function
-
     ''' <summary>A new sale with VAT-inclusive prices.</summary>
     Private Shared Function Vendita(ByVal b As Banco) As CLEREGSRE
         If b.oPos.oApp Is Nothing Then b.Avvia()
@@ -37,18 +33,9 @@ Public Class CarteTest
         Return b.oPos
     End Function
 
-    Private Shared Sub Genera(ByVal b As Banco)
-        Assert.True(b.oPos.GeneraDocumento(False), String.Join(" / ", b.Messaggi.Select(Function(m) m.Message)))
-    End Sub
-
-    ''' <summary>The rows of a query as "a|b|..." joined by ";".</summary>
-    Private Shared Function Righe(ByVal b As Banco, ByVal strSql As String) As String
-        Return String.Join(";", b.Leggi(strSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
-    End Function
-
     ''' <summary>The credit of prepaid card 7.</summary>
     Private Shared Function Credito(ByVal b As Banco) As String
-        Return Righe(b, "SELECT printf('%.2f', SUM(mg_valoreivato)) FROM MOVGIFT WHERE mg_codtes = 7")
+        Return b.Righe("SELECT printf('%.2f', SUM(mg_valoreivato)) FROM MOVGIFT WHERE mg_codtes = 7")
     End Function
 
     <Fact>
@@ -59,13 +46,13 @@ Public Class CarteTest
         Dim r As DataRow = b.Riga("GC1")
         Assert.Equal({"GIFT", "S", "GC1"}, {r("ec_codart"), r("xxo_gift"), r("ec_matric")})
         Assert.Equal(50D, CDec(r("ec_preziva")))
-        Genera(b)
-        Assert.Equal("C|1|50.00", Righe(b, "SELECT mg_tipork, mg_numdoc, printf('%.2f', mg_valoreivato) FROM MOVGIFT WHERE mg_matric = 'GC1'"))
+        b.Genera()
+        Assert.Equal("C|1|50.00", b.Righe("SELECT mg_tipork, mg_numdoc, printf('%.2f', mg_valoreivato) FROM MOVGIFT WHERE mg_matric = 'GC1'"))
         oPos.bInVenditaGiftCard = False
         Vendita(b)
         b.Riga("PENNA", 20)
         Assert.Equal(-24.4D, CDec(b.Riga("GC1")("ec_preziva")))
-        Genera(b)
+        b.Genera()
         Vendita(b)
         b.Riga("PENNA", 30)
         Assert.Equal(-25.6D, CDec(b.Riga("GC1")("ec_preziva")))
@@ -90,9 +77,9 @@ Public Class CarteTest
         b.Riga("PENNA", 20)
         Assert.Equal(-24.4D, CDec(b.Riga("GC1")("ec_preziva")))
         Assert.Equal(DataRowState.Detached, b.Riga("GC1").RowState)
-        Assert.True(Messaggio(b, "Questa Gift Card è già stata letta"))
+        Assert.True(b.Messaggio("Questa Gift Card è già stata letta"))
         Assert.Equal(DataRowState.Detached, b.Riga("GC2").RowState)
-        Assert.True(Messaggio(b, "Credito scaduto il"))
+        Assert.True(b.Messaggio("Credito scaduto il"))
         Assert.Equal(2, oPos.dttEc.Rows.Count)
     End Sub
 
@@ -106,8 +93,8 @@ Public Class CarteTest
         Assert.Equal(10, CInt(r("ec_codiva")))
         Assert.Equal(-11D, CDec(r("ec_preziva")))
         Assert.Equal(13.4D, CDec(b.oPos.dttEt.Rows(0)("xx_dapagare")))
-        Genera(b)
-        Assert.Equal("0.00", Righe(b, "SELECT printf('%.2f', SUM(mg_valoreivato)) FROM MOVGIFT WHERE mg_matric = 'BU1'"))
+        b.Genera()
+        Assert.Equal("0.00", b.Righe("SELECT printf('%.2f', SUM(mg_valoreivato)) FROM MOVGIFT WHERE mg_matric = 'BU1'"))
     End Sub
 
     <Fact>
@@ -116,13 +103,13 @@ Public Class CarteTest
         Dim oPos As CLEREGSRE = Vendita(b)
         b.Riga("PENNA", 40)
         oPos.dttEt.Rows(0)("et_codtes") = 8
-        Assert.True(Messaggio(b, "Tessera 8 inesistente"))
+        Assert.True(b.Messaggio("Tessera 8 inesistente"))
         oPos.dttEt.Rows(0)("et_codtes") = 7
         Assert.Equal(30D, CDec(oPos.dttTessera.Rows(0)("xx_residuo")))
         oPos.dttEt.Rows(0)("et_codpaga") = 4
         oPos.dttEt.Rows(0)("et_pagato") = 48.8D
         Assert.Equal(30D, CDec(oPos.dttEt.Rows(0)("et_pagato")))
-        Genera(b)
+        b.Genera()
         Assert.Equal("0.00", Credito(b))
         Assert.True(oPos.ApriDocu("C", Today.Year, "", 1, b.ds))
         Assert.True(oPos.CancellaDocumento())
@@ -137,15 +124,15 @@ Public Class CarteTest
         oPos.dttEt.Rows(0)("et_codtes") = 7
         ' The points of the sale, as the promotions engine (off with this licence) or the host gives them.
         oPos.dttEt.Rows(0)("xx_totpunti") = 12
-        Genera(b)
-        Assert.Equal("7|C|1|12", Righe(b, "SELECT tp_codtes, tp_tipork, tp_numdoc, tp_punti FROM TESPUNTI WHERE tp_numdoc > 0"))
+        b.Genera()
+        Assert.Equal("7|C|1|12", b.Righe("SELECT tp_codtes, tp_tipork, tp_numdoc, tp_punti FROM TESPUNTI WHERE tp_numdoc > 0"))
         Assert.True(oPos.AggiornaPuntiEPremi(7))
         Assert.Equal(32, CInt(oPos.dttClie.Rows(0)("xx_punti")))
         Assert.Contains(b.Messaggi, Function(m) m.TipoEvento = "PREMIRIT" AndAlso m.Message = "7")
         Assert.True(oPos.ApriDocu("C", Today.Year, "", 1, b.ds))
         Assert.Equal(12, CInt(oPos.dttEt.Rows(0)("xx_totpunti")))
         Assert.True(oPos.CancellaDocumento())
-        Assert.Equal("20", Righe(b, "SELECT SUM(tp_punti) FROM TESPUNTI"))
+        Assert.Equal("20", b.Righe("SELECT SUM(tp_punti) FROM TESPUNTI"))
     End Sub
 
     <Fact>
@@ -167,9 +154,9 @@ Public Class CarteTest
         Assert.Equal({"6", "Rossi", "Anna", "Rossi SpA"}, {p("pr_progr").ToString, p("pr_cognome"), p("pr_nome"), p("pr_ragsoc")})
         Assert.True(oPos.VerificaPraticaDiReso())
         oPos.dttEt.Rows(0)("et_codtes") = 7
-        Genera(b)
-        Assert.Equal("6|C|1|1|Rossi", Righe(b, "SELECT pr_progr, pr_tipork, pr_numdoc, pr_codstab, pr_cognome FROM REPRATRESI WHERE pr_numdoc > 0"))
-        Assert.Equal("2.44|C|1", Righe(b, "SELECT printf('%.2f', mc_importo), mc_tipork, mc_numdoc FROM MOVCASSA"))
+        b.Genera()
+        Assert.Equal("6|C|1|1|Rossi", b.Righe("SELECT pr_progr, pr_tipork, pr_numdoc, pr_codstab, pr_cognome FROM REPRATRESI WHERE pr_numdoc > 0"))
+        Assert.Equal("2.44|C|1", b.Righe("SELECT printf('%.2f', mc_importo), mc_tipork, mc_numdoc FROM MOVCASSA"))
         Assert.Equal("32.44", Credito(b))
         Assert.True(oPos.ApriDocu("C", Today.Year, "", 1, b.ds))
         With oPos.dsShared.Tables("REPRATRESI").Rows(0)

@@ -9,15 +9,6 @@ Public Class DocumentiTest
         Return b.oPos
     End Function
 
-    Private Shared Sub Genera(ByVal b As Banco)
-        Assert.True(b.oPos.GeneraDocumento(False), String.Join(" / ", b.Messaggi.Select(Function(m) m.Message)))
-    End Sub
-
-    ''' <summary>The rows of a query as "a|b|..." lines joined by ";".</summary>
-    Private Shared Function Righe(ByVal b As Banco, ByVal strSql As String) As String
-        Return String.Join(";", b.Leggi(strSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
-    End Function
-
     Private Shared Function Numera(ByVal strTipo As String, ByVal nUltimo As Integer, Optional ByVal strSerie As String = "") As String
         Return "INSERT INTO NUMERAZ (codditt, nu_tipo, nu_serie, nu_anno, nu_numero) VALUES ('DEMO', '" & strTipo & "', '" & strSerie & "', " & Today.Year & ", " & nUltimo & ");"
     End Function
@@ -28,11 +19,11 @@ Public Class DocumentiTest
         Dim oPos As CLEREGSRE = Vendita(b)
         Assert.True(oPos.SalvaComanda("S"))
         Dim strTotale As String = CDec(oPos.dttEt.Rows(0)("et_totdoc")).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
-        Genera(b)
-        Assert.Equal("C|7|1000|" & strTotale, Righe(b, "SELECT tm_tipork, tm_numdoc, tm_conto, printf('%.2f', tm_totdoc) FROM TESTMAG"))
-        Assert.Equal("PENNA|2;CAFFE|1", Righe(b, "SELECT mm_codart, CAST(mm_quant AS INT) FROM MOVMAG WHERE mm_tipork = 'C' AND mm_numdoc = 7 ORDER BY mm_riga"))
-        Assert.Equal("0", Righe(b, "SELECT COUNT(*) FROM TESTCOM"))
-        Assert.Equal("7", Righe(b, "SELECT nu_numero FROM NUMERAZ WHERE nu_tipo = 'C'"))
+        b.Genera()
+        Assert.Equal("C|7|1000|" & strTotale, b.Righe("SELECT tm_tipork, tm_numdoc, tm_conto, printf('%.2f', tm_totdoc) FROM TESTMAG"))
+        Assert.Equal("PENNA|2;CAFFE|1", b.Righe("SELECT mm_codart, CAST(mm_quant AS INT) FROM MOVMAG WHERE mm_tipork = 'C' AND mm_numdoc = 7 ORDER BY mm_riga"))
+        Assert.Equal("0", b.Righe("SELECT COUNT(*) FROM TESTCOM"))
+        Assert.Equal("7", b.Righe("SELECT nu_numero FROM NUMERAZ WHERE nu_tipo = 'C'"))
         Assert.Equal(7, CInt(oPos.dttEt.Rows(0)("et_numcom")))
     End Sub
 
@@ -41,7 +32,7 @@ Public Class DocumentiTest
         Dim b As New Banco
         Dim oPos As CLEREGSRE = Vendita(b)
         oPos.dttEt.Rows(0)("et_datcom") = Today.AddDays(-1)
-        Genera(b)
+        b.Genera()
         Assert.Contains(b.Messaggi, Function(m) m.TipoEvento = "MSG_YESNO" AndAlso m.Message.Contains("non è quella odierna"))
         Assert.Equal(Today, CDate(b.Leggi("SELECT tm_datdoc FROM TESTMAG").Rows(0)(0)))
     End Sub
@@ -51,7 +42,7 @@ Public Class DocumentiTest
         Dim b As New Banco
         Dim oPos As CLEREGSRE = Vendita(b)
         Dim dTotale As Decimal = CDec(oPos.dttEt.Rows(0)("et_totdoc"))
-        Genera(b)
+        b.Genera()
         b.Messaggi.Clear()
         Assert.True(oPos.ApriDocu("C", Today.Year, "", 1, b.ds), String.Join(" / ", b.Messaggi.Select(Function(m) m.Message)))
         Assert.Equal({"D", "False"}, {oPos.strTipo, oPos.bNew.ToString})
@@ -59,24 +50,24 @@ Public Class DocumentiTest
         Assert.Equal({dTotale, dTotale}, {CDec(oPos.dttEt.Rows(0)("et_totdoc")), CDec(oPos.dttEt.Rows(0)("xx_dapagare"))})
         Assert.DoesNotContain(b.Messaggi, Function(m) m.TipoEvento = "" AndAlso m.Message <> "")
         Assert.True(oPos.SalvaComanda("S"))
-        Assert.Equal("1|2", Righe(b, "SELECT (SELECT COUNT(*) FROM TESTMAG), (SELECT COUNT(*) FROM MOVMAG)"))
+        Assert.Equal("1|2", b.Righe("SELECT (SELECT COUNT(*) FROM TESTMAG), (SELECT COUNT(*) FROM MOVMAG)"))
         Assert.True(oPos.CancellaDocumento())
-        Assert.Equal("0|0|0", Righe(b, "SELECT (SELECT COUNT(*) FROM TESTMAG), (SELECT COUNT(*) FROM MOVMAG), (SELECT COUNT(*) FROM TESTMAGC)"))
+        Assert.Equal("0|0|0", b.Righe("SELECT (SELECT COUNT(*) FROM TESTMAG), (SELECT COUNT(*) FROM MOVMAG), (SELECT COUNT(*) FROM TESTMAGC)"))
     End Sub
 
     <Fact>
     Public Sub FatturaFigurativaDelCorrispettivo()
         Dim b As New Banco(Numera("A", 3, " "))
         Dim oPos As CLEREGSRE = Vendita(b)
-        Genera(b)
+        b.Genera()
         oPos.ApriDocu("C", Today.Year, "", 1, b.ds)
         Dim dttOut As DataTable = Nothing
         Assert.True(oPos.GeneraFatturaFigurativa(dttOut))
         Assert.Equal("A|4", dttOut.Rows(0)("et_tipork").ToString & "|" & dttOut.Rows(0)("et_numdoc").ToString)
-        Assert.Equal(Righe(b, "SELECT tm_conto, tm_totdoc FROM TESTMAG WHERE tm_tipork = 'C'"), Righe(b, "SELECT tm_conto, tm_totdoc FROM TESTMAG WHERE tm_tipork = 'A' AND tm_numdoc = 4"))
-        Assert.Equal(Righe(b, "SELECT mm_riga, mm_codart, mm_quant, mm_valore FROM MOVMAG WHERE mm_tipork = 'C'"), _
-                     Righe(b, "SELECT mm_riga, mm_codart, mm_quant, mm_valore FROM MOVMAG WHERE mm_tipork = 'A' AND mm_numdoc = 4"))
-        Assert.Equal("4", Righe(b, "SELECT nu_numero FROM NUMERAZ WHERE nu_tipo = 'A'"))
+        Assert.Equal(b.Righe("SELECT tm_conto, tm_totdoc FROM TESTMAG WHERE tm_tipork = 'C'"), b.Righe("SELECT tm_conto, tm_totdoc FROM TESTMAG WHERE tm_tipork = 'A' AND tm_numdoc = 4"))
+        Assert.Equal(b.Righe("SELECT mm_riga, mm_codart, mm_quant, mm_valore FROM MOVMAG WHERE mm_tipork = 'C'"), _
+                     b.Righe("SELECT mm_riga, mm_codart, mm_quant, mm_valore FROM MOVMAG WHERE mm_tipork = 'A' AND mm_numdoc = 4"))
+        Assert.Equal("4", b.Righe("SELECT nu_numero FROM NUMERAZ WHERE nu_tipo = 'A'"))
     End Sub
 
     <Fact>
@@ -108,7 +99,7 @@ Public Class DocumentiTest
     Public Sub CercaDocPerClienteEData()
         Dim b As New Banco
         Vendita(b)
-        Genera(b)
+        b.Genera()
         Dim dtt As DataTable = Nothing
         Assert.True(b.oPos.CercaDoc(1000, Today, Today, 0, "", 0, False, False, True, False, False, False, False, False, False, False, False, False, 0, dtt))
         Assert.Equal("C|1|1000", String.Join("|", dtt.Rows(0)("et_tipork"), dtt.Rows(0)("et_numdoc"), dtt.Rows(0)("et_conto")))
@@ -124,9 +115,9 @@ Public Class DocumentiTest
         Dim oPos As CLEREGSRE = Vendita(b)
         oPos.dttEt.Rows(0)("et_tipork") = "R"
         Assert.Equal("C", oPos.dttEt.Rows(0)("et_tipork"))
-        Genera(b)
-        Assert.Equal("C", Righe(b, "SELECT tm_tipork FROM TESTMAG"))
-        Assert.Equal("0", Righe(b, "SELECT COUNT(*) FROM TESTORD"))
+        b.Genera()
+        Assert.Equal("C", b.Righe("SELECT tm_tipork FROM TESTMAG"))
+        Assert.Equal("0", b.Righe("SELECT COUNT(*) FROM TESTORD"))
     End Sub
 
 End Class

@@ -22,10 +22,6 @@ Public Class RigheTest
                dPrezzo & strValori & ");"
     End Function
 
-    Private Shared Function Messaggio(ByVal b As Banco, ByVal strInizio As String) As Boolean
-        Return b.Messaggi.Any(Function(m) m.Message.StartsWith(strInizio))
-    End Function
-
     <Fact>
     Public Sub ArticoloPerCodice()
         Dim b As New Banco(Opz("Bsregsre", "AccorpaRighePerArticolo", "1"))
@@ -37,7 +33,7 @@ Public Class RigheTest
         Assert.Equal(1D, CDec(r("ec_prezzo")))
         Assert.Equal(2D, CDec(r("ec_valore")))
         Assert.Equal(DataRowState.Detached, b.Riga("NONCE").RowState)
-        Assert.True(Messaggio(b, "Articolo inesistente"))
+        Assert.True(b.Messaggio("Articolo inesistente"))
         Assert.Equal(1, oPos.dttEc.Rows.Count)
         Assert.Equal(DataRowState.Detached, b.Riga("penna").RowState)
         Assert.Equal({3D, 3D}, {CDec(r("ec_quant")), CDec(r("ec_valore"))})
@@ -55,7 +51,7 @@ Public Class RigheTest
                                        End Sub
         b.Comanda()
         Assert.Equal(DataRowState.Detached, b.Riga("BLOC").RowState)
-        Assert.True(Messaggio(b, "Autorizzazione negata"))
+        Assert.True(b.Messaggio("Autorizzazione negata"))
         strRisposta = "capo/segreta"
         Assert.Equal("BLOC", b.Riga("BLOC")("ec_codart"))
     End Sub
@@ -159,7 +155,7 @@ Public Class RigheTest
         r("ec_codcena") = 3
         r("ec_codcena") = 9
         Assert.Equal({"3", "Centro vendite"}, {r("ec_codcena").ToString, r("xxo_codcena").ToString})
-        Assert.True(Messaggio(b, "Codice centro 9 non corretto"))
+        Assert.True(b.Messaggio("Codice centro 9 non corretto"))
         r("ec_causale") = 5
         Assert.Equal({"Vendita", "-1"}, {r("xxo_causale").ToString, r("xxo_esist").ToString})
         r("ec_commeca") = 7
@@ -188,7 +184,7 @@ Public Class RigheTest
         Dim r As DataRow = b.Riga("PENNA")
         r("ec_scont1") = 30
         Assert.False(oPos.CorpoTestPreSalva(oPos.dttEc, 0))
-        Assert.True(Messaggio(b, "Sull'articolo PENNA si sta superando lo sconto massimo consentito"))
+        Assert.True(b.Messaggio("Sull'articolo PENNA si sta superando lo sconto massimo consentito"))
         r("ec_scont1") = 15
         Assert.True(oPos.CorpoTestPreSalva(oPos.dttEc, 0))
         Dim nMessaggi As Integer = b.Messaggi.Count

@@ -1,10 +1,6 @@
 ''' <summary>J4, J14, J15, J17-J22: customer, header, payments, totals, instalments and the ticket.</summary>
 Public Class TestataTest
 
-    Private Function Msg(ByVal b As Banco, ByVal strTesto As String) As Boolean
-        Return b.Messaggi.Any(Function(m) m.Message.Contains(strTesto))
-    End Function
-
     <Fact>
     Public Sub ClienteRiportaDatiListinoEPagamentoERiprezza()
         Dim b As New Banco("INSERT INTO TABLIST (codditt, tb_codlist, tb_deslist) VALUES ('DEMO', 5, 'Rivenditori');" & _
@@ -33,10 +29,10 @@ Public Class TestataTest
         Dim oPos As CLEREGSRE = b.Comanda()
         oPos.dttEt.Rows(0)("et_conto") = 2002
         Assert.Equal(1000, CInt(oPos.dttEt.Rows(0)("et_conto")))
-        Assert.True(Msg(b, "blocco fisso"))
+        Assert.True(b.Messaggio("blocco fisso"))
         oPos.dttEt.Rows(0)("et_conto") = 2003
         Assert.Equal(2003, CInt(oPos.dttEt.Rows(0)("et_conto")))
-        Assert.True(Msg(b, "supera il fido di 100") AndAlso oPos.bEraBloccato)
+        Assert.True(b.Messaggio("supera il fido di 100") AndAlso oPos.bEraBloccato)
     End Sub
 
     <Fact>
@@ -50,7 +46,7 @@ Public Class TestataTest
         Assert.Equal(2, CInt(oPos.dttEt.Rows(0)("et_tipobf")))
         oPos.dttEt.Rows(0)("et_tipobf") = 99
         Assert.Equal(2, CInt(oPos.dttEt.Rows(0)("et_tipobf")))
-        Assert.True(Msg(b, "Tipo bolla/fattura 99 non corretto"))
+        Assert.True(b.Messaggio("Tipo bolla/fattura 99 non corretto"))
     End Sub
 
     <Fact>
@@ -61,7 +57,7 @@ Public Class TestataTest
         AddHandler oPos.RemoteEvent, AddressOf Password
         oPos.dttEt.Rows(0)("et_datcom") = Today.AddDays(-1)
         Assert.Equal(Today, CDate(oPos.dttEt.Rows(0)("et_datcom")))
-        Assert.True(Msg(b, "Password errata") AndAlso Msg(b, "Impossibile modificare la data"))
+        Assert.True(b.Messaggio("Password errata") AndAlso b.Messaggio("Impossibile modificare la data"))
         oPos.strBloccoDataDocumentiPwd = "segreta"
         oPos.dttEt.Rows(0)("et_datcom") = Today.AddDays(-1)
         Assert.Equal(Today.AddDays(-1), CDate(oPos.dttEt.Rows(0)("et_datapag")))
@@ -95,7 +91,7 @@ Public Class TestataTest
             Assert.Equal(0, CInt(.Item("et_codagen")))
             Assert.Equal(0, CInt(.Item("et_pagato2valu")))
         End With
-        Assert.True(Msg(b, "Codice CAB 1700 non corretto") AndAlso Msg(b, "Codice agente 9 non corretto"))
+        Assert.True(b.Messaggio("Codice CAB 1700 non corretto") AndAlso b.Messaggio("Codice agente 9 non corretto"))
     End Sub
 
     <Fact>
