@@ -37,10 +37,7 @@ Module Program
         ' One line by article code and one by barcode, entered as the screen enters them.
         Riga(oPos, "PENNA", 2)
         Riga(oPos, "8009876543217", 0)
-        For Each dtr As DataRow In oPos.dttEc.Rows
-            Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
-                              ", prezzo " & CDec(dtr("ec_prezzo")).ToString("0.00") & ", IVA " & dtr("ec_codiva").ToString & ", valore " & CDec(dtr("ec_valore")).ToString("0.00"))
-        Next
+        StampaRighe(oPos)
 
         ' The header: the customer and the payment, then the totals.
         With oPos.dttEt.Rows(0)
@@ -64,10 +61,7 @@ Module Program
         oPos.ApriDocu(" ", 0, " ", lNumcom, ds)
         Console.WriteLine("Comanda n. " & oPos.dttEt.Rows(0)("et_numcom").ToString & " riaperta: cliente " & oPos.dttEt.Rows(0)("et_conto").ToString & _
                           ", totale " & Imp(oPos.dttEt.Rows(0)("et_totdoc")))
-        For Each dtr As DataRow In oPos.dttEc.Rows
-            Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
-                              ", prezzo " & Imp(dtr("ec_prezzo")) & ", IVA " & dtr("ec_codiva").ToString & ", valore " & Imp(dtr("ec_valore")))
-        Next
+        StampaRighe(oPos)
 
         ' The ticket becomes its document (a receipt), read back from the database.
         If Not oPos.GeneraDocumento(False) Then Return
@@ -102,6 +96,13 @@ Module Program
         If Type.GetType("Mono.Runtime") IsNot Nothing Then Return Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", """" & strExe & """ " & strArg) With {.UseShellExecute = False})
         Return Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(strExe, strArg) With {.UseShellExecute = False})
     End Function
+
+    Sub StampaRighe(ByVal oPos As CLEREGSRE)
+        For Each dtr As DataRow In oPos.dttEc.Rows
+            Console.WriteLine("Riga " & dtr("ec_riga").ToString & ": " & dtr("ec_descr").ToString & ", quantita " & CDec(dtr("ec_quant")).ToString("0.###") & _
+                              ", prezzo " & Imp(dtr("ec_prezzo")) & ", IVA " & dtr("ec_codiva").ToString & ", valore " & Imp(dtr("ec_valore")))
+        Next
+    End Sub
 
     Function Imp(ByVal oValore As Object) As String
         Return CDec(oValore).ToString("0.00")

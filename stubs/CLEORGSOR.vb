@@ -76,7 +76,7 @@ Public Class CLEORGSOR
     End Sub
 
     ''' <summary>True when the licence grants the orders module; otherwise a message and False.</summary>
-    Protected Overridable Function ModuloOrdini(ByVal strDitta As String) As Boolean
+    Private Function ModuloOrdini(ByVal strDitta As String) As Boolean
         If ((2 And ModuliDittaDitt(strDitta)) <> 0) Or ((2048 And ModuliExtDittaDitt(strDitta)) <> 0) Then Return True
         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Modulo ordini non abilitato")))
         Return False
