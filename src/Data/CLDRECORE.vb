@@ -10,6 +10,24 @@ Partial Public Class CLDRECORE
         Return dtt.Rows.Count > 0
     End Function
 
+    ''' <summary>The last opening of a workstation's till (MOVCASSA, causale "A"): mc_datmov, mc_oramovi.</summary>
+    Public Overridable Sub UltimaApertura(ByVal strDitta As String, ByVal strCodrepc As String, ByRef dtt As DataTable)
+        dtt = OpenRecordset("SELECT mc_datmov, mc_oramovi FROM MOVCASSA WHERE codditt = @p0 AND mc_codrepc = @p1 AND mc_causale = 'A'" & _
+                            " ORDER BY mc_datmov DESC, mc_oramovi DESC LIMIT 1", strDitta, strCodrepc)
+    End Sub
+
+    ''' <summary>A customer's card (RETESSERE) with its credit, the sum of its movements, in xx_residuo.</summary>
+    Public Overridable Function GetTessera(ByVal strDitta As String, ByVal lTessera As Integer, ByRef dtt As DataTable) As Boolean
+        dtt = OpenRecordset("SELECT RETESSERE.*, (SELECT COALESCE(SUM(mg_valoreivato), 0) FROM MOVGIFT WHERE MOVGIFT.codditt = @p0 AND mg_codtes = @p1)" & _
+                            " AS xx_residuo FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDitta, lTessera)
+        Return dtt.Rows.Count > 0
+    End Function
+
+    ''' <summary>The points a loyalty card holds over all its documents.</summary>
+    Public Overridable Function PuntiTessera(ByVal strDitta As String, ByVal lTessera As Integer) As Integer
+        Return CLN__STD.NTSCInt(OpenRecordset("SELECT SUM(tp_punti) FROM TESPUNTI WHERE codditt = @p0 AND tp_codtes = @p1", strDitta, lTessera).Rows(0)(0))
+    End Function
+
     ''' <summary>Decimals of amounts in a currency (0 = the company's).</summary>
     Public Overridable Function TrovaNdec(ByVal nValuta As Integer) As Integer
         If nValuta = 0 Then Return oApp.NDecImporti

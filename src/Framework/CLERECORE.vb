@@ -168,8 +168,7 @@ Public Class CLERECORE
     ''' row with mc_datmov and mc_oramovi, both empty when the till was never opened.
     ''' </summary>
     Public Overridable Function DatiUltimaApertura(ByRef dtt As DataTable) As Boolean
-        dtt = ocldBase.OpenRecordset("SELECT mc_datmov, mc_oramovi FROM MOVCASSA WHERE codditt = @p0 AND mc_codrepc = @p1 AND mc_causale = 'A'" & _
-                                     " ORDER BY mc_datmov DESC, mc_oramovi DESC LIMIT 1", strDittaCorrente, CLN__STD.GetPcName(False))
+        oCldCore.UltimaApertura(strDittaCorrente, CLN__STD.GetPcName(False), dtt)
         If dtt.Rows.Count = 0 Then dtt.Rows.Add()
         Return True
     End Function
@@ -239,14 +238,10 @@ Public Class CLERECORE
     ''' movements; an unknown card is reported and refused.
     ''' </summary>
     Public Overridable Function ValidaTessera(ByVal strTessera As String, ByRef dtt As DataTable) As Boolean
-        dtt = ocldBase.OpenRecordset("SELECT * FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDittaCorrente, CLN__STD.NTSCInt(strTessera))
-        If dtt.Rows.Count = 0 Then
+        If Not oCldCore.GetTessera(strDittaCorrente, CLN__STD.NTSCInt(strTessera), dtt) Then
             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Tessera |" & strTessera & "| inesistente")))
             Return False
         End If
-        dtt.Columns.Add("xx_residuo", GetType(Decimal))
-        dtt.Rows(0)("xx_residuo") = CLN__STD.NTSCDec(ocldBase.OpenRecordset("SELECT SUM(mg_valoreivato) FROM MOVGIFT WHERE codditt = @p0 AND mg_codtes = @p1", _
-                                                                            strDittaCorrente, CLN__STD.NTSCInt(strTessera)).Rows(0)(0))
         Return True
     End Function
 
@@ -254,7 +249,7 @@ Public Class CLERECORE
     Public Overridable Sub TotalePuntiCatalogoCorrente(ByVal lTessera As Integer, ByRef nPunti As Integer)
         nPunti = 0
         If lTessera = 0 Then Return
-        nPunti = CLN__STD.NTSCInt(ocldBase.OpenRecordset("SELECT SUM(tp_punti) FROM TESPUNTI WHERE codditt = @p0 AND tp_codtes = @p1", strDittaCorrente, lTessera).Rows(0)(0))
+        nPunti = oCldCore.PuntiTessera(strDittaCorrente, lTessera)
     End Sub
 
     ''' <summary>
