@@ -18,9 +18,11 @@ Partial Public Class CLDRECORE
 
     ''' <summary>A customer's card (RETESSERE) with its credit, the sum of its movements, in xx_residuo.</summary>
     Public Overridable Function GetTessera(ByVal strDitta As String, ByVal lTessera As Integer, ByRef dtt As DataTable) As Boolean
-        dtt = OpenRecordset("SELECT RETESSERE.*, (SELECT COALESCE(SUM(mg_valoreivato), 0) FROM MOVGIFT WHERE MOVGIFT.codditt = @p0 AND mg_codtes = @p1)" & _
-                            " AS xx_residuo FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDitta, lTessera)
-        Return dtt.Rows.Count > 0
+        dtt = OpenRecordset("SELECT * FROM RETESSERE WHERE codditt = @p0 AND ret_codtes = @p1", strDitta, lTessera)
+        If dtt.Rows.Count = 0 Then Return False
+        dtt.Columns.Add("xx_residuo", GetType(Decimal))
+        dtt.Rows(0)("xx_residuo") = CLN__STD.NTSCDec(OpenRecordset("SELECT SUM(mg_valoreivato) FROM MOVGIFT WHERE codditt = @p0 AND mg_codtes = @p1", strDitta, lTessera).Rows(0)(0))
+        Return True
     End Function
 
     ''' <summary>The points a loyalty card holds over all its documents.</summary>
