@@ -120,6 +120,15 @@ Public Class TestataTest
     End Sub
 
     <Fact>
+    Public Sub SpeseDiIncassoSoloConMerce()
+        Dim b As New Banco("UPDATE TABPAGA SET tb_speinca = 2 WHERE tb_codpaga = 3;UPDATE ANAGRA SET an_spinc = 'S' WHERE an_conto = 1000")
+        Dim oPos As CLEREGSRE = b.Comanda()
+        b.Riga("PENNA", 1)("ec_prezzo") = 0
+        oPos.dttEt.Rows(0)("et_codpaga") = 3
+        Assert.Equal({2D, 0D}, {CDec(oPos.dttEt.Rows(0)("et_speinc")), CDec(oPos.dttEt.Rows(0)("et_totdoc"))})
+    End Sub
+
+    <Fact>
     Public Sub ValoreDiTestataSuTutteLeRigheTranneIlSubtotale()
         Dim b As New Banco("INSERT INTO TABMAGA (codditt, tb_codmaga, tb_desmaga, tb_codstab) VALUES ('DEMO', 2, 'Retro', 1)")
         Dim oPos As CLEREGSRE = b.Comanda()

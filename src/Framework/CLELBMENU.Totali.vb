@@ -157,10 +157,12 @@ Partial Public Class CLELBMENU
                 .dSpeacc = NTSCDec(dtrEt("et_speacc"))
                 .dBolli = NTSCDec(dtrEt("et_bolli"))
                 If oclPar.bCalcolaBolli Then .dBolli = If(dEsente > dSogliaBolli, dImportoBolli, 0)
-                .dTotSpese = .dSpeinc + .dSpeacc + NTSCDec(dtrEt("et_speimb")) + .dBolli
+                ' Collection fees are charged only when there are goods to collect.
+                Dim dSpeinc As Decimal = If(.dTotMerce <> 0, .dSpeinc, 0)
+                .dTotSpese = dSpeinc + .dSpeacc + NTSCDec(dtrEt("et_speimb")) + .dBolli
                 Dim nCodivaPrev As Integer = oclPar.nCodese
                 If nCodivaPrev = 0 AndAlso dicIva.Count > 0 Then nCodivaPrev = dicIva.OrderByDescending(Function(kv) kv.Value).First.Key
-                AggiungiSpesa(strDitta, dicIva, .dSpeinc, If(oclPar.nCodese = 0 AndAlso oclPar.nPeveIvaInc <> 0, oclPar.nPeveIvaInc, nCodivaPrev), bScorpo, nDec)
+                AggiungiSpesa(strDitta, dicIva, dSpeinc, If(oclPar.nCodese = 0 AndAlso oclPar.nPeveIvaInc <> 0, oclPar.nPeveIvaInc, nCodivaPrev), bScorpo, nDec)
                 AggiungiSpesa(strDitta, dicIva, .dSpeacc + NTSCDec(dtrEt("et_speimb")), nCodivaPrev, bScorpo, nDec)
                 AggiungiSpesa(strDitta, dicIva, .dBolli, If(oclPar.nPeveIva15 <> 0, oclPar.nPeveIva15, nCodivaPrev), bScorpo, nDec)
 
