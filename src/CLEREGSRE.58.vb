@@ -238,7 +238,11 @@ Partial Public Class CLEREGSRE
 			dtrEc.Item("codditt") = "."
 			dtrEc.Item("codditt") = strDittaCorrente
 			dtrEc.Item("ec_codart") = strArt
-			If strArt = "D" Then dtrEc.Item("ec_descr") = strDescr
+			' An article not found is discarded: only its descriptive line stays.
+			If strArt = "D" Then
+				dtrEc.Item("ec_descr") = strDescr
+				Exit Try
+			End If
 			If nFase <> 0 Then dtrEc.Item("ec_fase") = nFase
 			If strTaglia.Trim <> "" Then dtrEc.Item("ec_tctaglia") = strTaglia.Trim
 			' Written even when empty (the article leaves " "), so that a serial record that follows
@@ -247,7 +251,7 @@ Partial Public Class CLEREGSRE
 			' The quantity goes in after the article, which proposes its own.
 			If bQuant Then dtrEc.Item("ec_quant") = dQuant
 
-			If strArt <> "D" AndAlso (bRicPrz Or bRicScn Or bRicPrv) Then
+			If bRicPrz Or bRicScn Or bRicPrv Then
 				ValidaCodiceArticolo(strArt, "", dttArt)
 				If dttArt.Rows.Count > 0 Then SettaCondCommerciali(bRicPrz, bRicScn, bRicPrv, dtrEc, NTSCInt(dttArt.Rows(0).Item("ar_clascon")), nClscan, 0, False)
 			End If

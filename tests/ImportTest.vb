@@ -66,14 +66,15 @@ Public Class ImportTest
         Dim b As New Banco(DATI)
         Dim oPos As CLEREGSRE = b.Comanda()
         Dim strFile As String = Path.GetTempFileName
-        File.WriteAllText(strFile, "1;PENNA;2;0.90" & vbLf & "1;CAFFE;3;" & vbLf & "3;S;1;M;2" & vbLf & "1;PENNA;1;" & vbLf & "2;SN01;1" & vbLf & "2;SN02;1" & vbLf & "1;ZZZ;1;")
+        File.WriteAllText(strFile, "1;PENNA;2;0.90" & vbLf & "1;CAFFE;3;" & vbLf & "3;S;1;M;2" & vbLf & "1;PENNA;1;" & vbLf & "2;SN01;1" & vbLf & "2;SN02;1" & vbLf & "1;ZZZ;4;1.00")
         Assert.True(oPos.ImportaRighe(Opzioni(strFile, True, "art-Codice-10$qta-Quantita-5$prz-Prezzo-8"), ""))
         Assert.Equal("PENNA|CAFFE|CAFFE|PENNA|PENNA|D", Valori(oPos.dttEc, "ec_codart"))
         Assert.Equal("2|1|2|1|1|1", Valori(oPos.dttEc, "ec_quant").Replace(".000000", ""))
         Assert.Equal("|S|M|||", Valori(oPos.dttEc, "ec_tctaglia"))
         Assert.Equal("|||SN01|SN02|", Valori(oPos.dttEc, "ec_matric"))
         Assert.Equal(0.9D, CDec(oPos.dttEc.Rows(0)("ec_prezzo")))
-        Assert.Equal("Articolo ZZZ non trovato.", oPos.dttEc.Rows(5)("ec_descr"))
+        ' The unknown article is discarded: its descriptive line is not charged.
+        Assert.Equal({"Articolo ZZZ non trovato.", "0"}, {oPos.dttEc.Rows(5)("ec_descr").ToString, CDec(oPos.dttEc.Rows(5)("ec_valore")).ToString("0")})
     End Sub
 
     <Fact>
