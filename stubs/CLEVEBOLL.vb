@@ -6,7 +6,10 @@
 ' (tm_), MOVMAG (mm_), TESTMAGC (tm_) and MOVMATR (mma_). Size lines, the transport sheet and the
 ' access rights stay in memory. It prices nothing and asks nothing: line values come from the
 ' prices the lines carry and totals from the shared library's CalcolaDoc; saving a new document
-' records its number in the numbering. ArchivioDocumenti (below) also serves the orders stand-in.
+' records its number in the numbering; saving moves the stock (ARTPRO.ap_esist) of its lines by the
+' sign of their causale, and deleting or rewriting it takes the old lines' movement back. The
+' figurative invoice moves none: its goods left with the receipt. ArchivioDocumenti (below) also
+' serves the orders stand-in.
 
 ''' <summary>
 ''' Warehouse-document entity base: one document held as header (dttET), lines (dttEC) and their
@@ -197,6 +200,10 @@ Public Class CLEMGDOCU
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Documento |" & strTipork & " " & nAnno & "/" & strSerie & "/" & lNumdoc & "| già esistente")))
                     Return False
                 End If
+                ' The stock moved by the lines stored (when the document is deleted or rewritten) is taken back.
+                Dim dttTestaPrec As New DataTable, dttRighePrec As New DataTable
+                oArchivio.Leggi(strDittaCorrente, strTipork, nAnno, strSerie, lNumdoc, dttTestaPrec, dttRighePrec)
+                MuoviEsistenza(dttRighePrec, -1)
                 oArchivio.Cancella(strDittaCorrente, strTipork, nAnno, strSerie, lNumdoc)
                 ocldBase.Execute("DELETE FROM TESTMAGC WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4", arChiave)
                 ocldBase.Execute("DELETE FROM MOVMATR WHERE codditt = @p0 AND mma_tipork = @p1 AND mma_anno = @p2 AND mma_serie = @p3 AND mma_numdoc = @p4", arChiave)
@@ -204,6 +211,7 @@ Public Class CLEMGDOCU
 
                 CalcolaTotali()
                 oArchivio.Scrivi(dttET, dttEC)
+                MuoviEsistenza(dttEC, 1)
                 ocldBase.ScriviRighe("TESTMAGC", dttETC, "", "")
                 ocldBase.ScriviRighe("MOVMATR", dttMOVMATR, "", "")
                 If strStato = "N" Then ocldBase.AggNuma(strDittaCorrente, TipoNumerazione(strTipork), strSerie, nAnno, lNumdoc, False, False, "", Nothing)
@@ -220,6 +228,26 @@ Public Class CLEMGDOCU
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Moves the stock (ap_esist) of each line's article in its warehouse, phase, job order and size
+    ''' by its quantity times the sign of its causale (TABCAUM.tb_esist), times nVerso (-1 takes it back).
+    ''' The special codes D and M are no goods.
+    ''' </summary>
+    Protected Sub MuoviEsistenza(ByVal dttRighe As DataTable, ByVal nVerso As Integer)
+        For Each dtrRiga As DataRow In dttRighe.Rows
+            If dtrRiga.RowState = DataRowState.Deleted OrElse NTSCStr(dtrRiga("ec_codart")) = "D" OrElse NTSCStr(dtrRiga("ec_codart")) = "M" Then Continue For
+            Dim dttCausale As DataTable = ocldBase.OpenRecordset("SELECT tb_esist FROM TABCAUM WHERE codditt = @p0 AND tb_codcaum = @p1", strDittaCorrente, NTSCInt(dtrRiga("ec_causale")))
+            If dttCausale.Rows.Count = 0 OrElse NTSCInt(dttCausale.Rows(0)("tb_esist")) = 0 Then Continue For
+            Dim arValori() As Object = {strDittaCorrente, NTSCStr(dtrRiga("ec_codart")), NTSCInt(dtrRiga("ec_magaz")), NTSCInt(dtrRiga("ec_fase")), _
+                                        NTSCInt(dtrRiga("ec_commeca")), NTSCStr(dtrRiga("ec_tctaglia")), _
+                                        nVerso * NTSCInt(dttCausale.Rows(0)("tb_esist")) * NTSCDec(dtrRiga("ec_quant"))}
+            If ocldBase.Execute("UPDATE ARTPRO SET ap_esist = ap_esist + @p6 WHERE codditt = @p0 AND ap_codart = @p1 AND ap_magaz = @p2 AND ap_fase = @p3" & _
+                                " AND ap_commeca = @p4 AND ap_tctaglia = @p5", arValori) = 0 Then
+                ocldBase.Execute("INSERT INTO ARTPRO (codditt, ap_codart, ap_magaz, ap_fase, ap_commeca, ap_tctaglia, ap_esist) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", arValori)
+            End If
+        Next
+    End Sub
 
     ''' <summary>The numbering a document type takes its numbers from (credit notes share the invoices' one, ...).</summary>
     Protected Overridable Function TipoNumerazione(ByVal strTipork As String) As String
@@ -337,7 +365,8 @@ Public Class CLEVEBOLL
                 Dim dtrNuova As DataRow = dttEC.NewRow
                 For Each dtc As DataColumn In dttRighe.Columns
                     Select Case dtc.ColumnName
-                        Case "codditt", "ec_tipork", "ec_anno", "ec_serie", "ec_numdoc"
+                        ' The goods left with the receipt: the lines come without their warehouse causale, so they move no stock again.
+                        Case "codditt", "ec_tipork", "ec_anno", "ec_serie", "ec_numdoc", "ec_causale"
                         Case Else : dtrNuova(dtc.ColumnName) = dtrRiga(dtc)
                     End Select
                 Next

@@ -96,6 +96,45 @@ Public Class DocumentiTest
     End Sub
 
     <Fact>
+    Public Sub DocumentiMuovonoLEsistenza()
+        ' Sales unload warehouse 1 (causale 1, sign -1), where 5 pens are in stock.
+        Dim b As New Banco("INSERT INTO TABCAUM (codditt, tb_codcaum, tb_descaum, tb_esist) VALUES ('DEMO', 1, 'Vendita', -1);" & _
+                           "UPDATE TABPEVE SET tb_vcaumag = 1; UPDATE ARTICO SET ar_stainv = 'S' WHERE ar_codart = 'PENNA';" & Numera("A", 0, " ") & _
+                           "INSERT INTO SETTINGS (st_prog, st_sezione, st_sottosez, st_chiave, st_valore) VALUES ('Bsregsre', 'OPZIONI', '.', 'Test_esistenza', 'B');" & _
+                           "INSERT INTO ARTPRO (codditt, ap_codart, ap_magaz, ap_esist) VALUES ('DEMO', 'PENNA', 1, 5)")
+        Dim oPos As CLEREGSRE = b.Comanda()
+        b.Riga("PENNA", 4)
+        b.Genera()
+        ' The figurative invoice of the receipt moves no goods again.
+        oPos.ApriDocu("C", Today.Year, "", 1, b.ds)
+        Dim dttOut As DataTable = Nothing
+        Assert.True(oPos.GeneraFatturaFigurativa(dttOut))
+        oPos.NuovaComanda("DEMO", b.ds)
+        b.Riga("PENNA", 2)
+        Assert.False(oPos.CheckEsistFinale())
+        Assert.Contains(b.Messaggi, Function(m) m.Message.Contains("quantità occorrente 2, quantità esistente 1"))
+        ' The receipt cancelled gives its pens back.
+        oPos.ApriDocu("C", Today.Year, "", 1, b.ds)
+        Assert.True(oPos.CancellaDocumento())
+        Assert.Equal("5", b.Righe("SELECT CAST(ap_esist AS INT) FROM ARTPRO"))
+    End Sub
+
+    <Fact>
+    Public Sub IntrastatVuoleLaNomenclatura()
+        Dim b As New Banco("INSERT INTO TABNTRA (codditt, tb_codntra, tb_desntra) VALUES ('DEMO', 1, 'Vendita');" & _
+                           "INSERT INTO TARIC (codditt, ta_codnomc, ta_descr) VALUES ('DEMO', '09012100', 'Caffe torrefatto');" & _
+                           "UPDATE ARTICO SET ar_codnomc = '09012100' WHERE ar_codart = 'CAFFE'")
+        Dim oPos As CLEREGSRE = Vendita(b)
+        oPos.dttEt.Rows(0)("et_codntra") = 1
+        Assert.False(oPos.GeneraDocumento(False))
+        Assert.True(b.Messaggio("L'articolo PENNA nella riga 1  non possiede il Codice nomenclatura combinata"))
+        oPos.NuovaComanda("DEMO", b.ds)
+        oPos.dttEt.Rows(0)("et_codntra") = 1
+        b.Riga("CAFFE", 1)
+        b.Genera()
+    End Sub
+
+    <Fact>
     Public Sub CercaDocPerClienteEData()
         Dim b As New Banco
         Vendita(b)
