@@ -127,9 +127,7 @@ Partial Public Class CLEREGSRE
                         Else
                             e.Row("ec_quant") = 0
                         End If
-                        ' Unlike the packages handler, this event is raised even when strListCampi
-                        ' is empty.
-                        ThrowRemoteEvent(New NTSEventArgs("", strListCampi))
+                        If Not strListCampi = "" Then ThrowRemoteEvent(New NTSEventArgs("", strListCampi))
                     End If
                 End If
 

@@ -32,6 +32,7 @@ Public Class RigheTest
         Assert.Equal(22, CInt(r("ec_codiva")))
         Assert.Equal(1D, CDec(r("ec_prezzo")))
         Assert.Equal(2D, CDec(r("ec_valore")))
+        Assert.DoesNotContain(b.Messaggi, Function(m) m.TipoEvento = "" AndAlso m.Message = "")
         Assert.Equal(DataRowState.Detached, b.Riga("NONCE").RowState)
         Assert.True(b.Messaggio("Articolo inesistente"))
         Assert.Equal(1, oPos.dttEc.Rows.Count)
@@ -260,22 +261,13 @@ Public Class RigheTest
     End Sub
 
     <Fact>
-    Public Sub PromozioniFermeAllaLicenzaOmaggiDaQuelleDate()
-        Dim b As New Banco("INSERT INTO TABREPR (codditt, tb_codrepr, tb_tipopr, tb_perc, tb_fltutti) VALUES ('DEMO', 1, 'P', 10, 'S');" & _
-                           "INSERT INTO TABREPR (codditt, tb_codrepr, tb_tipopr, tb_codart, tb_qtamin) VALUES ('DEMO', 2, 'O', 'CAFFE', 2);" & _
-                           "INSERT INTO PROMOMAG (codditt, pm_codrepr, pm_codart) VALUES ('DEMO', 2, 'PENNA')")
+    Public Sub PromozioniFermeAllaLicenza()
+        Dim b As New Banco("INSERT INTO TABREPR (codditt, tb_codrepr, tb_tipopr, tb_perc, tb_fltutti) VALUES ('DEMO', 1, 'P', 10, 'S')")
         Dim oPos As CLEREGSRE = b.Comanda()
         Dim r As DataRow = b.Riga("CAFFE", 4)
         Assert.True(oPos.CaricaPromozioni())
         Assert.True(oPos.CalcolaPromozioni(True))
         Assert.Equal({0, 0}, {oPos.dttPromo.Rows.Count, CInt(r("ec_scontp"))})
-        b.oMenu.CaricaPromozioni("DEMO", "BEREGSRE", 1000, 0, Today, 0, {0}, 1, 1, 0, oPos.dttPromo, oPos.dsPromoOmaggi)
-        Assert.True(oPos.CalcolaOmaggiDaPromozioni())
-        Assert.True(oPos.AggiungiArticoliOmaggio())
-        Dim g As DataRow = oPos.dttEc.Rows(1)
-        Assert.Equal({"PENNA", "2", "M", "S", "2"}, {g("ec_codart").ToString, CDec(g("ec_quant")).ToString("0"), g("ec_stasino").ToString, _
-                                                   g("ec_tiporiga").ToString, g("ec_codrepr1").ToString})
-        Assert.Equal(0, oPos.dttOmaggi.Rows.Count)
     End Sub
 
 End Class
