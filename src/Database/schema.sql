@@ -1233,7 +1233,7 @@ CREATE TABLE ARTICO (
   ar_reparto INT DEFAULT 0,
   ar_stainv VARCHAR(1) DEFAULT 'N',
   ar_pesoca VARCHAR(1) DEFAULT '0',
-  ar_codnomc VARCHAR(12) DEFAULT ' ',
+  ar_codnomc VARCHAR(12),
   ar_prorig VARCHAR(3) DEFAULT '',
   ar_percvst DECIMAL(18,6) DEFAULT 0,
   ar_pesonet DECIMAL(18,6) DEFAULT 0,
