@@ -224,6 +224,7 @@ Partial Public Class CLEREGSRE
             ' The amount goes through the application amount mask. With a two-decimal mask, 10.456
             ' becomes 10.46.
             e.ProposedValue = Format(e.ProposedValue, oApp.FormatImporti)
+            BeforeColUpdate_TESTA_et_totdoc = True
         Catch Err As Exception
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
