@@ -82,6 +82,7 @@ Partial Public Class CLEREGSRE
       End If
 
       dttTessera = dttTmp
+      Return True
 
     Catch ex As Exception
       If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me)) Else ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
