@@ -172,6 +172,7 @@ Partial Public Class CLEREGSRE
 
       Return True
     Catch ex As Exception
+      bInValidazArtico = False
       If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
       ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
     End Try
