@@ -262,6 +262,7 @@ Partial Public Class CLEREGSRE
             End If
           End If
         End If
+        Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
           Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -276,6 +277,7 @@ Partial Public Class CLEREGSRE
       Try
         ValCodice(e, "CAUM", "xxo_causale2", oApp.Tr(Me, 129745654782818729, "Codice CAUSALE DI MAGAZZINO |" & NTSCStr(e.ProposedValue) & "| non corretto"), "N", dttTmp)
         If dttTmp.Rows.Count > 0 Then e.Row!xxo_esist2 = NTSCInt(dttTmp.Rows(0)!tb_esist)
+        Return True
       Catch ex As Exception
         If GestErrorCallThrow() Then
           Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
