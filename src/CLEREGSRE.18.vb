@@ -92,8 +92,8 @@ Partial Public Class CLEREGSRE
             ElseIf bLottoNew = False And Not NTSCStr(e.ProposedValue) = "" Then
                 'controllo dati, un numero
                 If NTSCStr(e.ProposedValue) <> "" Then
-                    ' IsNumeric is the only format check before the integer conversion below.
-                    If Not IsNumeric(e.ProposedValue) Then
+                    ' IsNumeric and the 0 to 999999999 range are the only checks before the integer conversion below.
+                    If Not IsNumeric(e.ProposedValue) OrElse CDbl(e.ProposedValue) < 0 OrElse CDbl(e.ProposedValue) > 999999999 Then
                         ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129513977264885199, "Il codice lotto deve essere un numero compreso tra 0 e 999999999")))
                         e.ProposedValue = ""
                         Return False
