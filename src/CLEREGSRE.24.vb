@@ -39,7 +39,7 @@ Partial Public Class CLEREGSRE
         Try
             If strTipo <> "C" Then Return False
             If Not strBarcode.StartsWith(strMarcatoreBarcodeComande, StringComparison.CurrentCultureIgnoreCase) Then Return False
-            Dim strNum As String = strBarcode.Replace(strMarcatoreBarcodeComande, "")
+            Dim strNum As String = strBarcode.Substring(strMarcatoreBarcodeComande.Length)
             ' The marker is removed and leading zeros trimmed, so marker followed by 000123 gives
             ' order 123.
             Dim nNum As Integer = NTSCInt(strNum.TrimStart("0"c))
