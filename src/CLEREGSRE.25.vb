@@ -66,7 +66,7 @@ Partial Public Class CLEREGSRE
 
 
       ' Carica automaticamente certi campi
-      e.Row("ec_riga") = dttEc.Compute("MAX(ec_riga) + 1", "")
+      e.Row("ec_riga") = NTSCInt(dttEc.Compute("MAX(ec_riga)", "")) + 1
       e.Row("codditt") = strDittaCorrente
       e.Row("ec_numcom") = dttEt.Rows(0).Item("et_numcom")
       e.Row("ec_tipork") = dttEt.Rows(0).Item("et_tipork")
@@ -312,13 +312,15 @@ Partial Public Class CLEREGSRE
           strArticoloLetto = strArt
 
           ' Aggiungere colonne con dati letti dal barcode
-          dttOutBCPesoVal.Columns.Add("tipo", GetType(Integer))
-          dttOutBCPesoVal.Columns.Add("peso", GetType(Decimal))
-          dttOutBCPesoVal.Columns.Add("valore", GetType(Decimal))
+          If dttOutBCPesoVal IsNot Nothing Then
+            dttOutBCPesoVal.Columns.Add("tipo", GetType(Integer))
+            dttOutBCPesoVal.Columns.Add("peso", GetType(Decimal))
+            dttOutBCPesoVal.Columns.Add("valore", GetType(Decimal))
 
-          dttOutBCPesoVal.Rows(0).Item("tipo") = nType
-          dttOutBCPesoVal.Rows(0).Item("peso") = dPeso
-          dttOutBCPesoVal.Rows(0).Item("valore") = dValore
+            dttOutBCPesoVal.Rows(0).Item("tipo") = nType
+            dttOutBCPesoVal.Rows(0).Item("peso") = dPeso
+            dttOutBCPesoVal.Rows(0).Item("valore") = dValore
+          End If
 
         ElseIf bModRME Then
           '4° Ricerca nella tabella delle UdC
