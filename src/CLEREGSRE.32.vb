@@ -397,7 +397,8 @@ Partial Public Class CLEREGSRE
 
         Try
 
-            ' Only the gross is derived; ec_prezzo keeps its existing value.
+            ' The net is stored as found and the gross is derived from it.
+            dtrEc("ec_prezzo") = dPrezzo
             dtrEc("ec_preziva") = AggiungiIva(dPrezzo, NTSCInt(dtrEc("ec_codiva")))
 
         Catch ex As Exception
