@@ -98,6 +98,8 @@ Partial Public Class CLEREGSRE
             For nCiclo As Integer = 0 To oDtrEcGift.Length - 1
                 SettaPrezzoGiftCard(oDtrEcGift(nCiclo))
             Next
+
+            Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
