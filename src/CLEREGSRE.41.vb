@@ -134,25 +134,25 @@ Partial Public Class CLEREGSRE
                     ' Lines with no first promotion code keep their discount unchecked.
                     If NTSCInt(.Item("ec_codrepr1")) <> 0 Then
 
-                        ' value starts at 100 and is reduced by ec_scont1 multiplied by (100 -
-                        ' each other discount)/100, with the proposed value in place of the
-                        ' changing column. The later 100 - value leaves that product. For example,
-                        ' scont1 = 10, scont2 = 20 and the rest 0 give 100 - 8 = 92, then 8. A
+                        ' value starts at 100 and is multiplied by (100 - each discount)/100,
+                        ' with the proposed value in place of the changing column. The later
+                        ' 100 - value leaves the combined discount. For example,
+                        ' scont1 = 10, scont2 = 20 and the rest 0 give 72, then 28. A
                         ' column outside ec_scont1..6 leaves value at 100, so it becomes 0.
                         value = 100
                         Select Case e.Column.ColumnName
                             Case "ec_scont1"
-                                value = value - (((((((((NTSCDec(e.ProposedValue) * (100 - NTSCDec(e.Row("ec_scont2")))) / 100) * (100 - NTSCDec(e.Row("ec_scont3")))) / 100) * (100 - NTSCDec(e.Row("ec_scont4")))) / 100) * (100 - NTSCDec(e.Row("ec_scont5")))) / 100) * (100 - NTSCDec(e.Row("ec_scont6")))) / 100
+                                value = value * (100 - NTSCDec(e.ProposedValue)) / 100 * (100 - NTSCDec(e.Row("ec_scont2"))) / 100 * (100 - NTSCDec(e.Row("ec_scont3"))) / 100 * (100 - NTSCDec(e.Row("ec_scont4"))) / 100 * (100 - NTSCDec(e.Row("ec_scont5"))) / 100 * (100 - NTSCDec(e.Row("ec_scont6"))) / 100
                             Case "ec_scont2"
-                                value = value - (((((((((NTSCDec(e.Row("ec_scont1")) * (100 - NTSCDec(e.ProposedValue))) / 100) * (100 - NTSCDec(e.Row("ec_scont3")))) / 100) * (100 - NTSCDec(e.Row("ec_scont4")))) / 100) * (100 - NTSCDec(e.Row("ec_scont5")))) / 100) * (100 - NTSCDec(e.Row("ec_scont6")))) / 100
+                                value = value * (100 - NTSCDec(e.Row("ec_scont1"))) / 100 * (100 - NTSCDec(e.ProposedValue)) / 100 * (100 - NTSCDec(e.Row("ec_scont3"))) / 100 * (100 - NTSCDec(e.Row("ec_scont4"))) / 100 * (100 - NTSCDec(e.Row("ec_scont5"))) / 100 * (100 - NTSCDec(e.Row("ec_scont6"))) / 100
                             Case "ec_scont3"
-                                value = value - (((((((((NTSCDec(e.Row("ec_scont1")) * (100 - NTSCDec(e.Row("ec_scont2")))) / 100) * (100 - NTSCDec(e.ProposedValue))) / 100) * (100 - NTSCDec(e.Row("ec_scont4")))) / 100) * (100 - NTSCDec(e.Row("ec_scont5")))) / 100) * (100 - NTSCDec(e.Row("ec_scont6")))) / 100
+                                value = value * (100 - NTSCDec(e.Row("ec_scont1"))) / 100 * (100 - NTSCDec(e.Row("ec_scont2"))) / 100 * (100 - NTSCDec(e.ProposedValue)) / 100 * (100 - NTSCDec(e.Row("ec_scont4"))) / 100 * (100 - NTSCDec(e.Row("ec_scont5"))) / 100 * (100 - NTSCDec(e.Row("ec_scont6"))) / 100
                             Case "ec_scont4"
-                                value = value - (((((((((NTSCDec(e.Row("ec_scont1")) * (100 - NTSCDec(e.Row("ec_scont2")))) / 100) * (100 - NTSCDec(e.Row("ec_scont3")))) / 100) * (100 - NTSCDec(e.ProposedValue))) / 100) * (100 - NTSCDec(e.Row("ec_scont5")))) / 100) * (100 - NTSCDec(e.Row("ec_scont6")))) / 100
+                                value = value * (100 - NTSCDec(e.Row("ec_scont1"))) / 100 * (100 - NTSCDec(e.Row("ec_scont2"))) / 100 * (100 - NTSCDec(e.Row("ec_scont3"))) / 100 * (100 - NTSCDec(e.ProposedValue)) / 100 * (100 - NTSCDec(e.Row("ec_scont5"))) / 100 * (100 - NTSCDec(e.Row("ec_scont6"))) / 100
                             Case "ec_scont5"
-                                value = value - (((((((((NTSCDec(e.Row("ec_scont1")) * (100 - NTSCDec(e.Row("ec_scont2")))) / 100) * (100 - NTSCDec(e.Row("ec_scont3")))) / 100) * (100 - NTSCDec(e.Row("ec_scont4")))) / 100) * (100 - NTSCDec(e.ProposedValue))) / 100) * (100 - NTSCDec(e.Row("ec_scont6")))) / 100
+                                value = value * (100 - NTSCDec(e.Row("ec_scont1"))) / 100 * (100 - NTSCDec(e.Row("ec_scont2"))) / 100 * (100 - NTSCDec(e.Row("ec_scont3"))) / 100 * (100 - NTSCDec(e.Row("ec_scont4"))) / 100 * (100 - NTSCDec(e.ProposedValue)) / 100 * (100 - NTSCDec(e.Row("ec_scont6"))) / 100
                             Case "ec_scont6"
-                                value = value - (((((((((NTSCDec(e.Row("ec_scont1")) * (100 - NTSCDec(e.Row("ec_scont2")))) / 100) * (100 - NTSCDec(e.Row("ec_scont3")))) / 100) * (100 - NTSCDec(e.Row("ec_scont4")))) / 100) * (100 - NTSCDec(e.Row("ec_scont5")))) / 100) * (100 - NTSCDec(e.ProposedValue))) / 100
+                                value = value * (100 - NTSCDec(e.Row("ec_scont1"))) / 100 * (100 - NTSCDec(e.Row("ec_scont2"))) / 100 * (100 - NTSCDec(e.Row("ec_scont3"))) / 100 * (100 - NTSCDec(e.Row("ec_scont4"))) / 100 * (100 - NTSCDec(e.Row("ec_scont5"))) / 100 * (100 - NTSCDec(e.ProposedValue)) / 100
 
                         End Select
 
