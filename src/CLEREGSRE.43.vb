@@ -48,6 +48,7 @@ Partial Public Class CLEREGSRE
             swFileLog.Close()
 
         Catch ex As Exception
+            If Not swFileLog Is Nothing Then swFileLog.Close()
             ' When GestErrorCallThrow is False the error is only raised as a remote event, and the
             ' sub returns normally.
             If GestErrorCallThrow() Then
