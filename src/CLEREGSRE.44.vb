@@ -220,7 +220,7 @@ Partial Public Class CLEREGSRE
             ' This file is read only when waiting is enabled. Otherwise the receipt number comes
             ' from the local GV numbering, keyed by the PC register code.
             If lMillisecondiAttesaScontrino > 0 AndAlso File.Exists(cNomeFileOut) Then
-                Dim stmRiepilogatorio As New StreamReader(cNomeFileOut)
+                Using stmRiepilogatorio As New StreamReader(cNomeFileOut)
                 Dim cRig As String
                 Dim regExpTemp As Text.RegularExpressions.Match
                 While Not stmRiepilogatorio.EndOfStream
@@ -256,6 +256,7 @@ Partial Public Class CLEREGSRE
                     End If
                 End While
                 stmRiepilogatorio.Close()
+                End Using
                 If Not oCldGsre.AggiornaDataNumeroSco(Me.strDittaCorrente, dttDoc.Rows(0), dtDtScoReg, dttmDataOraRegis, nNumScoRegis) Then
                     Return False
                 End If
