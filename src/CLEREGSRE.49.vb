@@ -287,8 +287,8 @@ Public Overridable Function ScriviRigaOrd_InsertInto( _
     End Try
 End Function
 ''' <summary>
-''' Splits the row into one row per size that has a quantity, then saves only the last row through
-''' RecordSalva. On save failure, only that last row is deleted.
+''' Splits the row into one row per size that has a quantity, then saves each of those rows through
+''' RecordSalva. On save failure, all of those rows are deleted.
 ''' </summary>
 Public Overridable Function ScriviRigaOrd_SalvaRiga(ByVal strTipoOrdine As String, ByVal dtrMovord As DataRow, ByRef dttCorp As DataTable _
         , ByRef dtrMovordTc() As DataRow, ByRef bAddedTc As Boolean, ByVal bTuttoIlResiduo As Boolean, ByRef dtrSelord As DataRow) As Boolean
@@ -297,12 +297,14 @@ Public Overridable Function ScriviRigaOrd_SalvaRiga(ByVal strTipoOrdine As Strin
     Dim dtblAnag As New DataTable
 
     Dim bRes As Boolean
+    Dim nPrimaRiga As Integer
 
 
     'Scarico le quantità trasferite dagli ordini
     'Carico le quantità di carico                
     bRes = True  'Primo record
     Try
+        nPrimaRiga = dttCorp.Rows.Count - 1
 
         ' Only the first size row in dtrMovordTc is read. dtblAnag and dtblValTab3 are expected to
         ' return a row.
@@ -347,10 +349,17 @@ Public Overridable Function ScriviRigaOrd_SalvaRiga(ByVal strTipoOrdine As Strin
             End With
         End If
 
-        If Not RecordSalva(dttCorp.Rows.Count - 1, False, Nothing) Then
-            dttCorp.Rows(dttCorp.Rows.Count - 1).Delete()
-            Return False
-        End If
+        Dim nUltimaRiga As Integer = dttCorp.Rows.Count - 1
+        Dim nRiga As Integer
+        Dim nDel As Integer
+        For nRiga = nPrimaRiga To nUltimaRiga
+            If Not RecordSalva(nRiga, False, Nothing) Then
+                For nDel = nUltimaRiga To nPrimaRiga Step -1
+                    dttCorp.Rows(nDel).Delete()
+                Next
+                Return False
+            End If
+        Next
         Return True
     Catch ex As Exception
         Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
