@@ -305,6 +305,7 @@ Partial Public Class CLEREGSRE
                     dttEc.Rows(dttEc.Rows.Count - 1).Delete()
                     Return False
                 End If
+                bRigaAggiunta = False
             Next
             ' A final recalculation includes the last imported row in the document totals.
             CalcolaTotali()
