@@ -288,7 +288,7 @@ Partial Public Class CLEREGSRE
     Try
       Call GetRegistratoreCassa()
       ' An empty register table counts as credits disabled. Only "S" in tb_cfgchk3 enables them.
-      If dttRegistratore.Rows.Count > 0 AndAlso CLN__STD.NTSCStr(dttRegistratore.Rows(0).Item("tb_cfgchk3")) = "S" Then
+      If dttRegistratore IsNot Nothing AndAlso dttRegistratore.Rows.Count > 0 AndAlso CLN__STD.NTSCStr(dttRegistratore.Rows(0).Item("tb_cfgchk3")) = "S" Then
         Return True
       Else
         Return False
@@ -518,7 +518,7 @@ Partial Public Class CLEREGSRE
 		Try
 
 			' The entity is created once, so the event handler is attached only once. If Init
-			' fails, oCleMoca stays set, and later calls skip both creation and Init.
+			' fails, oCleMoca is cleared, so a later call creates and initialises it again.
 			If oCleMoca Is Nothing Then
 				strErr = ""
 				oEnt = Nothing
@@ -528,6 +528,8 @@ Partial Public Class CLEREGSRE
 				oCleMoca = DirectCast(oEnt, CLEREMOCA)
 				AddHandler oCleMoca.RemoteEvent, AddressOf GestisciEventiEntityMoca
 				If Not oCleMoca.Init(oApp, oScript, oCleComm) Then
+					RemoveHandler oCleMoca.RemoteEvent, AddressOf GestisciEventiEntityMoca
+					oCleMoca = Nothing
 					Return
 				End If
 			End If
