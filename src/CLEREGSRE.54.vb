@@ -154,6 +154,10 @@ Partial Public Class CLEREGSRE
                 dtrT.Item("backcolor_ec_scont6") = dtrT.Item("backcolor_row")
                 dtrT.Item("backcolor_ec_scontp") = dtrT.Item("backcolor_row")
                 dtrT.Item("backcolor_ec_scontv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_provv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_vprovv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_provv2") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_vprovv2") = dtrT.Item("backcolor_row")
             Else
                 ' Reset each cell to the row value (-1) before testing it, so a cell that no
                 ' longer qualifies loses its old colour.
@@ -169,6 +173,10 @@ Partial Public Class CLEREGSRE
                 dtrT.Item("backcolor_ec_scont6") = dtrT.Item("backcolor_row")
                 dtrT.Item("backcolor_ec_scontp") = dtrT.Item("backcolor_row")
                 dtrT.Item("backcolor_ec_scontv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_provv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_vprovv") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_provv2") = dtrT.Item("backcolor_row")
+                dtrT.Item("backcolor_ec_vprovv2") = dtrT.Item("backcolor_row")
                 '
                 c = Me.ImpostaColoreCella(dtrT, "xxo_art62")
                 If Not c = Color.Transparent Then dtrT.Item("backcolor_xxo_art62") = c.ToArgb
