@@ -29,10 +29,12 @@ Partial Public Class CLEREGSRE
 
         Try
 
-            ' Sets "N" early but does not stop: the ARTICOGIFT lookup below still runs and can
-            ' overwrite the flag.
+            ' Sets "N" early and stops: the ARTICOGIFT lookup below is not run for these
+            ' lines.
             If strTipo = "O" Or NTSCStr(dtrEc("ec_matric")).Trim = "" Then
                 dtrEc("xxo_gift") = "N"
+                bInVenditaGiftCard = False
+                Return True
             End If
 
             ' carica matricola come seriale
