@@ -238,7 +238,7 @@ Partial Public Class CLEREGSRE
       If strTipoval.Trim <> "" Then 'Se non si può estrarre più la colonna del tipo valore è perchè la personalizzazione è stata disattivata
         sqlWhere = ""
         ' Maps the discount value type returned by the search to the xx_tipo set in
-        ' CompilaGrigla. D and F both select J.
+        ' CompilaGrigla.
         Select Case strTipoval
           Case "A"
             sqlWhere = "xx_tipo = 'S' "
@@ -251,7 +251,7 @@ Partial Public Class CLEREGSRE
           Case "E"
             sqlWhere = "xx_tipo = 'A' "
           Case "F"
-            sqlWhere = "xx_tipo = 'J' "
+            sqlWhere = "xx_tipo = 'C' "
         End Select
 
         ' Only the discount band with the same dates and quantity range as the applied one is

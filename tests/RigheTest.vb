@@ -258,6 +258,12 @@ Public Class RigheTest
         Assert.NotEqual(-1, CInt(r("backcolor_ec_prezzo")))
         Assert.NotEqual(-1, CInt(r("backcolor_ec_scont1")))
         Assert.Equal({-28D, 0.72D}, {CDec(r("xxo_percricarico")), CDec(r("ec_valore"))})
+        ' A discount of the customer on every article.
+        b.Esegui("INSERT INTO SCONTI (codditt, so_conto, so_sconto1) VALUES ('DEMO', 1000, 5)")
+        r = b.Riga("CAFFE")
+        Assert.Equal(5D, CDec(r("ec_scont1")))
+        Assert.True(oPos.CompilaGrigla(r, ds))
+        Assert.Equal({"C S"}, ds.Tables("SCON").Rows.Cast(Of DataRow).Select(Function(x) x("xx_tipo").ToString & " " & x("xx_colors").ToString).ToArray)
     End Sub
 
     <Fact>

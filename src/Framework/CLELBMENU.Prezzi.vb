@@ -80,7 +80,8 @@ Partial Public Class CLELBMENU
     ''' <summary>
     ''' The discounts of the article for the customer, as the first kind of discount row that
     ''' applies: "A" customer and article, "B" customer class and article, "C" customer and article
-    ''' class, "D" the two classes, "E" the article. A net price (strPrzNet "S") has none.
+    ''' class, "D" the two classes, "E" the article, "F" the customer. A net price (strPrzNet "S")
+    ''' has none.
     ''' </summary>
     Protected Overridable Function CercaScontiInterno(ByVal strDitta As String, ByVal strCodart As String, ByVal lConto As Integer, ByVal nClscar As Integer, _
                                                       ByVal nClscan As Integer, ByVal nCodpromo As Integer, ByVal dtData As Date, ByVal dQuant As Decimal, _
@@ -94,7 +95,8 @@ Partial Public Class CLELBMENU
             " WHEN so_conto = 0 AND so_codart = @p1 AND @p3 <> 0 AND so_clscan = @p3 AND so_clscar = 0 THEN 'B'" & _
             " WHEN @p2 <> 0 AND so_conto = @p2 AND so_codart = ' ' AND so_clscan = 0 AND @p4 <> 0 AND so_clscar = @p4 THEN 'C'" & _
             " WHEN so_conto = 0 AND so_codart = ' ' AND @p3 <> 0 AND so_clscan = @p3 AND @p4 <> 0 AND so_clscar = @p4 THEN 'D'" & _
-            " WHEN so_conto = 0 AND so_codart = @p1 AND so_clscan = 0 AND so_clscar = 0 THEN 'E' END AS xx_tipoval" & _
+            " WHEN so_conto = 0 AND so_codart = @p1 AND so_clscan = 0 AND so_clscar = 0 THEN 'E'" & _
+            " WHEN @p2 <> 0 AND so_conto = @p2 AND so_codart = ' ' AND so_clscan = 0 AND so_clscar = 0 THEN 'F' END AS xx_tipoval" & _
             " FROM SCONTI WHERE codditt = @p0 AND so_datagg <= @p5 AND so_datscad >= @p5"
         If nCodpromo > 0 Then strSQL &= " AND so_codtpro IN (0, @p6)"
         If nCodpromo = 0 Then strSQL &= " AND so_codtpro = 0"
