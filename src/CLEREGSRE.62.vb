@@ -187,7 +187,7 @@ Partial Public Class CLEREGSRE
                             For i = 0 To dtrRows.Length - 1
                                 If NTSCDec(dtrRows(i).Item("xx_quadaeva" & strSuffisso00(nTaglia))) > 0 Then
                                     dtrTrow = dtrRows(i)
-                                    nQtaEva = NTSCDec(dtrTrow.Item("xx_quadaeva"))
+                                    nQtaEva = NTSCDec(dtrTrow.Item("xx_quadaeva" & strSuffisso00(nTaglia)))
                                     Exit For
                                 End If
                             Next
@@ -216,7 +216,7 @@ Partial Public Class CLEREGSRE
                                 If nTaglia = 0 Then
                                     dtrTrow("xx_quadaeva") = NTSCDec(dtrTrow.Item("xx_quadaeva")) - nqtaScarico
                                 Else
-                                    dtrTrow("xx_quadaeva" & strSuffisso00(nTaglia)) = NTSCDec(dtrTrow.Item("xx_quadaeva")) - nqtaScarico
+                                    dtrTrow("xx_quadaeva" & strSuffisso00(nTaglia)) = NTSCDec(dtrTrow.Item("xx_quadaeva" & strSuffisso00(nTaglia))) - nqtaScarico
                                 End If
                                 dtrTrow.Item("xx_flevasdaeva") = "C"
                                 dtrTrow.AcceptChanges()
