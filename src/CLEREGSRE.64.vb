@@ -11,9 +11,9 @@ Partial Public Class CLEREGSRE
             Dim drwRow() As DataRow = dttZoom.Select(Nothing, Nothing, DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
             Dim i As Integer
             For i = 0 To drwRow.Length - 1
-                ' This applies only to rows flagged "C": a quantity to fulfil greater than the
-                ' residual quantity blocks the save. The first such row stops the check.
-                If NTSCDec(drwRow(i).Item("xx_quadaeva")) > NTSCDec(drwRow(i).Item("xx_qtares")) And drwRow(i).Item("xx_flevasdaeva").ToString = "C" Then
+                ' This applies only to rows flagged "C": a quantity to fulfil greater than or equal
+                ' to the residual quantity blocks the save. The first such row stops the check.
+                If NTSCDec(drwRow(i).Item("xx_quadaeva")) >= NTSCDec(drwRow(i).Item("xx_qtares")) And drwRow(i).Item("xx_flevasdaeva").ToString = "C" Then
                     Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129463756892547445, "Attenzione!" & vbCrLf & "E' obbligatorio evadere a saldo la riga" & vbCrLf & "quando la quantità da evadere supera o è uguale a quella evadibile.")))
                     TestPreSalvaIMPE = False
                     Exit Function

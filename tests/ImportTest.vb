@@ -118,6 +118,9 @@ Public Class ImportTest
         Assert.Contains(b.Messaggi, Function(m) m.Message = "Non sono presenti righe d'ordine per l'articolo selezionato")
         dtt.Rows(2)("xx_quadaeva") = 0.5D
         Assert.Equal("C", dtt.Rows(2)("xx_flevasdaeva"))
+        dtt.Rows(2)("xx_quadaeva") = 2D
+        dtt.Rows(2)("xx_flevasdaeva") = "C"
+        Assert.False(oPos.SalvaIMPE(dtt))
         dtt.Rows(2)("xx_quadaeva") = 3D
         dtt.Rows(2)("xx_flevasdaeva") = "C"
         Assert.False(oPos.SalvaIMPE(dtt))
