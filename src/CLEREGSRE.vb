@@ -506,10 +506,14 @@ Partial Public Class CLEREGSRE
                 AddHandler oCleBoll.RemoteEvent, AddressOf Me.GestisciEventiEntityBoll
 
                 If oCleBoll.Init(oApp, oScript, oCleComm) = False Then
+                    RemoveHandler oCleBoll.RemoteEvent, AddressOf Me.GestisciEventiEntityBoll
+                    oCleBoll = Nothing
                     Return False
                 End If
 
                 If CType(oCleBoll, CLEMGDOCU).InitExt() = False Then   'questo init carica anche le interfacce... mi sà''
+                    RemoveHandler oCleBoll.RemoteEvent, AddressOf Me.GestisciEventiEntityBoll
+                    oCleBoll = Nothing
                     Return False
                 End If
 
