@@ -182,7 +182,7 @@ Partial Public Class CLEREGSRE
                             If nSconti = 1 Then
                                 ' The decimal is concatenated with the current culture. Removing
                                 ' ",00" trims whole percentages, so " 10,00%" becomes " 10%".
-                                sDescSconto = oApp.Tr(Me, 130154200213717618, "Sconto") & sPerc.Replace(",00", "")
+                                sDescSconto = oApp.Tr(Me, 130154200213717618, "Sconto") & sPerc.Replace(",00", "").Replace(",", ".")
                             Else
                                 sDescSconto = oApp.Tr(Me, 130154200213717617, "Sconti")
                             End If
@@ -195,7 +195,7 @@ Partial Public Class CLEREGSRE
                             'Maggiorazione
                         ElseIf dScontoDeterminato < 0 Then
                             sDescMagg = oApp.Tr(Me, 130154200213717620, "Magg.")
-                            If nSconti = 1 Then sDescMagg = sDescMagg & sPerc.Replace(",00", "")
+                            If nSconti = 1 Then sDescMagg = sDescMagg & sPerc.Replace(",00", "").Replace(",", ".")
                             sDescMagg = sDescMagg.PadRight(nMaxCharDesArt).Substring(0, nMaxCharDesArt)
                             w1.WriteLine("ADDI,V" & ArrDbl(-dScontoDeterminato * 100, 0) & ",:" & sDescMagg & ";")
                         End If
