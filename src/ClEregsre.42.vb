@@ -122,6 +122,7 @@ Partial Public Class CLEREGSRE
 				strTmErrore = ""
 				If Not CLN__STD.NTSIstanziaDll(oApp.ServerDir, oApp.NetDir, "BEVEBOLL", "BEIEIMEX", oTmBeIeImex, strTmErrore, False, "", "") Then
 					Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128722560569218750, "ERRORE in fase di creazione Entity 'BEIEIMEX'. Errore:" + vbCrLf + "|" + strTmErrore + "|")))
+					Return False
 				End If
 				With oTmBeIeImex
 					.Init(oApp, CType(CType(oCleComm, CLELBMENU), CLE__BASN).oScriptE, CType(oCleComm, CLELBMENU), "", False, "", "")
@@ -267,7 +268,7 @@ Partial Public Class CLEREGSRE
 			ByVal bScontiAValore As Boolean, ByVal bEsponiValoreNetto As Boolean, ByVal bEsponiTipoPag As Boolean, dttRegistratore As DataTable) As Boolean
 
 		Try
-			GeneraFileSarema(strPath, strFile, strTmTipork, nTmAnno, strTmSerie, lTmNumdoc, bEsponiResto, bScontiAValore, bEsponiValoreNetto, bEsponiTipoPag, dttRegistratore, False)
+			Return GeneraFileSarema(strPath, strFile, strTmTipork, nTmAnno, strTmSerie, lTmNumdoc, bEsponiResto, bScontiAValore, bEsponiValoreNetto, bEsponiTipoPag, dttRegistratore, False)
 
 
 		Catch ex As Exception
