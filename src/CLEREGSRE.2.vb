@@ -33,12 +33,18 @@ Partial Public Class CLEREGSRE
                 ' The handler is attached before Init, so events raised during Init are already
                 ' passed on.
                 AddHandler oCleGsor.RemoteEvent, AddressOf GestisciEventiEntityGsor
-                ' If Init or InitExt fails, oCleGsor stays assigned. The next call then takes the
-                ' reset branch instead of creating the engine again.
-                If Not oCleGsor.Init(oApp, oScript, oCleComm, , False) Then Return False
+                ' If Init or InitExt fails, oCleGsor is cleared, so the next call creates the
+                ' engine again.
+                If Not oCleGsor.Init(oApp, oScript, oCleComm, , False) Then
+                    RemoveHandler oCleGsor.RemoteEvent, AddressOf GestisciEventiEntityGsor
+                    oCleGsor = Nothing
+                    Return False
+                End If
                 'dopo l'init al client servono dei dati
                 'per effettuare l'inizializzazione extra (dopo init)
                 If Not oCleGsor.InitExt() Then
+                    RemoveHandler oCleGsor.RemoteEvent, AddressOf GestisciEventiEntityGsor
+                    oCleGsor = Nothing
                     Return False
                 End If
                 'disattivo eventuali caricamenti di lotti al click su ET default
@@ -132,7 +138,11 @@ Partial Public Class CLEREGSRE
                 oCleGpos = objT
 
                 AddHandler oCleGpos.RemoteEvent, AddressOf GestisciEventiEntityGpos
-                If Not oCleGpos.Init(oApp, oScript, oCleComm, , False) Then Return False
+                If Not oCleGpos.Init(oApp, oScript, oCleComm, , False) Then
+                    RemoveHandler oCleGpos.RemoteEvent, AddressOf GestisciEventiEntityGpos
+                    oCleGpos = Nothing
+                    Return False
+                End If
             End If
 
             Return True
