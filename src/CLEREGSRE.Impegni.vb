@@ -8,8 +8,6 @@ Imports System.Reflection
 Partial Public Class CLEREGSRE
   Inherits CLERECORE
 
-  '{ SUPP41540-BEGIN
-  '} SUPP41540-END
 
   Public Overridable Function CercaRigheDaEvadere(ByRef dttZoom As DataTable) As Boolean
 
@@ -29,11 +27,9 @@ Partial Public Class CLEREGSRE
       dttZoom.AcceptChanges()
 
       If bNew = False Then
-        '{ SUPP41540
         If strTipo <> "C" Then
-          '{ SUPP41540 debbono essere presi i dati dal documento di evasione
+          ' debbono essere presi i dati dal documento di evasione
           If oCldGsre.GetOrdiniEvasiDaMovmag(strDittaCorrente, NTSCStr(dttEt.Rows(0)("et_tipork")), NTSCInt(dttEt.Rows(0)("et_anno")), NTSCStr(dttEt.Rows(0)("et_serie")), NTSCInt(dttEt.Rows(0)("et_numcom")), dtt) = False Then
-            '} SUPP41540
             Return False
           End If
           For Each drw In dtt.Rows
@@ -54,9 +50,8 @@ Partial Public Class CLEREGSRE
                 If NTSCInt(drw("mm_npnum")) > 0 Then
                   drwMovmag(0)("mo_quapre") = ArrDbl(NTSCDec(drwMovmag(0)("mo_quapre")) + NTSCDec(drw("mm_quant")), 3)
                 End If
-                '{ SUPP30385 la quantita da evadere serve per confronti in fase di controlli
+                ' la quantita da evadere serve per confronti in fase di controlli
                 drwMovmag(0)("xx_quadaeva") = ArrDbl(NTSCDec(drwMovmag(0)("xx_quadaeva")) + NTSCDec(drw("mm_quant")), 3)
-                '} SUPP30385
               End If
             End If
           Next
@@ -67,10 +62,8 @@ Partial Public Class CLEREGSRE
             drwComanda("xx_comanda") = DBNull.Value
           Next
         End If
-        '} SUPP41540
       End If
 
-      ' SUPP31031
       If Not dttEc Is Nothing AndAlso dttEc.Rows.Count > 0 Then
         'Ritrovo le eventuali commesse da fatture vendita immediate
         drwEcOrd = dttEc.Select("ec_ornum <> 0", "ec_ortipo, ec_oranno, ec_orserie, ec_ornum, ec_orriga")
@@ -81,14 +74,12 @@ Partial Public Class CLEREGSRE
                                      " AND mo_numord = " & drwEcOrd(i)("ec_ornum").ToString & _
                                      " AND mo_riga = " & drwEcOrd(i)("ec_orriga").ToString)
           If drwMovmag.Length > 0 Then
-            '{ SUPP38053
             ValidaCodiceArticolo(NTSCStr(drwEcOrd(i)("ec_codart")), "", dtt00)
             ' ValidaCodiceArticolo is expected to return at least one row here.
             If NTSCInt(dtt00.Rows(0)("ar_codtagl")) = 0 Then
-              '} SUPP38053
               drwMovmag(0)("mo_quaeva") = ArrDbl(NTSCDec(drwMovmag(0)("mo_quaeva")) + NTSCDec(drwEcOrd(i)("ec_quant")), 3)
             Else
-              '{ SUPP35695 aggiorno le quantita nel form del taglio cosi com'è legato al codice documento(mo_docum) per articolo serve solo per il client e non passa attraverso il setresultset
+              ' aggiorno le quantita nel form del taglio cosi com'è legato al codice documento(mo_docum) per articolo serve solo per il client e non passa attraverso il setresultset
               oCldGsre.ValCodiceDb(NTSCStr(dtt00.Rows(0)("ar_codtagl")), strDittaCorrente, "TABTAGL", "N", "", dttQuanta)
               ' Sized articles have up to 24 sizes. The quantity goes into the size whose tb_dest
               ' value matches ec_tctaglia.
@@ -97,11 +88,9 @@ Partial Public Class CLEREGSRE
                   drwMovmag(0)("mo_quaeva" & strSuffisso00(j)) = ArrDbl(NTSCDec(drwMovmag(0)("mo_quaeva" & strSuffisso00(j))) + NTSCDec(drwEcOrd(i)("ec_quant")), 3)
                 End If
               Next
-              '} SUPP35695
             End If
           End If
         Next
-        ' SUPP29296
         drwMovmag = dttZoom.Select("mo_quant > 0 AND mo_quaeva >= mo_quant")
         For i = 0 To drwMovmag.Length - 1
           drwMovmag(i).Delete()
@@ -112,7 +101,7 @@ Partial Public Class CLEREGSRE
       ' changes.
       dttZoom.AcceptChanges()
 
-      '{ SUPP37231 tolti sconti dal prezzo 
+      ' tolti sconti dal prezzo
       For Each drwCurr In dttZoom.Rows
         ' Discounts are applied one after another, each on the price left by the previous one. For
         ' example, 100 with 10% then 5% gives 90 and then 85.5, not 85. Rounding to TrovaNdec(0)
@@ -126,7 +115,6 @@ Partial Public Class CLEREGSRE
         drwCurr("xx_prezzonetto") = ArrDbl(NTSCDec(drwCurr("xx_prezzonetto")), oCldGsre.TrovaNdec(0))
 
       Next
-      '} SUPP37231 tolti sconti dal prezzo 
 
       dttZoom.AcceptChanges()
       ' This keeps a reference to the grid table. Later edits made through the grid are seen here
@@ -207,7 +195,6 @@ Partial Public Class CLEREGSRE
 
     Try
 
-      ' SUPP29415
       If ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString) Then
         strPrevCelValue &= e.Column.ColumnName.ToUpper & ";"
         Exit Sub
@@ -271,12 +258,10 @@ Partial Public Class CLEREGSRE
     End Try
   End Sub
 
-  '{ SUPP29296 - SUPP29319
   Public Overridable Sub BeforeColUpdateIMPE_xx_quadaevatco(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
     Dim dblSaldoDaEvadere As Decimal = 0
     Try
 
-      ' SUPP29548
       dblSaldoDaEvadere = NTSCDec(e.Row("mo_quant" & e.Column.ColumnName.Substring(11))) - NTSCDec(e.Row("mo_quaeva" & e.Column.ColumnName.Substring(11)))
       If NTSCDec(e.ProposedValue) > dblSaldoDaEvadere Then
         ' Going over the limit restores the current value instead of raising an error, then shows
@@ -297,13 +282,11 @@ Partial Public Class CLEREGSRE
 
     End Try
   End Sub
-  '} SUPP29296 - SUPP29319
 
   Public Overridable Sub AfterColUpdateIMPE(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
     Dim mtdMethod As MethodInfo
     Dim strMethodName As String
     Try
-      ' SUPP29415
       If strPrevCelValue.Contains(e.Column.ColumnName.ToUpper & ";") Then
         ' Only one occurrence is removed, to match the single one added in BeforeColUpdateIMPE.
         strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length + 1)
@@ -314,9 +297,8 @@ Partial Public Class CLEREGSRE
       ThrowRemoteEvent(New NTSEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName))
 
       e.Row.EndEdit()
-      '{ SUPP31031 serve scatenare doppio after per calcolare il valore liquidi tcoadac.aftercolaupdate..asAggiornaDataTableChiamante
+      ' serve scatenare doppio after per calcolare il valore liquidi tcoadac.aftercolaupdate..asAggiornaDataTableChiamante
       e.Row.EndEdit()
-      '} SUPP31031
 
       strMethodName = "AfterColUpdateIMPE_" & e.Column.ColumnName.ToLower()
       mtdMethod = Me.GetType.GetMethod(strMethodName)
@@ -350,7 +332,7 @@ Partial Public Class CLEREGSRE
       For i = 1 To 24
         dblTotevato += NTSCDec(e.Row("xx_quadaeva" & strSuffisso00(i)))
       Next
-      ' SUPP35047 se si cancella l'ultimo quantita è vuoto e va a primo rec nel filtro non salva la valorizzazione perche il mo_quaeva ha minore di 0
+      ' se si cancella l'ultimo quantita è vuoto e va a primo rec nel filtro non salva la valorizzazione perche il mo_quaeva ha minore di 0
       If dblTotevato < 0 Then dblTotevato = 0
       ' This assignment raises the column events again, so the total also updates xx_seleziona and
       ' xx_flevasdaeva.
