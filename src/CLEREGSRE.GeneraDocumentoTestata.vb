@@ -152,7 +152,7 @@ Partial Public Class CLEREGSRE
                     .Item("et_ccambiati") = 1
                     ' With bDocu set, oCleBoll must be a CLEMGDOCU, or CType throws
                     ' InvalidCastException and the catch below handles it.
-                    CType(oCleBoll, CLEMGDOCU).bModifCastScad = Me.bModifCastScad
+                    oCleBoll.bModifCastScad = Me.bModifCastScad
                 End If
                 .Item("et_banc1") = ColonnaElaborata(dttEt.Rows(0), "et_banc1", 0, dttStruct)
                 .Item("et_banc2") = ColonnaElaborata(dttEt.Rows(0), "et_banc2", 0, dttStruct)
@@ -209,15 +209,15 @@ Partial Public Class CLEREGSRE
                 ' first row of the extension table of oCleBoll. For other types they go straight
                 ' into the header row.
                 If bDocu Then
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_codrepc") = strNomePc
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_codstab") = i
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_datpromo") = ColonnaElaborata(dttEt.Rows(0), "et_datpromo", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_orpromo") = ColonnaElaborata(dttEt.Rows(0), "et_orpromo", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_codtes") = ColonnaElaborata(dttEt.Rows(0), "et_codtes", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_pagato2v") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2v", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_pagato2cambio") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2cambio", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_pagato2valu") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2valu", 0, dttStruct)
-                    CType(oCleBoll, CLEMGDOCU).dttETC.Rows(0).Item("tm_retail") = "S"
+                    oCleBoll.dttETC.Rows(0).Item("tm_codrepc") = strNomePc
+                    oCleBoll.dttETC.Rows(0).Item("tm_codstab") = i
+                    oCleBoll.dttETC.Rows(0).Item("tm_datpromo") = ColonnaElaborata(dttEt.Rows(0), "et_datpromo", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_orpromo") = ColonnaElaborata(dttEt.Rows(0), "et_orpromo", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_codtes") = ColonnaElaborata(dttEt.Rows(0), "et_codtes", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_pagato2v") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2v", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_pagato2cambio") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2cambio", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_pagato2valu") = ColonnaElaborata(dttEt.Rows(0), "et_pagato2valu", 0, dttStruct)
+                    oCleBoll.dttETC.Rows(0).Item("tm_retail") = "S"
                 Else
                     .Item("et_codrepc") = strNomePc
                     .Item("et_codstab") = i

@@ -59,19 +59,19 @@ Partial Public Class CLEREGSRE
                 Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130631083549662064, "Prima di creare un nuovo documento è necessario attivare la numerazione del documento")))
                 Return False
             End If
-            CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckAnnoData = True
-            CType(oCleBoll, CLEMGDOCU).bDocDaRetail = True
+            oCleBoll.bDisabilitaCheckAnnoData = True
+            oCleBoll.bDocDaRetail = True
             If Not oCleBoll.NuovoDocumento(strDittaCorrente, "A", NTSCInt(dttEt.Rows(0).Item("et_anno")), strSerieFF, lNumFFInRetail) Then
                 Return False
             End If
-            AnnullaAccconf(CType(oCleBoll, CLEMGDOCU).dttAccconf)
-            CType(oCleBoll, CLEMGDOCU).bSaltaAfterInsert = True
-            CType(oCleBoll, CLEMGDOCU).bDocDaRetail = True
-            CType(oCleBoll, CLEMGDOCU).bAccontiVerificati = True  'Per non richiedere la verifica degli acconti
-            CType(oCleBoll, CLEMGDOCU).bNoCalcolaTotali = False
-            CType(oCleBoll, CLEMGDOCU).strContrFidoInsolinInsDoc = "N"
+            AnnullaAccconf(oCleBoll.dttAccconf)
+            oCleBoll.bSaltaAfterInsert = True
+            oCleBoll.bDocDaRetail = True
+            oCleBoll.bAccontiVerificati = True  'Per non richiedere la verifica degli acconti
+            oCleBoll.bNoCalcolaTotali = False
+            oCleBoll.strContrFidoInsolinInsDoc = "N"
             'Copio i campi della tessera al padre
-            With CType(oCleBoll, CLEMGDOCU).dttET.Rows(0)
+            With oCleBoll.dttET.Rows(0)
                 .Item("et_conto") = dttEt.Rows(0).Item("et_conto")
                 .Item("et_tipobf") = lTipobfFF 'Causale fattura figurativa specifica indicata nelle personalizzazioni
                 ' A warehouse already set on the new document is kept, and the receipt's warehouse
@@ -95,7 +95,7 @@ Partial Public Class CLEREGSRE
                     dttTMPPadre.Rows(0).Item("tm_flfatt") = "N"
                 End If
                 oCleBoll.ImportaCorrispettivoInFatFigurativa(dttTMPPadre)
-                For Each dtrTMPPadre In CType(oCleBoll, CLEMGDOCU).dttEC.Rows
+                For Each dtrTMPPadre In oCleBoll.dttEC.Rows
                     oCleBoll.SettaValoriRiga(dtrTMPPadre)
                 Next
                 'Per la parte scontistica non viene attualmente gestita la ripartizione del totdoc nei due 
@@ -107,7 +107,7 @@ Partial Public Class CLEREGSRE
                 End If
 
                 'Ricalcolo i totali visto che ho cambiato le righe
-                CType(oCleBoll, CLEMGDOCU).CalcolaTotali()
+                oCleBoll.CalcolaTotali()
 
                 'Questa è aggiuntiva rispetto a logica precedente, perchè l'indicatore viene modifcato solo nella pagina di pagamento.
                 'Quindi prima la logica precedente non la vuole fare e mantiene un corrispettivo at zero.
@@ -124,7 +124,7 @@ Partial Public Class CLEREGSRE
             End With
             ' The header is copied before saving, so dttOut does not reflect changes made during
             ' the save.
-            dttOut = CType(oCleBoll, CLEMGDOCU).dttET.Copy
+            dttOut = oCleBoll.dttET.Copy
             Return oCleBoll.SalvaDocumento("N")
         Catch ex As Exception
             If GestErrorCallThrow() Then

@@ -511,61 +511,61 @@ Partial Public Class CLEREGSRE
                     Return False
                 End If
 
-                If CType(oCleBoll, CLEMGDOCU).InitExt() = False Then   'questo init carica anche le interfacce... mi sà''
+                If oCleBoll.InitExt() = False Then   'questo init carica anche le interfacce... mi sà''
                     RemoveHandler oCleBoll.RemoteEvent, AddressOf Me.GestisciEventiEntityBoll
                     oCleBoll = Nothing
                     Return False
                 End If
 
                 ' Evitiamo che le entity documentali aprano i Crm non legati ai documenti
-                CType(oCleBoll, CLEMGDOCU).bModuloCRM = False
-                CType(oCleBoll, CLEMGDOCU).bIsCRMUser = False
-                CType(oCleBoll, CLEMGDOCU).bDocDaRetail = True
-                CType(oCleBoll, CLEMGDOCU).bNoCalcolaTotali = True
+                oCleBoll.bModuloCRM = False
+                oCleBoll.bIsCRMUser = False
+                oCleBoll.bDocDaRetail = True
+                oCleBoll.bNoCalcolaTotali = True
 
                 ' This value is always forced here. The strContrFidoInsolin field of this class is
                 ' not passed to the component.
-                CType(oCleBoll, CLEMGDOCU).strContrFidoInsolinInsDoc = "N"   ''20080520 per retail non faccio controlli'
+                oCleBoll.strContrFidoInsolinInsDoc = "N"   ''20080520 per retail non faccio controlli'
 
                 ' These are copies of the Boolean values at this moment. Later changes to the
                 ' Me.bDisabilitaCheck* fields reach the component only on the next InitExtBoll
                 ' call.
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckLotti = Me.bDisabilitaCheckLotti
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckUbicaz = Me.bDisabilitaCheckUbicaz
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckCommesse = Me.bDisabilitaCheckCommesse
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckFasi = Me.bDisabilitaCheckFasi
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckMatricole = Me.bDisabilitaCheckMatricole
+                oCleBoll.bDisabilitaCheckLotti = Me.bDisabilitaCheckLotti
+                oCleBoll.bDisabilitaCheckUbicaz = Me.bDisabilitaCheckUbicaz
+                oCleBoll.bDisabilitaCheckCommesse = Me.bDisabilitaCheckCommesse
+                oCleBoll.bDisabilitaCheckFasi = Me.bDisabilitaCheckFasi
+                oCleBoll.bDisabilitaCheckMatricole = Me.bDisabilitaCheckMatricole
 
                 'le voci di spesa devono essere disabilitate per tutti i moduli in offline
                 If oApp.bGPVDisconnesso Then
-                    CType(oCleBoll, CLEMGDOCU).bCallPnfa = False
-                    CType(oCleBoll, CLEMGDOCU).strCallPnfa = "N"
+                    oCleBoll.bCallPnfa = False
+                    oCleBoll.strCallPnfa = "N"
                 End If
             Else
                 ' Rendo editabile il Documento
                 oCleBoll.RipristinaDocumento()
 
                 ' Cosi poi posso stornare gli accconti che ho appena confermato prima della riapertura
-                AnnullaAccconf(CType(oCleBoll, CLEMGDOCU).dttAccconf)
+                AnnullaAccconf(oCleBoll.dttAccconf)
                 ' AnnullaAccconf runs before ResetVar and reads dttAccconf as it stands after
                 ' RipristinaDocumento. Reversing the order would hand it whatever ResetVar leaves.
                 oCleBoll.ResetVar()
                 ' Only these two creation-time settings are applied again on reuse. bModuloCRM,
                 ' bIsCRMUser and strContrFidoInsolinInsDoc are set only when the component is
                 ' created.
-                CType(oCleBoll, CLEMGDOCU).bDocDaRetail = True
-                CType(oCleBoll, CLEMGDOCU).bNoCalcolaTotali = True
+                oCleBoll.bDocDaRetail = True
+                oCleBoll.bNoCalcolaTotali = True
 
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckLotti = Me.bDisabilitaCheckLotti
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckUbicaz = Me.bDisabilitaCheckUbicaz
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckCommesse = Me.bDisabilitaCheckCommesse
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckFasi = Me.bDisabilitaCheckFasi
-                CType(oCleBoll, CLEMGDOCU).bDisabilitaCheckMatricole = Me.bDisabilitaCheckMatricole
+                oCleBoll.bDisabilitaCheckLotti = Me.bDisabilitaCheckLotti
+                oCleBoll.bDisabilitaCheckUbicaz = Me.bDisabilitaCheckUbicaz
+                oCleBoll.bDisabilitaCheckCommesse = Me.bDisabilitaCheckCommesse
+                oCleBoll.bDisabilitaCheckFasi = Me.bDisabilitaCheckFasi
+                oCleBoll.bDisabilitaCheckMatricole = Me.bDisabilitaCheckMatricole
 
                 'le voci di spesa devono essere disabilitate per tutti i moduli in offline
                 If oApp.bGPVDisconnesso Then
-                    CType(oCleBoll, CLEMGDOCU).bCallPnfa = False
-                    CType(oCleBoll, CLEMGDOCU).strCallPnfa = "N"
+                    oCleBoll.bCallPnfa = False
+                    oCleBoll.strCallPnfa = "N"
                 End If
             End If
 
@@ -588,8 +588,8 @@ Partial Public Class CLEREGSRE
             If e.TipoEvento = "SCHEDATRAS:" Then
                 ' These are references to the component's tables, not copies. Changes the
                 ' component makes to them afterwards show through here.
-                dttSchedaTraspTmp = CType(oCleBoll, CLEMGDOCU).dttSCHETRASP
-                dttEtSchedaTrasp = CType(oCleBoll, CLEMGDOCU).dttET
+                dttSchedaTraspTmp = oCleBoll.dttSCHETRASP
+                dttEtSchedaTrasp = oCleBoll.dttET
             End If
 
             ' Every event is passed on, including transport-sheet events. The tables are captured
