@@ -185,7 +185,7 @@ Partial Public Class CLEREGSRE
             e.Row("xxo_art62") = dttArti.Rows(0)(strColonnaArt62)
 
 			' Price-unit handling depends on the unit chosen above.
-			If CType(oCleComm, CLELBMENU).GestioneUMPrezzo(bGestionePrezzi, "BSVEBOLL", "A", False, e.Row("ec_codart").ToString, e.Row("ec_unmis").ToString, strDittaCorrente) Then
+			If oCleComm.GestioneUMPrezzo(bGestionePrezzi, "BSVEBOLL", "A", False, e.Row("ec_codart").ToString, e.Row("ec_unmis").ToString, strDittaCorrente) Then
 				e.Row("ec_umprz") = "S"
 			Else
 				e.Row("ec_umprz") = "N"
@@ -196,7 +196,7 @@ Partial Public Class CLEREGSRE
 			'perche' il campo e' utilizzato sia come qta' che come colli
 			'Vado a convertire in modo corretto le qta.
 			If (Not bModTCO Or NTSCInt(dttArti.Rows(0)("ar_codtagl")) = 0) And NTSCDec(e.Row("ec_colli")) <> 0 And Not (dttBarcode.Rows.Count > 0 And bBarcodeDerogaQta) Then
-				If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row("ec_codart").ToString, e.Row("ec_unmis").ToString, NTSCDec(e.Row("ec_colli")), NTSCDec(e.Row("ec_misura1")), NTSCDec(e.Row("ec_misura2")), NTSCDec(e.Row("ec_misura3")), nImpUMP, False, strCodartComm, oApp.NDecQta, ".", ".", -1, ".", -1, ".", ".") Then
+				If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row("ec_codart").ToString, e.Row("ec_unmis").ToString, NTSCDec(e.Row("ec_colli")), NTSCDec(e.Row("ec_misura1")), NTSCDec(e.Row("ec_misura2")), NTSCDec(e.Row("ec_misura3")), nImpUMP, False, strCodartComm, oApp.NDecQta, ".", ".", -1, ".", -1, ".", ".") Then
 					e.Row("ec_quant") = nImpUMP
 				Else
 					e.Row("ec_quant") = 0
@@ -250,7 +250,7 @@ Partial Public Class CLEREGSRE
 			e.Row("ec_note") = dttArti.Rows(0)("ar_note")
 
 			If nTabling > 0 Then   'tabling
-				If CType(oCleComm, CLELBMENU).TrovaCodartDescrLingua(strDittaCorrente, e.Row("ec_codart").ToString, nTabling, strDescrLing, strDesintLing, strNoteLing) Then
+				If oCleComm.TrovaCodartDescrLingua(strDittaCorrente, e.Row("ec_codart").ToString, nTabling, strDescrLing, strDesintLing, strNoteLing) Then
 					e.Row("ec_descr") = strDescrLing
 					e.Row("ec_desint") = strDesintLing
 					e.Row("ec_note") = strNoteLing
@@ -269,7 +269,7 @@ Partial Public Class CLEREGSRE
 			'Tengo conto di un'eventuale unita' di mש necessaria 3°U.M
 			'--------------------------------------------------------------------------
             If e.ProposedValue.ToString <> "D" And e.ProposedValue.ToString <> "M" Then
-                CType(oCleComm, CLELBMENU).ConvQuantUMIntra2(strDittaCorrente, e.ProposedValue.ToString, e.Row("ec_ump").ToString, NTSCDec(e.Row("ec_quant")), NTSCDec(e.Row("ec_misura1")), NTSCDec(e.Row("ec_misura2")), NTSCDec(e.Row("ec_misura3")), nImpLordo, 3)
+                oCleComm.ConvQuantUMIntra2(strDittaCorrente, e.ProposedValue.ToString, e.Row("ec_ump").ToString, NTSCDec(e.Row("ec_quant")), NTSCDec(e.Row("ec_misura1")), NTSCDec(e.Row("ec_misura2")), NTSCDec(e.Row("ec_misura3")), nImpLordo, 3)
                 e.Row("ec_massaum2") = nImpLordo
             Else
                 e.Row("ec_massaum2") = NTSCDec(e.Row("ec_quant"))
@@ -320,7 +320,7 @@ Partial Public Class CLEREGSRE
 			If Not bModRME Then
 				'se art sfuso nn proponiamo ubic
 				If dttArti.Rows(0)("ar_gesubic").ToString = "S" Then
-					ubicazione = CType(oCleComm, CLELBMENU).TrovaUbicazionePerMagazzino(strDittaCorrente, e.Row("ec_codart").ToString, NTSCInt(e.Row("ec_magaz")))
+					ubicazione = oCleComm.TrovaUbicazionePerMagazzino(strDittaCorrente, e.Row("ec_codart").ToString, NTSCInt(e.Row("ec_magaz")))
 					If ubicazione = "" Then ubicazione = dttArti.Rows(0)("ar_ubicaz").ToString
 					If ubicazione <> "" Then
 						e.Row("ec_ubicaz") = ubicazione
@@ -362,7 +362,7 @@ Partial Public Class CLEREGSRE
 					End If
 					' Emptied so customer rows are not left in the shared table.
 					dtt_tabellone_aggiornato.Clear()
-					If Not CType(oCleComm, CLELBMENU).CreaAnalottiDaLottox(strDittaCorrente, NTSCStr(e.Row("ec_codart")), NTSCDate(dttEt.Rows(0)("et_datdoc")).ToShortDateString, strEAN128Lotto, strStato, 0, strMsg, strEAN128DtProd, strEAN128DtScad) Then
+					If Not oCleComm.CreaAnalottiDaLottox(strDittaCorrente, NTSCStr(e.Row("ec_codart")), NTSCDate(dttEt.Rows(0)("et_datdoc")).ToShortDateString, strEAN128Lotto, strStato, 0, strMsg, strEAN128DtProd, strEAN128DtScad) Then
 						e.Row("xxo_lottox") = ""
 					Else
 						If strMsg <> "" Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))

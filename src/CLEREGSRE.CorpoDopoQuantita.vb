@@ -33,7 +33,7 @@ Partial Public Class CLEREGSRE
                         If e.Row.Item("ec_codart").ToString() = "D" Or e.Row.Item("ec_codart").ToString() = "M" Then
                             e.Row("ec_quant") = e.Row("ec_colli")
                         Else
-                            If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, Nothing, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                            If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, Nothing, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                                 e.Row("ec_quant") = dQuant
                             Else
                                 ' A failed conversion sets the quantity to zero rather than
@@ -122,7 +122,7 @@ Partial Public Class CLEREGSRE
 
                     ' Rev. 21.0 Problema conversione articoli normali quando convertire dalla prima e.row.item("ec_unmis") che pero' potrebbe non essere l'ump dell'articolo
                     If CLN__STD.NTSCInt(e.Row.Item("xxo_codtagl")) = 0 Then
-                        If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, Nothing, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                        If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, Nothing, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                             e.Row("ec_quant") = dQuant
                         Else
                             e.Row("ec_quant") = 0
@@ -194,7 +194,7 @@ Partial Public Class CLEREGSRE
 
                 If Not e.Row.Item("ec_codart").ToString() = "D" And Not e.Row.Item("ec_codart").ToString() = "M" Then
                     ' D and M rows take ec_quant directly as ec_massaum2 instead of converting it.
-                    CType(oCleComm, CLELBMENU).ConvQuantUMIntra2(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_ump").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_quant")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dMassaUmix, 3)
+                    oCleComm.ConvQuantUMIntra2(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_ump").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_quant")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dMassaUmix, 3)
                     e.Row("ec_massaum2") = dMassaUmix
                 Else
                     e.Row("ec_massaum2") = e.Row("ec_quant")
@@ -206,7 +206,7 @@ Partial Public Class CLEREGSRE
                     ' set and the primary and entered units differ. With equal units ec_colli is
                     ' left as is.
                     If Not e.Row.Item("ec_ump").ToString() = e.Row.Item("ec_unmis").ToString() And Not e.Row.Item("ec_unmis").ToString() = "" Then
-                        If CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_ump").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_quant")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), e.Row.Item("ec_unmis").ToString(), dQuantOrd, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                        If oCleComm.ConvQuantUM(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_ump").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_quant")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), e.Row.Item("ec_unmis").ToString(), dQuantOrd, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                             ' If the conversion fails, ec_colli keeps its old value.
                             e.Row("ec_colli") = dQuantOrd
                         End If
@@ -273,7 +273,7 @@ Partial Public Class CLEREGSRE
             If Not e.Row.Item("ec_codart").ToString() = "D" And Not e.Row.Item("ec_codart").ToString() = "M" Then
                 ' The quantity is replaced only when the conversion reports bConvert. A failed
                 ' conversion sets it to zero.
-                If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                     If bConvert Then e.Row("ec_quant") = dQuant
                 Else
                     e.Row("ec_quant") = 0
@@ -307,7 +307,7 @@ Partial Public Class CLEREGSRE
             If Not e.Row.Item("ec_codart").ToString() = "D" And Not e.Row.Item("ec_codart").ToString() = "M" Then
                 ' Same rule as for ec_misura1: the quantity changes only when bConvert is set, and
                 ' it becomes zero on failure.
-                If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                     If bConvert Then e.Row("ec_quant") = dQuant
                 Else
                     e.Row("ec_quant") = 0
@@ -340,7 +340,7 @@ Partial Public Class CLEREGSRE
             If Not e.Row.Item("ec_codart").ToString() = "D" And Not e.Row.Item("ec_codart").ToString() = "M" Then
                 ' Same rule as for ec_misura1: the quantity changes only when bConvert is set, and
                 ' it becomes zero on failure.
-                If CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
+                If oCleComm.ConvQuantUMP(strDittaCorrente, e.Row.Item("ec_codart").ToString(), e.Row.Item("ec_unmis").ToString(), CLN__STD.NTSCDec(e.Row.Item("ec_colli")), CLN__STD.NTSCDec(e.Row.Item("ec_misura1")), CLN__STD.NTSCDec(e.Row.Item("ec_misura2")), CLN__STD.NTSCDec(e.Row.Item("ec_misura3")), dQuant, bConvert, strListCampi, oApp.NDecQta, ".", ".", -1D, ".", -1D, ".", ".") Then
                     If bConvert Then e.Row("ec_quant") = dQuant
                 Else
                     e.Row("ec_quant") = 0

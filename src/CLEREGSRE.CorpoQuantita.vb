@@ -78,7 +78,7 @@ Partial Public Class CLEREGSRE
         e.ProposedValue = " "
         Return False
       End If
-      bUmPrz = CType(oCleComm, CLELBMENU).GestioneUMPrezzo(bGestionePrezzi, "BSVEBOLL", "A", False, e.Row.Item("ec_codart").ToString, e.ProposedValue.ToString, strDittaCorrente)
+      bUmPrz = oCleComm.GestioneUMPrezzo(bGestionePrezzi, "BSVEBOLL", "A", False, e.Row.Item("ec_codart").ToString, e.ProposedValue.ToString, strDittaCorrente)
       If (bUmPrz) Then
         ' ec_umprz follows GestioneUMPrezzo for this article and unit, and is recomputed on every
         ' unit change.

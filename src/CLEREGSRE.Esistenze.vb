@@ -127,9 +127,9 @@ Partial Public Class CLEREGSRE
                         ' condition must be repeated in both filters and the message.
                         If dttGiacenza.Rows(0)("ar_gescomm").ToString = "S" And CLN__STD.NTSCInt(xdr.Item("ec_commeca")) > 0 And bTestEsistPerComm Then
                             If strTestEsistArtTc = "T" AndAlso CLN__STD.NTSCStr(xdr.Item("ec_tctaglia")).Trim <> "" Then
-                                esistNo = CType(oCleComm, CLELBMENU).TrovaEsistDaXproTC(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCStr(xdr.Item("ec_tctaglia")), CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
+                                esistNo = oCleComm.TrovaEsistDaXproTC(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCStr(xdr.Item("ec_tctaglia")), CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
                             Else
-                                esistNo = CType(oCleComm, CLELBMENU).TrovaEsistDaXpro(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
+                                esistNo = oCleComm.TrovaEsistDaXpro(strDittaCorrente, xdr.Item("ec_codart").ToString, MagazStep, CLN__STD.NTSCInt(xdr.Item("ec_commeca")), 0, CLN__STD.NTSCInt(xdr.Item("ec_fase")), "", ordinNo, impegNo, prenotNo)
                             End If
                         End If
 
@@ -373,7 +373,7 @@ Partial Public Class CLEREGSRE
         Try
             ' When disabled, every ByRef output keeps the caller's value.
             If Not bVisProgr Then Exit Sub
-            CType(oCleComm, CLELBMENU).LeggiDisponibilita(strDittaCorrente, strCodart, nMagaz, nFase, lCommeca, dDisponibilita, _
+            oCleComm.LeggiDisponibilita(strDittaCorrente, strCodart, nMagaz, nFase, lCommeca, dDisponibilita, _
                                                           dDisponibilitaNetta, dUltCost, False, "N", "A", _
                                                           dOrdinato, dImpegnato, dPrenotato, strGescomm)
 

@@ -125,7 +125,7 @@ Partial Public Class CLEREGSRE
 					Return False
 				End If
 				With oTmBeIeImex
-					.Init(oApp, CType(CType(oCleComm, CLELBMENU), CLE__BASN).oScriptE, CType(oCleComm, CLELBMENU), "", False, "", "")
+					.Init(oApp, oCleComm.oScriptE, oCleComm, "", False, "", "")
 					CType(oTmBeIeImex, CLE__BASN).strDittaCorrente = strDittaCorrente 'SERVER
 					AddHandler CType(oTmBeIeImex, CLE__BASN).RemoteEvent, New NTSEventHandler(AddressOf BeIeImex_GestisciEventiEntity)
 					' The same where clause is passed in both query positions.

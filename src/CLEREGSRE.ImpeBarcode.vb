@@ -72,7 +72,7 @@ Partial Public Class CLEREGSRE
                     ' This converts one unit of the barcode's unit into the main unit, with the
                     ' result in nqtaScarico. A conversion message is only shown, and processing
                     ' goes on.
-                    Call CType(oCleComm, CLELBMENU).ConvQuantUMP(strDittaCorrente, NTSCStr(dttBarcode.Rows(0).Item("bc_codart")), strUnMisBarcode, 1, 1, 1, 1, nqtaScarico, False, strMess, 3, ".", ".", -1, ".", -1, ".", ".")
+                    Call oCleComm.ConvQuantUMP(strDittaCorrente, NTSCStr(dttBarcode.Rows(0).Item("bc_codart")), strUnMisBarcode, 1, 1, 1, 1, nqtaScarico, False, strMess, 3, ".", ".", -1, ".", -1, ".", ".")
                     If Not strMess = "" Then
                         Call ThrowRemoteEvent(New NTSEventArgs("", strMess))
                     End If

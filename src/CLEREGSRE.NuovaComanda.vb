@@ -147,7 +147,7 @@ Partial Public Class CLEREGSRE
         Try
             ' This must name the same object and handler that were added, or the handler stays
             ' attached.
-            RemoveHandler CType(oCleComm, CLELBMENU).RemoteEvent, AddressOf Belbmenu_GestisciEventiEntity
+            RemoveHandler oCleComm.RemoteEvent, AddressOf Belbmenu_GestisciEventiEntity
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))

@@ -212,7 +212,7 @@ Partial Public Class CLEREGSRE
             If lCodtipandFatt = 0 Then
                 lCodtipandFatt = lCausaleScontiPiede
             End If
-            CType(oCleComm, CLELBMENU).CaricaPromozioni(strDittaCorrente, "BEREGSRE", NTSCInt(dttEt.Rows(0)("et_conto")), _
+            oCleComm.CaricaPromozioni(strDittaCorrente, "BEREGSRE", NTSCInt(dttEt.Rows(0)("et_conto")), _
                                                             NTSCInt(dttEt.Rows(0)("et_coddest")), _
                                                             NTSCDate(dttEt.Rows(0)("et_datpromo")), _
                                                             NTSCDec(dttEt.Rows(0)("et_orpromo")), numBlocchi, _
@@ -342,7 +342,7 @@ Partial Public Class CLEREGSRE
             End With
             LogPromozioni("Annullamento promozioni...")
             AddHandler oCleComm.RemoteEvent, AddressOf Belbmenu_GestisciEventiEntity
-            CType(oCleComm, CLELBMENU).AnnullaPromozioni(NTSPromoz)
+            oCleComm.AnnullaPromozioni(NTSPromoz)
             If bAccorpaRighePerArticolo Then
                 'Accorpo le righe del corpo, perchè nella operazione di accorpamento riga non considero l'umprz,
                 'quindi qualunque riga si vada ad accorpare potrebbe avere un clone sciolto con Umprz diversa, 
@@ -399,7 +399,7 @@ Partial Public Class CLEREGSRE
             ' Row validation stays off while promotions write rows. The Finally block turns it off
             ' again if the call throws.
             bNonValidare = True
-            CType(oCleComm, CLELBMENU).CalcolaPromozioni(NTSPromoz)
+            oCleComm.CalcolaPromozioni(NTSPromoz)
             bNonValidare = False
             ' AcceptChanges followed by SetAdded puts the captured rows back into the Added state.
             ' SetAdded only works on Unchanged rows, and any failure is swallowed so one row that

@@ -224,7 +224,7 @@ Partial Public Class CLEREGSRE
 
             ' If transcoding fails, False is returned and the barcode fields keep their previous
             ' values.
-            If CType(oCleComm, CLELBMENU).TrascodificaBarcodeEan128(Me.strDittaCorrente, "BSREGSRE", strIn, Me.strEAN128Barcode, dttDatiBarcode) = False Then
+            If oCleComm.TrascodificaBarcodeEan128(Me.strDittaCorrente, "BSREGSRE", strIn, Me.strEAN128Barcode, dttDatiBarcode) = False Then
                 BeforeColUpdateCodart_TrovaArticoloEAN128 = False : Exit Function
             End If
 

@@ -137,7 +137,7 @@ Partial Public Class CLEREGSRE
                 End With
             End If
 
-            nNumRate = CType(oCleComm, CLELBMENU).CalcolaScad(strDittaCorrente, ParCalcScad.nCodpaga, ParCalcScad.strDatrif, ParCalcScad.dTotfat, _
+            nNumRate = oCleComm.CalcolaScad(strDittaCorrente, ParCalcScad.nCodpaga, ParCalcScad.strDatrif, ParCalcScad.dTotfat, _
                                                   ParCalcScad.dTotfatval, ParCalcScad.dIva, ParCalcScad.dIvaval, ParCalcScad.dSpese, ParCalcScad.dSpeseval, _
                                                   ParCalcScad.strDatsca, ParCalcScad.dImpsca, ParCalcScad.dImpscaval, nNumRateScad, strAddMsg, 0, _
                                                   NTSCInt(dttEt.Rows(0)("et_conto")))

@@ -134,15 +134,15 @@ Partial Public Class CLEREGSRE
                 ' With ec_umprz "S" the price is looked up per ec_unmis using ec_colli; otherwise
                 ' per ec_ump (empty without bGestionePrezzi) using ec_quant.
                 If dtrEC("ec_umprz").ToString <> "S" Then
-                    If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, NTSCStr(IIf(bGestionePrezzi, NTSCStr(dtrEC("ec_ump")), "")), NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                    If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, NTSCStr(IIf(bGestionePrezzi, NTSCStr(dtrEC("ec_ump")), "")), NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
                 Else
-                    If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, dtrEC("ec_unmis").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_colli")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                    If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, dtrEC("ec_unmis").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_colli")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
                     ' If nothing is found per ec_unmis, the lookup is retried per ec_ump with
                     ' ec_quant, and any nonzero result is converted back to ec_unmis.
                     If dPrz00 = 0 Then
-                        If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, dtrEC("ec_ump").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
-                        If dPrz99 <> 0 Then CType(oCleComm, CLELBMENU).ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz99, 0)
-                        If dPrz00 <> 0 Then CType(oCleComm, CLELBMENU).ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz00, 0)
+                        If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, lTpro00, NTSCInt(dttEt.Rows(0).Item("et_conto")), lListino99, dtrEC("ec_ump").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqta, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                        If dPrz99 <> 0 Then oCleComm.ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz99, 0)
+                        If dPrz00 <> 0 Then oCleComm.ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz00, 0)
                     End If
                 End If
 
@@ -231,13 +231,13 @@ Partial Public Class CLEREGSRE
             ' affected; ec_prezzo is already set.
             If strVisMemList1 = "S" Then
                 If dtrEC("ec_umprz").ToString <> "S" Then
-                    If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, NTSCStr(IIf(bGestionePrezzi, NTSCStr(dtrEC("ec_ump")), "")), NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                    If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, NTSCStr(IIf(bGestionePrezzi, NTSCStr(dtrEC("ec_ump")), "")), NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
                 Else
-                    If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, dtrEC("ec_unmis").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_colli")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                    If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, dtrEC("ec_unmis").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_colli")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
                     If dPrz00 = 0 Then
-                        If Not CType(oCleComm, CLELBMENU).CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, dtrEC("ec_ump").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
-                        If dPrz99 <> 0 Then CType(oCleComm, CLELBMENU).ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz99, 0)
-                        If dPrz00 <> 0 Then CType(oCleComm, CLELBMENU).ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz00, 0)
+                        If Not oCleComm.CercaPrezzo(strDittaCorrente, strCodart, 0, 0, nVisMemNumList, dtrEC("ec_ump").ToString, NTSCInt(dtrEC("ec_fase")), "P", True, lTpro99, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), 0, NTSCDec(dtrEC("ec_quant")), dPrz00, dPrz99, lFase00, strPrzNetto00, nPrperqtaApp, dPrzIva00, dPrzIva99, dPrzunità, strOper00, strPrzNetto99, " ", Nothing, Nothing) Then dPrz00 = 0
+                        If dPrz99 <> 0 Then oCleComm.ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz99, 0)
+                        If dPrz00 <> 0 Then oCleComm.ConvertiPrezzoperUM(strDittaCorrente, strCodart, dtrEC("ec_unmis").ToString, dPrz00, 0)
                     End If
                 End If
 

@@ -232,7 +232,7 @@ Partial Public Class CLEREGSRE
 
             ' The six discounts are written only when a match is found. Otherwise the discounts
             ' already on the line are kept.
-            If CType(oCleComm, CLELBMENU).CercaSconti(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nClascon, nClscan, "P", True, nCodTipoProgetto, NTSCDate(dttEt.Rows(0).Item("et_datcom")), NTSCDec(dtrEC("ec_quant")), nScont1, nScont2, nScont3, nScont4, nScont5, nScont6, lNumOr, NTSCStr(dtrEC("ec_flprznet")), , , nScperqta, , , , " ", NTSCInt(dttEt.Rows(0).Item("et_listino"))) Then
+            If oCleComm.CercaSconti(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nClascon, nClscan, "P", True, nCodTipoProgetto, NTSCDate(dttEt.Rows(0).Item("et_datcom")), NTSCDec(dtrEC("ec_quant")), nScont1, nScont2, nScont3, nScont4, nScont5, nScont6, lNumOr, NTSCStr(dtrEC("ec_flprznet")), , , nScperqta, , , , " ", NTSCInt(dttEt.Rows(0).Item("et_listino"))) Then
                     dtrEC.Item("ec_scont1") = nScont1
                     dtrEC.Item("ec_scont2") = nScont2
                     dtrEC.Item("ec_scont3") = nScont3
@@ -302,7 +302,7 @@ Partial Public Class CLEREGSRE
 
                         nCodProv = NTSCInt(dttArti.Rows(0).Item("ar_claprov"))
 
-                        If CType(oCleComm, CLELBMENU).CercaProvv(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nCodProv, nClpran, "P", True, nClascon, NTSCDate(dttEt.Rows(0).Item("et_datcom")), nCodAge, NTSCDec(dtrEC.Item("ec_scont1")), NTSCDec(dtrEC.Item("ec_scont2")), NTSCDec(dtrEC.Item("ec_scont3")), NTSCDec(dtrEC.Item("ec_scont4")), NTSCDec(dtrEC.Item("ec_scont5")), NTSCDec(dtrEC.Item("ec_scont6")), NTSCDec(dttEt.Rows(0).Item("et_scont1")), NTSCDec(dttEt.Rows(0).Item("et_scont2")), NTSCDec(dtrEC.Item("ec_prezzo")), "", NTSCDec(dtrEC.Item("ec_quant")), nProvv, strErrProv, nProvv1, nProvv2, "") Then
+                        If oCleComm.CercaProvv(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nCodProv, nClpran, "P", True, nClascon, NTSCDate(dttEt.Rows(0).Item("et_datcom")), nCodAge, NTSCDec(dtrEC.Item("ec_scont1")), NTSCDec(dtrEC.Item("ec_scont2")), NTSCDec(dtrEC.Item("ec_scont3")), NTSCDec(dtrEC.Item("ec_scont4")), NTSCDec(dtrEC.Item("ec_scont5")), NTSCDec(dtrEC.Item("ec_scont6")), NTSCDec(dttEt.Rows(0).Item("et_scont1")), NTSCDec(dttEt.Rows(0).Item("et_scont2")), NTSCDec(dtrEC.Item("ec_prezzo")), "", NTSCDec(dtrEC.Item("ec_quant")), nProvv, strErrProv, nProvv1, nProvv2, "") Then
                             If nCiclo = 1 Then
                                 If nProvv2 <> 0 Then
                                     dtrEC.Item("ec_provv") = nProvv2
@@ -323,14 +323,14 @@ Partial Public Class CLEREGSRE
 
                         If strErrProv <> "" Then ThrowRemoteEvent(New NTSEventArgs("", strErrProv))
                     Else
-                        If CType(oCleComm, CLELBMENU).AgenteGestitoSCPR(strDittaCorrente, nCodAge) Then
+                        If oCleComm.AgenteGestitoSCPR(strDittaCorrente, nCodAge) Then
 
                             If dttArti.Rows.Count > 0 Then
                                 nCodProv = NTSCInt(dttArti.Rows(0).Item("ar_claprov"))
 
                                 nProvv = 0
 
-                                If CType(oCleComm, CLELBMENU).CercaProvv(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nCodProv, nClpran, "P", True, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), nCodAge, NTSCDec(dtrEC.Item("ec_scont1")), NTSCDec(dtrEC.Item("ec_scont2")), NTSCDec(dtrEC.Item("ec_scont3")), NTSCDec(dtrEC.Item("ec_scont4")), NTSCDec(dtrEC.Item("ec_scont5")), NTSCDec(dtrEC.Item("ec_scont6")), NTSCDec(dttEt.Rows(0).Item("et_scont1")), NTSCDec(dttEt.Rows(0).Item("et_scont2")), NTSCDec(dtrEC.Item("ec_prezzo")), "", NTSCDec(dtrEC.Item("ec_quant")), nProvv, strErrProv, nProvv1, nProvv2, "") Then
+                                If oCleComm.CercaProvv(strDittaCorrente, strCodart, NTSCInt(dttEt.Rows(0).Item("et_conto")), nCodProv, nClpran, "P", True, 0, NTSCDate(dttEt.Rows(0).Item("et_datcom")), nCodAge, NTSCDec(dtrEC.Item("ec_scont1")), NTSCDec(dtrEC.Item("ec_scont2")), NTSCDec(dtrEC.Item("ec_scont3")), NTSCDec(dtrEC.Item("ec_scont4")), NTSCDec(dtrEC.Item("ec_scont5")), NTSCDec(dtrEC.Item("ec_scont6")), NTSCDec(dttEt.Rows(0).Item("et_scont1")), NTSCDec(dttEt.Rows(0).Item("et_scont2")), NTSCDec(dtrEC.Item("ec_prezzo")), "", NTSCDec(dtrEC.Item("ec_quant")), nProvv, strErrProv, nProvv1, nProvv2, "") Then
                                     If nCiclo = 1 Then
                                         If nProvv2 <> 0 Then
                                             dtrEC.Item("ec_provv") = nProvv2

@@ -34,7 +34,7 @@ Partial Public Class CLEREGSRE
                 .Item("ec_quant") = CLN__STD.NTSCDec(dtrKit.Item("ak_quant")) * CLN__STD.NTSCDec(dtrPadre.Item("ec_quant"))
 
                 'NUOVA GESTIONE PER CALCOLO COLLI
-                If CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente, .Item("ec_codart").ToString, .Item("ec_ump").ToString, CLN__STD.NTSCDec(.Item("ec_quant")), CLN__STD.NTSCDec(.Item("ec_misura1")), CLN__STD.NTSCDec(.Item("ec_misura2")), CLN__STD.NTSCDec(.Item("ec_misura3")), .Item("ec_unmis").ToString, dNewColli, strError, oApp.NDecQta, ".", ".", -1, ".", -1, ".", ".") = True Then
+                If oCleComm.ConvQuantUM(strDittaCorrente, .Item("ec_codart").ToString, .Item("ec_ump").ToString, CLN__STD.NTSCDec(.Item("ec_quant")), CLN__STD.NTSCDec(.Item("ec_misura1")), CLN__STD.NTSCDec(.Item("ec_misura2")), CLN__STD.NTSCDec(.Item("ec_misura3")), .Item("ec_unmis").ToString, dNewColli, strError, oApp.NDecQta, ".", ".", -1, ".", -1, ".", ".") = True Then
                     Me.bInValidazQuant = True
                     .Item("ec_colli") = dNewColli
                     Me.bInValidazQuant = False

@@ -102,7 +102,7 @@ Partial Public Class CLEREGSRE
     Public Overridable Function GetArticoUnMis(ByVal strCodart As String) As String
         Try
 
-            GetArticoUnMis = CType(oCleComm, CLELBMENU).TrovaArticoUnMis(strDittaCorrente, strCodart)
+            GetArticoUnMis = oCleComm.TrovaArticoUnMis(strDittaCorrente, strCodart)
 
         Catch Ex As Exception
 

@@ -227,7 +227,7 @@ Partial Public Class CLEREGSRE
                     ' must come after et_tipobf is set, because the lookup below uses it.
                     e.Row.Item("et_codpaga") = 0
                     If Not bNoPagamentiProposti Then
-                        Dim lCliccod As Integer = CType(oCleComm, CLELBMENU).LeggiCodpagaCltipb(strDittaCorrente, NTSCInt(e.ProposedValue), NTSCInt(e.Row.Item("et_tipobf")))
+                        Dim lCliccod As Integer = oCleComm.LeggiCodpagaCltipb(strDittaCorrente, NTSCInt(e.ProposedValue), NTSCInt(e.Row.Item("et_tipobf")))
                         ' A payment code tied to the document type takes precedence over the
                         ' customer's own code.
                         If lCliccod <> 0 Then

@@ -216,7 +216,7 @@ Partial Public Class CLEREGSRE
                      ' A payment code is proposed only when an account is set and proposals are
                      ' enabled. A zero result keeps the existing code.
                      If NTSCInt(e.Row.Item("et_conto")) <> 0 And Not bNoPagamentiProposti Then
-                        lCodPag = CType(oCleComm, CLELBMENU).LeggiCodpagaCltipb(strDittaCorrente, NTSCInt(e.Row.Item("et_conto")), NTSCInt(e.ProposedValue))
+                        lCodPag = oCleComm.LeggiCodpagaCltipb(strDittaCorrente, NTSCInt(e.Row.Item("et_conto")), NTSCInt(e.ProposedValue))
                         If lCodPag <> 0 Then
                            e.Row.Item("et_codpaga") = lCodPag
                         End If
