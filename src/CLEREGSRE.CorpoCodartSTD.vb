@@ -226,7 +226,7 @@ Partial Public Class CLEREGSRE
 			e.Row("ec_perqta") = dttArti.Rows(0)("ar_perqta")
 
 			' A zero per-quantity factor on the item becomes 1 on the line.
-			If NTSCInt(dttArti.Rows(0)("ar_perqta")) = 0 Then e.Row("ec_perqta") = 1
+			If NTSCDec(dttArti.Rows(0)("ar_perqta")) = 0 Then e.Row("ec_perqta") = 1
 			If dttArti.Rows(0)("ar_famprod").ToString <> "" Then e.Row("ec_codcfam") = dttArti.Rows(0)("ar_famprod")
 			If NTSCInt(dttArti.Rows(0)("ar_numecr")) <> 0 Then e.Row("ec_codcena") = dttArti.Rows(0)("ar_numecr")
 

@@ -64,7 +64,7 @@ Partial Public Class CLEREGSRE
             ' discount, then scaled by the header multiplier. Example: price 10, quantity 3,
             ' ec_perqta 1, scont1 10 and scontv 2 give 30 * 0.9 - 2 = 25.00, sent as 2500.
             ' ec_perqta must not be zero.
-            dImportoArticolo = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * dQuant / NTSCInt(dtrT("ec_perqta")) _
+            dImportoArticolo = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * dQuant / NTSCDec(dtrT("ec_perqta")) _
                        * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                        * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 * (100 - NTSCDec(dtrT("ec_scontp"))) / 100 _
                        - Math.Abs(NTSCDec(dtrT("ec_scontv"))), 2) * dMoltiplicatoreScontiTestata, 2)

@@ -86,7 +86,7 @@ Partial Public Class CLEREGSRE
             End If
             If bEsponiValoreNetto = False Then
                 ' The multiplier only matters when gross prices are printed.
-                If NTSCInt(dtrT("ec_perqta")) <> 1 Then
+                If NTSCDec(dtrT("ec_perqta")) <> 1 Then
                     dQuant = -1
                     Return AvvisaRigaScartata( _
                         oApp.Tr(Me, 128693119764062500, "Attenzione! impossibile stampare su registratore di cassa prezzi con moltiplicatore diverso da 1 (moltiplicatore indicato nella riga |" & dtrT("ec_riga").ToString & "| : |" & dtrT("ec_perqta").ToString & "|). Questa riga verrà scartata dalla stampa.") _

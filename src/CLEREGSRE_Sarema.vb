@@ -212,10 +212,10 @@ Partial Public Class CLEREGSRE
             If Not (NTSCInt(dtrT.Item("ec_acnum")) = 0 AndAlso _
                 (NTSCStr(dtrT.Item("xxo_gift")) = "N" OrElse bVenditaGiftCardSarema)) Then
 
-                ' ec_perqta is an integer divisor, so a row with ec_perqta zero raises a
+                ' ec_perqta is the divisor, so a row with ec_perqta zero raises a
                 ' DivideByZeroException here, which the handler below catches. Math.Abs drops the
                 ' sign, so the sign of the value never reaches the file.
-                dScontoVAL = Math.Abs(ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCInt(dtrT("ec_perqta")) _
+                dScontoVAL = Math.Abs(ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCDec(dtrT("ec_perqta")) _
                     * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 _
                     * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                     * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 _
@@ -228,7 +228,7 @@ Partial Public Class CLEREGSRE
                 sStasino = NTSCStr(dtrT("ec_stasino"))
                 If sStasino = "X" Then
 
-                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCInt(dtrT("ec_perqta")) _
+                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCDec(dtrT("ec_perqta")) _
                         * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 _
@@ -250,7 +250,7 @@ Partial Public Class CLEREGSRE
 
                 ElseIf sStasino = "O" OrElse sStasino = "M" Then
                     ' O and M gifts are valued on ec_prezzo, while X and P gifts use ec_preziva.
-                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_prezzo")) * NTSCDec(dtrT("ec_quant")) / NTSCInt(dtrT("ec_perqta")) _
+                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_prezzo")) * NTSCDec(dtrT("ec_quant")) / NTSCDec(dtrT("ec_perqta")) _
                         * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 _
@@ -260,7 +260,7 @@ Partial Public Class CLEREGSRE
 
                 ElseIf sStasino = "P" Then
 
-                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCInt(dtrT("ec_perqta")) _
+                    dScontoVAL = ArrDbl(ArrDbl(NTSCDec(dtrT("ec_preziva")) * NTSCDec(dtrT("ec_quant")) / NTSCDec(dtrT("ec_perqta")) _
                         * (100 - NTSCDec(dtrT("ec_scont1"))) / 100 * (100 - NTSCDec(dtrT("ec_scont2"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont3"))) / 100 * (100 - NTSCDec(dtrT("ec_scont4"))) / 100 _
                         * (100 - NTSCDec(dtrT("ec_scont5"))) / 100 * (100 - NTSCDec(dtrT("ec_scont6"))) / 100 _

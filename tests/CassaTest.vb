@@ -138,6 +138,23 @@ Public Class CassaTest
     End Sub
 
     <Fact>
+    Public Sub MoltiplicatorePrezzoFrazionario()
+        Dim strDir As String = ""
+        Dim b As Banco = Banco(strDir, NO_ATTESA & "UPDATE ARTICO SET ar_perqta = 0.5 WHERE ar_codart = 'PENNA';UPDATE ARTICO SET ar_perqta = 1.5 WHERE ar_codart = 'CAFFE'")
+        Dim oPos As CLEREGSRE = b.Comanda()
+        oPos.dttEt.Rows(0)("et_tipobf") = 2
+        Assert.Equal(2D, CDec(b.Riga("PENNA")("ec_valore")))
+        b.Riga("CAFFE", 3)
+        ' Gross, a multiplier other than 1 discards the line.
+        oPos.FileRegcassa()
+        Assert.Equal(2, b.Messaggi.Where(Function(m) m.Message.Contains("moltiplicatore diverso da 1")).Count)
+        ' Shown net, each line carries its value: 1.22 / 0.5 and 3 x 3.30 / 1.5.
+        oPos.dttRegistratore.Rows(0)("tb_saesvalnet") = "S"
+        Assert.True(oPos.FileRegcassa())
+        Assert.Equal({"P244", "P660"}, File.ReadAllLines(Path.Combine(strDir, "SR_DATI.TXT")).Take(2).Select(Function(l) l.Split(","c)(3)).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub DisplayPerLaNuovaRigaEPoiCassetto()
         Dim strDir As String = ""
         Dim b As Banco = Banco(strDir, "UPDATE TABREEC SET tb_cfgstr1 = '1'")
